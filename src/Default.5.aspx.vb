@@ -431,7 +431,7 @@ Partial Public Class _Default
                     mySqlcommand1.CommandText = "UPDATE DEPOSERILOT SET OUTLFISREF='1' WHERE SLTRANSREF='" & seriliotfili(i8).ToString & "' AND DTRANSREF='" & dt.Rows(i12)("ID") & "'"
                     mySqlcommand1.ExecuteNonQuery()
                     'SLTRANS DÜZELTME-LOGO
-                    sltransduzelt(slyol2, sqlconn, mySqlcommand)
+                    Transferonay.sltransduzelt(slyol2, sqlconn, mySqlcommand)
                     'LOGO GİRİŞ EKLEME
                     insttline = "0" : instranslog = "0" : slref = "0"
                     mySqlcommand.Connection = sqlconn
@@ -515,7 +515,7 @@ Partial Public Class _Default
                     mySqlcommand1.CommandText = "UPDATE DEPOSERILOT SET INLFISREF='1'  WHERE SLTRANSREF='" & seriliotfili(i8).ToString & "' AND DTRANSREF='" & dt.Rows(i12)("ID") & "'"
                     mySqlcommand1.ExecuteNonQuery()
                     'SLTRANS DÜZELTME-LOGO
-                    sltransduzelt(slyol2, sqlconn, mySqlcommand)
+                    Transferonay.sltransduzelt(slyol2, sqlconn, mySqlcommand)
                 Next
             Next
 

@@ -397,7 +397,7 @@ Partial Public Class _Default
 
             IO.File.WriteAllText(System.Web.HttpContext.Current.Server.MapPath("~") & "\AmbarFisi.xml", writer.ToString)
 
-            donusmesaj = ObjectDepoTransferYap(writer.ToString)
+            donusmesaj = Transferonay.ObjectDepoTransferYap(writer.ToString)
 
             If donusmesaj <> "" Then
 

@@ -1332,7 +1332,7 @@ Public Class sayim
         Dim xmlWriter As XmlTextWriter = New XmlTextWriter(XmlData)
 
         xmlWriter.WriteStartDocument(True)
-        xmlWriter.Formatting = Xml.Formatting.Indented
+        xmlWriter.Formatting = Formatting.Indented
         xmlWriter.Indentation = 2
 
         xmlWriter.WriteStartElement("MATERIAL_SLIPS")

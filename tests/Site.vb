@@ -1,0 +1,78 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net.Http
+Imports System.Text
+Imports System.Text.Json
+Imports Xunit
+
+''' <summary>Starts a copy of the site with start.sh, as a user would, and calls it over HTTP.</summary>
+Public Class Site
+    Implements IDisposable
+
+    Public ReadOnly Root As String
+    Private ReadOnly process As Process
+    Private ReadOnly client As New HttpClient() With {.Timeout = TimeSpan.FromMinutes(3)}
+    Private ReadOnly url As String
+
+    Public Sub New()
+        Dim repo = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", ".."))
+        Root = Path.Combine(Path.GetTempPath(), "logodepo-site-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Root)
+        For Each f In Directory.GetFiles(Path.Combine(repo, "src"))
+            If f.EndsWith(".aspx") OrElse f.EndsWith(".config") OrElse f.EndsWith(".ini") Then File.Copy(f, Path.Combine(Root, Path.GetFileName(f)))
+        Next
+        For Each folder In {"bin", "App_Data"}
+            Dim source = Path.Combine(repo, "src", folder)
+            If Not Directory.Exists(source) Then Continue For
+            Directory.CreateDirectory(Path.Combine(Root, folder))
+            For Each f In Directory.GetFiles(source)
+                File.Copy(f, Path.Combine(Root, folder, Path.GetFileName(f)))
+            Next
+        Next
+        ' Its own SQL port, so that a site started by hand does not get in the way.
+        Dim ini = Path.Combine(Root, "ayar.ini")
+        File.WriteAllText(ini, File.ReadAllText(ini).Replace("sqlport=14330", "sqlport=14331"))
+
+        Dim start As New ProcessStartInfo("bash", Path.Combine(repo, "start.sh")) With {.RedirectStandardOutput = True, .RedirectStandardError = True}
+        start.Environment("SITE") = Root
+        start.Environment("SKIP_BUILD") = "1"
+        start.Environment("WEB_PORT") = "18080"
+        start.Environment("FCGI_PORT") = "19009"
+        process = Process.Start(start)
+        process.BeginErrorReadLine()
+        Dim line = process.StandardOutput.ReadLine()
+        If line Is Nothing OrElse Not line.StartsWith("http://") Then Throw New InvalidOperationException("start.sh printed no URL")
+        url = line
+    End Sub
+
+    Public Function [Get](page As String) As String
+        Return client.GetStringAsync(url & page).Result
+    End Function
+
+    ''' <summary>Calls a page method as the page's script does and returns its answer, "d".</summary>
+    Public Function [Call](page As String, method As String, args As Object) As String
+        Dim body As New StringContent(JsonSerializer.Serialize(args), Encoding.UTF8, "application/json")
+        Dim answer = client.PostAsync(url & page & "/" & method, body).Result
+        Dim text = answer.Content.ReadAsStringAsync().Result
+        Assert.True(answer.IsSuccessStatusCode, text)
+        Dim d = JsonDocument.Parse(text).RootElement.GetProperty("d")
+        Return If(d.ValueKind = JsonValueKind.Null, Nothing, d.GetString())
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Diagnostics.Process.Start("kill", "-TERM " & process.Id).WaitForExit()
+            process.WaitForExit(20000)
+        Catch
+        End Try
+        Try
+            Directory.Delete(Root, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+<CollectionDefinition("site")>
+Public Class SiteCollection
+    Implements ICollectionFixture(Of Site)
+End Class

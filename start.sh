@@ -1,5 +1,6 @@
 #!/usr/bin/env bash
-# Starts the site on 127.0.0.1: fastcgi-mono-server4 behind nginx. Prints the URL and runs until stopped.
+# Starts the site on 127.0.0.1: the SQL Server stand-in (fresh databases from src/App_Data/RstDatabase.sql and the
+# demo ERP database), then fastcgi-mono-server4 behind nginx. Prints the URL and runs until stopped.
 # SITE (default src/), WEB_PORT (8080) and FCGI_PORT (9009) may be set; SKIP_BUILD=1 skips the build.
 set -e
 root=$(cd "$(dirname "$0")" && pwd)
@@ -10,6 +11,13 @@ run=$(mktemp -d /tmp/logodepo.XXXXXX)
 [ -n "$SKIP_BUILD" ] || "$root/build.sh" >&2
 trap 'kill $(jobs -p) 2>/dev/null; rm -rf "$run"' EXIT
 trap 'exit 0' TERM INT
+
+setting() { sed -n "s/^$1=\(.*\)\r\?$/\1/p" "$SITE/ayar.ini" | tr -d '\r' | head -n 1; }
+: >"$run/sqlserver.log"
+dotnet "$root/stubs/sqlserver/bin/out/SqlServerStandIn.dll" "$(setting sqlport)" "$run/data" \
+    "$(setting RstDatabase)=$SITE/App_Data/RstDatabase.sql" "$(setting LogoDatabase)=$root/stubs/sqlserver/LogoDemo.sql" >"$run/sqlserver.log" 2>&1 &
+for i in $(seq 1 60); do grep -q "stand-in on" "$run/sqlserver.log" && break; sleep 0.5; done
+grep -q "stand-in on" "$run/sqlserver.log" || { cat "$run/sqlserver.log" >&2; exit 1; }
 
 export MONO_IOMAP=all LD_LIBRARY_PATH="$root/stubs/kernel32${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:$FCGI_PORT >"$run/fastcgi.log" 2>&1 &

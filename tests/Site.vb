@@ -43,6 +43,7 @@ Public Class Site
         Dim line = process.StandardOutput.ReadLine()
         If line Is Nothing OrElse Not line.StartsWith("http://") Then Throw New InvalidOperationException("start.sh printed no URL")
         url = line
+        SaveUsers(Administrator)
     End Sub
 
     Public Function [Get](page As String) As String
@@ -50,14 +51,22 @@ Public Class Site
     End Function
 
     ''' <summary>Calls a page method as the page's script does and returns its answer, "d".</summary>
-    Public Function [Call](page As String, method As String, args As Object) As String
-        Dim body As New StringContent(JsonSerializer.Serialize(args), Encoding.UTF8, "application/json")
+    Public Function [Call](page As String, method As String, Optional args As Object = Nothing) As String
+        Dim body As New StringContent(If(args Is Nothing, "{}", JsonSerializer.Serialize(args)), Encoding.UTF8, "application/json")
         Dim answer = client.PostAsync(url & page & "/" & method, body).Result
         Dim text = answer.Content.ReadAsStringAsync().Result
         Assert.True(answer.IsSuccessStatusCode, text)
         Dim d = JsonDocument.Parse(text).RootElement.GetProperty("d")
         Return If(d.ValueKind = JsonValueKind.Null, Nothing, d.GetString())
     End Function
+
+    ''' <summary>The demo administrator: every right, all three warehouses, approval mode off.</summary>
+    Public Const Administrator = "1<1>YÖNETİCİ<1>1234<1>111111<1>001, MERKEZ_001, ANA DEPO<1>001, MERKEZ_002, YEDEK DEPO<1>-1_1--1_2--2_3-<1>-1_1--1_2--2_3-<1>-1_1--1_2--2_3-<1>-1_1--1_2--2_3-<1>-1_1--1_2--2_3-<1>1"
+
+    ''' <summary>Stores users and rights as the parametre page does.</summary>
+    Public Sub SaveUsers(ParamArray rows As String())
+        Assert.Equal("ok", [Call]("parametre.aspx", "kaydet", New With {.datatex = rows}))
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try

@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts the site on 127.0.0.1: the SQL Server stand-in (fresh databases from src/App_Data/RstDatabase.sql and the
 # demo ERP database), then fastcgi-mono-server4 behind nginx. Prints the URL and runs until stopped.
-# SITE (default src/), WEB_PORT (8080) and FCGI_PORT (9009) may be set; SKIP_BUILD=1 skips the build.
+# SITE (default src/), WEB_PORT (8080), FCGI_PORT (9009) and DATA_DIR (the databases) may be set;
+# SKIP_BUILD=1 skips the build.
 set -e
 root=$(cd "$(dirname "$0")" && pwd)
 SITE=$(cd "${SITE:-$root/src}" && pwd)
@@ -14,7 +15,7 @@ trap 'exit 0' TERM INT
 
 setting() { sed -n "s/^$1=\(.*\)\r\?$/\1/p" "$SITE/ayar.ini" | tr -d '\r' | head -n 1; }
 : >"$run/sqlserver.log"
-dotnet "$root/stubs/sqlserver/bin/out/SqlServerStandIn.dll" "$(setting sqlport)" "$run/data" \
+dotnet "$root/stubs/sqlserver/bin/out/SqlServerStandIn.dll" "$(setting sqlport)" "${DATA_DIR:-$run/data}" \
     "$(setting RstDatabase)=$SITE/App_Data/RstDatabase.sql" "$(setting LogoDatabase)=$root/stubs/sqlserver/LogoDemo.sql" >"$run/sqlserver.log" 2>&1 &
 for i in $(seq 1 60); do grep -q "stand-in on" "$run/sqlserver.log" && break; sleep 0.5; done
 grep -q "stand-in on" "$run/sqlserver.log" || { cat "$run/sqlserver.log" >&2; exit 1; }
@@ -48,7 +49,7 @@ http {
 NGINX
 nginx -c "$run/nginx.conf" &
 for i in $(seq 1 120); do
-    curl -s -o /dev/null "http://127.0.0.1:$WEB_PORT/ayar.aspx" && break
+    curl -sf -o /dev/null "http://127.0.0.1:$WEB_PORT/ayar.aspx" && break
     sleep 1
 done
 echo "http://127.0.0.1:$WEB_PORT/"

@@ -3,6 +3,7 @@ Imports System.IO
 Imports System.Net.Http
 Imports System.Text
 Imports System.Text.Json
+Imports Microsoft.Data.Sqlite
 Imports Xunit
 
 ''' <summary>Starts a copy of the site with start.sh, as a user would, and calls it over HTTP.</summary>
@@ -36,14 +37,20 @@ Public Class Site
         Dim start As New ProcessStartInfo("bash", Path.Combine(repo, "start.sh")) With {.RedirectStandardOutput = True, .RedirectStandardError = True}
         start.Environment("SITE") = Root
         start.Environment("SKIP_BUILD") = "1"
+        start.Environment("DATA_DIR") = Path.Combine(Root, "data")
         start.Environment("WEB_PORT") = "18080"
         start.Environment("FCGI_PORT") = "19009"
         process = Process.Start(start)
         process.BeginErrorReadLine()
-        Dim line = process.StandardOutput.ReadLine()
-        If line Is Nothing OrElse Not line.StartsWith("http://") Then Throw New InvalidOperationException("start.sh printed no URL")
-        url = line
-        SaveUsers(Administrator)
+        Try
+            Dim line = process.StandardOutput.ReadLine()
+            If line Is Nothing OrElse Not line.StartsWith("http://") Then Throw New InvalidOperationException("start.sh printed no URL")
+            url = line
+            SaveUsers(Administrator)
+        Catch
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     Public Function [Get](page As String) As String
@@ -67,6 +74,31 @@ Public Class Site
     Public Sub SaveUsers(ParamArray rows As String())
         Assert.Equal("ok", [Call]("parametre.aspx", "kaydet", New With {.datatex = rows}))
     End Sub
+
+    ''' <summary>Reads a database of the SQL Server stand-in: the rows, each an array of its values.</summary>
+    Public Function Query(database As String, sql As String) As List(Of Object())
+        Dim rows As New List(Of Object())
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(Root, "data", database & ".db") & ";Mode=ReadOnly;Pooling=False")
+            connection.Open()
+            Using command = connection.CreateCommand()
+                command.CommandText = sql
+                Using reader = command.ExecuteReader()
+                    While reader.Read()
+                        Dim row(reader.FieldCount - 1) As Object
+                        reader.GetValues(row)
+                        rows.Add(row)
+                    End While
+                End Using
+            End Using
+        End Using
+        Return rows
+    End Function
+
+    ''' <summary>The rows of a "&lt;cok&gt;" answer, whose JSON objects come without their brackets.</summary>
+    Public Shared Function Rows(answer As String) As List(Of JsonElement)
+        Assert.StartsWith("<cok>", answer)
+        Return JsonSerializer.Deserialize(Of List(Of JsonElement))("[" & answer.Substring(5) & "]")
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try

@@ -51,6 +51,7 @@ Public Class Database
         connection = New SqliteConnection("Data Source=" & file)
         connection.Open()
         connection.CreateFunction(Of Object, String, Object)("FORMAT", AddressOf Format)
+        connection.CreateFunction(Of Object, String, String, Object)("REPLACE", AddressOf Replace)
     End Sub
 
     ''' <summary>Dates are kept as 'yyyy-MM-dd HH:mm:ss' text, so that they compare and sort as dates.</summary>
@@ -85,6 +86,13 @@ Public Class Database
         Dim number As Double
         If Double.TryParse(CStr(value), NumberStyles.Float, CultureInfo.InvariantCulture, number) Then Return number.ToString(pattern, English)
         Return CStr(value)
+    End Function
+
+    ''' <summary>SQL Server's REPLACE: a float becomes text as SQL Server writes it (2, not 2.0).</summary>
+    Private Shared Function Replace(value As Object, find As String, replacement As String) As Object
+        If value Is Nothing OrElse TypeOf value Is DBNull Then Return Nothing
+        Dim text = If(TypeOf value Is Double, CDbl(value).ToString(CultureInfo.InvariantCulture), value.ToString())
+        Return text.Replace(find, replacement)
     End Function
 
     ''' <summary>Runs a batch; stops at the first failing statement.</summary>

@@ -169,7 +169,14 @@ Public Class Translator
                 ' NVARCHAR(MAX)
                 toks(i) = New Tok("n"c, "1073741823")
             ElseIf t.Is("ISNULL") Then
+                ' ISNULL takes the type of its first argument: a SUM's '' or '0' becomes the number 0.
                 toks(i) = New Tok("w"c, "IFNULL")
+                Dim open = NextIndex(toks, i)
+                Dim comma = TopLevelComma(toks, open)
+                If toks.Skip(open).Take(comma - open).Any(Function(x) x.Is("SUM")) Then
+                    toks.Insert(MatchingClose(toks, open), New Tok("w"c, " AS REAL)"))
+                    toks.Insert(comma + 1, New Tok("w"c, "CAST("))
+                End If
             ElseIf t.Is("SCOPE_IDENTITY") Then
                 toks(i) = New Tok("w"c, "last_insert_rowid")
             ElseIf t.Is("WITH") Then
@@ -193,13 +200,7 @@ Public Class Translator
                 Dim open = NextIndex(toks, i)
                 Dim close = MatchingClose(toks, open)
                 Dim type = toks(NextIndex(toks, open)).Text.ToUpperInvariant()
-                Dim comma = open + 1
-                Dim depth = 0
-                While comma < close AndAlso Not (depth = 0 AndAlso IsPunct(toks, comma, ","))
-                    If IsPunct(toks, comma, "(") Then depth += 1
-                    If IsPunct(toks, comma, ")") Then depth -= 1
-                    comma += 1
-                End While
+                Dim comma = TopLevelComma(toks, open)
                 toks.Insert(close, New Tok("w"c, If(type.Contains("CHAR"), " AS TEXT", If(type.Contains("INT"), " AS INTEGER", " AS REAL"))))
                 toks.RemoveRange(open + 1, comma - open)
                 toks(i) = New Tok("w"c, "CAST")
@@ -250,6 +251,18 @@ Public Class Translator
             End If
         End If
         Return Joined(toks)
+    End Function
+
+    ''' <summary>The first comma inside the parentheses that open at open, not inside deeper ones.</summary>
+    Private Shared Function TopLevelComma(toks As List(Of Tok), open As Integer) As Integer
+        Dim close = MatchingClose(toks, open)
+        Dim depth = 0
+        For j = open + 1 To close - 1
+            If IsPunct(toks, j, "(") Then depth += 1
+            If IsPunct(toks, j, ")") Then depth -= 1
+            If depth = 0 AndAlso IsPunct(toks, j, ",") Then Return j
+        Next
+        Return close
     End Function
 
     Private Shared Function MakesString(toks As List(Of Tok), i As Integer) As Boolean

@@ -133,8 +133,8 @@ Public Class Transfer
         Komut.CommandText = "Select * FROM L_CAPIDIV Where FIRMNR='" & firmasec & "' ORDER BY LOGICALREF ASC"
         Veri = Komut.ExecuteReader()
         While Veri.Read
-            dynamic_list = dynamic_list & "<option value='" + (sayac1.ToString("000")) + ", " & Veri.Item("NAME") & "'>" & (sayac1.ToString("000")) & ", " & Veri.Item("NAME") & "</Option>"
             sayac1 = Veri.Item("NR")
+            dynamic_list = dynamic_list & "<option value='" + (sayac1.ToString("000")) + ", " & Veri.Item("NAME") & "'>" & (sayac1.ToString("000")) & ", " & Veri.Item("NAME") & "</Option>"
         End While
 
         Veri.Close()
@@ -173,8 +173,8 @@ Public Class Transfer
         Komut.CommandText = "Select * FROM L_CAPIWHOUSE Where FIRMNR='" & firmasec & "'" & ek & " ORDER BY LOGICALREF ASC"
         Veri = Komut.ExecuteReader()
         While Veri.Read
-            dynamic_list = dynamic_list & "<option value='" + (sayac1.ToString("000")) + ", " & Veri.Item("NAME") & "'>" & (sayac1.ToString("000")) & ", " & Veri.Item("NAME") & "</Option>"
             sayac1 = Veri.Item("NR")
+            dynamic_list = dynamic_list & "<option value='" + (sayac1.ToString("000")) + ", " & Veri.Item("NAME") & "'>" & (sayac1.ToString("000")) & ", " & Veri.Item("NAME") & "</Option>"
         End While
 
         Veri.Close()

@@ -16,10 +16,8 @@ Public Class DefaultTests
         Return If(answer = "", New List(Of JsonElement), Site.Rows(answer))
     End Function
 
-    ''' <summary>Adds items as "itemref&lt;&gt;unitref&lt;&gt;amount" entries and gives the new lines' IDs by item code.</summary>
     Private Function Add(entries As String) As Dictionary(Of String, String)
-        Site.Rows(site.Call("Default.aspx", "secilenurunyukleme", New With {.sesref = sesref, .user = "1-YÖNETİCİ", .secilenyukletex = entries}))
-        Return Lines().ToDictionary(Function(l) l.GetProperty("CODE").GetString(), Function(l) l.GetProperty("ID").GetString())
+        Return site.AddLines(sesref, entries)
     End Function
 
     Private Sub GiveLot(id As String, amount As String)
@@ -27,9 +25,7 @@ Public Class DefaultTests
     End Sub
 
     Private Function Post(kulyet As String) As String
-        Return site.Call("Default.aspx", "TransferYap", New With {.sesref = sesref, .isyeri1 = "001, MERKEZ", .ambar1 = "001, ANA DEPO", .isyeri2 = "001, MERKEZ",
-            .ambar2 = "002, YEDEK DEPO", .transfertarihi = Date.Today.ToString("dd.MM.yyyy"), .aciklama = "deneme", .cariref = "1", .cari = "C001- ABC LTD.",
-            .ted = "1-YÖNETİCİ", .tal = "ALAN", .kulyet = kulyet})
+        Return site.PostTransfer(sesref, kulyet)
     End Function
 
     Private Function Header() As Object()
@@ -130,18 +126,13 @@ Public Class DefaultTests
     <Fact>
     Public Sub TransferOfAUserWhoseRightsAskForApprovalWaitsAndIsCounted()
         Dim waiting = CInt(site.Call("Default.aspx", "onaybekleyenyukleme", New With {.sesref = sesref}))
-        Try
-            site.SaveUsers(Site.Administrator.Replace("<1>1", "<1>4"))
-            site.Get("Default.aspx")
-            Add("1<>1<>2")
-            Assert.Equal("ok", Post("100100"))
-            Assert.Equal(3L, Header()(2))
-            Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE FICHENO='" & Header()(1) & "'"))
-            Assert.Equal(CStr(waiting + 1), site.Call("Default.aspx", "onaybekleyenyukleme", New With {.sesref = sesref}))
-        Finally
-            site.SaveUsers(Site.Administrator)
-            site.Get("Default.aspx")
-        End Try
+        site.WithApprovalMode("4", Sub()
+                                       Add("1<>1<>2")
+                                       Assert.Equal("ok", Post("100100"))
+                                   End Sub)
+        Assert.Equal(3L, Header()(2))
+        Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE FICHENO='" & Header()(1) & "'"))
+        Assert.Equal(CStr(waiting + 1), site.Call("Default.aspx", "onaybekleyenyukleme", New With {.sesref = sesref}))
     End Sub
 
     <Fact>

@@ -75,6 +75,31 @@ Public Class Site
         Assert.Equal("ok", [Call]("parametre.aspx", "kaydet", New With {.datatex = rows}))
     End Sub
 
+    ''' <summary>Adds "itemref&lt;&gt;unitref&lt;&gt;amount" entries to a session as the Default page does; the lines' IDs by item code.</summary>
+    Public Function AddLines(sesref As String, entries As String) As Dictionary(Of String, String)
+        Rows([Call]("Default.aspx", "secilenurunyukleme", New With {.sesref = sesref, .user = "1-YÖNETİCİ", .secilenyukletex = entries}))
+        Return Rows([Call]("Default.aspx", "girisyukleme", New With {.sesref = sesref})).ToDictionary(Function(l) l.GetProperty("CODE").GetString(), Function(l) l.GetProperty("ID").GetString())
+    End Function
+
+    ''' <summary>Posts a session's lines from 001, ANA DEPO to 002, YEDEK DEPO as the Default page does.</summary>
+    Public Function PostTransfer(sesref As String, kulyet As String) As String
+        Return [Call]("Default.aspx", "TransferYap", New With {.sesref = sesref, .isyeri1 = "001, MERKEZ", .ambar1 = "001, ANA DEPO", .isyeri2 = "001, MERKEZ",
+            .ambar2 = "002, YEDEK DEPO", .transfertarihi = Date.Today.ToString("dd.MM.yyyy"), .aciklama = "deneme", .cariref = "1", .cari = "C001- ABC LTD.",
+            .ted = "1-YÖNETİCİ", .tal = "ALAN", .kulyet = kulyet})
+    End Function
+
+    ''' <summary>Runs an action with another approval mode (onayparam) in force.</summary>
+    Public Sub WithApprovalMode(mode As String, action As Action)
+        Try
+            SaveUsers(Administrator.Replace("-2_3-<1>1", "-2_3-<1>" & mode))
+            [Get]("Default.aspx")
+            action()
+        Finally
+            SaveUsers(Administrator)
+            [Get]("Default.aspx")
+        End Try
+    End Sub
+
     ''' <summary>Reads a database of the SQL Server stand-in: the rows, each an array of its values.</summary>
     Public Function Query(database As String, sql As String) As List(Of Object())
         Dim rows As New List(Of Object())

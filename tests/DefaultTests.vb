@@ -98,7 +98,7 @@ Public Class DefaultTests
         Dim ids = Add("2<>1<>3")
         Dim lots = Site.Rows(site.Call("Default.aspx", "serilotyukleme", New With {.depotransref = ids("M002"), .tracktype = "1", .itemref = "2", .birimref = "1", .ambarno = "001, ANA DEPO"}))
         Assert.Equal({"LOT-A", "31.12.2027"}, {lots.Single().GetProperty("SERILOTNOCODE").GetString(), lots.Single().GetProperty("EXPDATE").GetString()})
-        Assert.StartsWith("<serierr>", site.Call("Default.aspx", "serilotyukleme", New With {.depotransref = ids("M002"), .tracktype = "1", .itemref = "2", .birimref = "1", .ambarno = "002, YEDEK DEPO"}))
+        Assert.StartsWith("<serierr>", site.Call("Default.aspx", "serilotyukleme", New With {.depotransref = ids("M002"), .tracktype = "1", .itemref = "2", .birimref = "1", .ambarno = "003, ŞUBE DEPO"}))
         GiveLot(ids("M002"), "3")
         Assert.Equal(New Object() {1L, 3.0, "LOT-A"}, site.Query("RSTDEPO", "SELECT SLTRANSREF, MIKTAR, SERILOT FROM DEPOSERILOT WHERE DTRANSREF=" & ids("M002")).Single())
         Assert.Equal("1", Lines().Single().GetProperty("SRLOK").GetString())

@@ -864,6 +864,7 @@ Public Class sayimfis
             xmlWrite.WriteEndDocument()
 
             System.IO.File.WriteAllText(System.Web.HttpContext.Current.Server.MapPath("~") + "\SayımFisi.xml", writer.ToString)
+            If Not ObjectDepoTransferYap(writer.ToString) Then sqlcon.Close() : sqlcon2.Close() : Return "<serierr>Object Yazılırken Hata Oluştu."
 
         Catch
             sqlcon.Close() : sqlcon2.Close() : Log_ObjectErrorYaz("writer Error: " + Err.Description) : Return "<serierr>Object Yazılırken Hata Oluştu."

@@ -148,11 +148,7 @@ Public Class DefaultTests
 
     <Fact>
     Public Sub WithObjectsOnThePostGoesThroughTheErpObjects()
-        Dim ini = Path.Combine(site.Root, "ayar.ini")
-        Dim settings = File.ReadAllText(ini)
-        Try
-            File.WriteAllText(ini, settings.Replace("objcek=False", "objcek=True"))
-            site.Get("Default.aspx")
+        site.WithObjects(Sub()
             Dim ids = Add("1<>1<>2,2<>1<>3")
             GiveLot(ids("M002"), "3")
             Dim slips = site.Query("LOGODB", "SELECT COUNT(*) FROM LG_001_01_STFICHE").Single()(0)
@@ -163,9 +159,6 @@ Public Class DefaultTests
             Assert.Contains("<SL_CODE>LOT-A</SL_CODE>", xml)
             Assert.Equal(0L, fis(2))
             Assert.Equal(slips, site.Query("LOGODB", "SELECT COUNT(*) FROM LG_001_01_STFICHE").Single()(0))
-        Finally
-            File.WriteAllText(ini, settings)
-            site.Get("Default.aspx")
-        End Try
+        End Sub)
     End Sub
 End Class

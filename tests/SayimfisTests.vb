@@ -53,11 +53,7 @@ Public Class SayimfisTests
     <Fact>
     Public Sub WithObjectsApprovalPostsThroughTheErpObjects()
         Dim id = Count()
-        Dim ini = Path.Combine(site.Root, "ayar.ini")
-        Dim settings = File.ReadAllText(ini)
-        Try
-            File.WriteAllText(ini, settings.Replace("objcek=False", "objcek=True"))
-            site.Get("Default.aspx")
+        site.WithObjects(Sub()
             Assert.Equal("ok", site.Call("sayimfis.aspx", "onaylama", New With {.sesref = sesref, .secilenyukletex = id}))
             Assert.Equal(1L, Onay(id))
             Dim fisno = site.Query("RSTDEPO", "SELECT FISNO FROM DEPOSAYIMFIS WHERE ID=" & id).Single()(0)
@@ -65,10 +61,7 @@ Public Class SayimfisTests
             Assert.Contains("<NUMBER>" & fisno & "</NUMBER>", xml)
             Assert.Contains("<TYPE>50</TYPE>", xml)
             Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE FICHENO='" & fisno & "'"))
-        Finally
-            File.WriteAllText(ini, settings)
-            site.Get("Default.aspx")
-        End Try
+        End Sub)
     End Sub
 
     <Fact>

@@ -100,6 +100,20 @@ Public Class Site
         End Try
     End Sub
 
+    ''' <summary>Runs an action with the ERP objects switched on (objcek True in ayar.ini).</summary>
+    Public Sub WithObjects(action As Action)
+        Dim ini = Path.Combine(Root, "ayar.ini")
+        Dim settings = File.ReadAllText(ini)
+        Try
+            File.WriteAllText(ini, settings.Replace("objcek=False", "objcek=True"))
+            [Get]("Default.aspx")
+            action()
+        Finally
+            File.WriteAllText(ini, settings)
+            [Get]("Default.aspx")
+        End Try
+    End Sub
+
     ''' <summary>Reads a database of the SQL Server stand-in: the rows, each an array of its values.</summary>
     Public Function Query(database As String, sql As String) As List(Of Object())
         Dim rows As New List(Of Object())

@@ -98,36 +98,22 @@ Public Class TransferonayTests
         Dim lines As Dictionary(Of String, String) = Nothing
         Dim id = Waiting(lines)
         GiveLot(lines("M002"))
-        Dim ini = Path.Combine(site.Root, "ayar.ini")
-        Dim settings = File.ReadAllText(ini)
-        Try
-            File.WriteAllText(ini, settings.Replace("objcek=False", "objcek=True"))
-            site.Get("Default.aspx")
+        site.WithObjects(Sub()
             Assert.Equal("ok", Approve(id, "111000", "1"))
             Assert.Equal("ok", Approve(id, "111000", "2"))
             Assert.Equal(0L, Onay(id))
             Dim fisno = site.Query("RSTDEPO", "SELECT FISNO FROM DEPOTRANSFIS WHERE ID=" & id).Single()(0)
             Assert.Contains("<NUMBER>" & fisno & "</NUMBER>", File.ReadAllText(Path.Combine(site.Root, "AmbarFisi.xml")))
             Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE FICHENO='" & fisno & "'"))
-        Finally
-            File.WriteAllText(ini, settings)
-            site.Get("Default.aspx")
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
     Public Sub ObjectsConnectionIsShownAndOpened()
-        Dim ini = Path.Combine(site.Root, "ayar.ini")
-        Dim settings = File.ReadAllText(ini)
-        Try
-            File.WriteAllText(ini, settings.Replace("objcek=False", "objcek=True"))
-            site.Get("Default.aspx")
+        site.WithObjects(Sub()
             Assert.Contains(site.Call("Transferonay.aspx", "ObjectConnection", New With {.value = "ConnectionFlag"}), {"ConnectionFlagok", "Connectionok"})
             Assert.Equal("Connectionok", site.Call("Transferonay.aspx", "ObjectConnection", New With {.value = "Connect"}))
-        Finally
-            File.WriteAllText(ini, settings)
-            site.Get("Default.aspx")
-        End Try
+        End Sub)
     End Sub
 
     <Fact>

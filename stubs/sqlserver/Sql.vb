@@ -159,7 +159,8 @@ Public Class Database
                         declared(i) = ""
                     End Try
                 End If
-                Dim values = result.Rows.Select(Function(r) r(i)).ToList()
+                Dim ordinal = i
+                Dim values = result.Rows.Select(Function(r) r(ordinal)).ToList()
                 Dim kind = KindOf(declared(i), values, identity)
                 result.Columns.Add(New Column With {.Name = reader.GetName(i), .Kind = kind})
                 For Each row In result.Rows

@@ -111,8 +111,8 @@ Public Class DefaultTests
         Assert.Equal("ok", Post("110000"))
         Dim fis = Header()
         Assert.Equal(0L, fis(2))
-        Dim slip = site.Query("LOGODB", "SELECT LOGICALREF, TRCODE, SOURCEINDEX, DESTINDEX, DOCTRACKINGNR FROM LG_001_01_STFICHE WHERE FICHENO='" & fis(1) & "'").Single()
-        Assert.Equal(New Object() {25L, 1L, 2L, "RST"}, slip.Skip(1).ToArray())
+        Dim slip = site.Query("LOGODB", "SELECT LOGICALREF, FICHENO, TRCODE, SOURCEINDEX, DESTINDEX, DOCTRACKINGNR FROM LG_001_01_STFICHE WHERE DOCODE='" & sesref & "'").Single()
+        Assert.Equal(New Object() {fis(1), 25L, 1L, 2L, "RST"}, slip.Skip(1).ToArray())
         Dim lines = site.Query("LOGODB", "SELECT STOCKREF, IOCODE, SOURCEINDEX, DESTINDEX, AMOUNT FROM LG_001_01_STLINE WHERE STFICHEREF=" & slip(0) & " ORDER BY LOGICALREF")
         Assert.Equal(New Object() {1L, 3L, 1L, 2L, 4.0}, lines(0))
         Assert.Equal(New Object() {1L, 2L, 2L, 1L, 4.0}, lines(1))
@@ -131,7 +131,7 @@ Public Class DefaultTests
                                        Assert.Equal("ok", Post("100100"))
                                    End Sub)
         Assert.Equal(3L, Header()(2))
-        Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE FICHENO='" & Header()(1) & "'"))
+        Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE DOCODE='" & sesref & "'"))
         Assert.Equal(CStr(waiting + 1), site.Call("Default.aspx", "onaybekleyenyukleme", New With {.sesref = sesref}))
     End Sub
 

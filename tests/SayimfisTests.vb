@@ -42,8 +42,7 @@ Public Class SayimfisTests
         Dim id = Count()
         Assert.Equal("ok", site.Call("sayimfis.aspx", "onaylama", New With {.sesref = sesref, .secilenyukletex = id}))
         Assert.Equal(1L, Onay(id))
-        Dim fisno = site.Query("RSTDEPO", "SELECT FISNO FROM DEPOSAYIMFIS WHERE ID=" & id).Single()(0)
-        Dim slips = site.Query("LOGODB", "SELECT LOGICALREF, TRCODE FROM LG_001_01_STFICHE WHERE FICHENO='" & fisno & "' ORDER BY TRCODE")
+        Dim slips = site.Query("LOGODB", "SELECT LOGICALREF, TRCODE FROM LG_001_01_STFICHE WHERE DOCODE='" & sesref & "' ORDER BY TRCODE")
         Assert.Equal({50L, 51L}, slips.Select(Function(s) s(1)))
         Assert.Equal(New Object() {2L, 2.0}, site.Query("LOGODB", "SELECT STOCKREF, AMOUNT FROM LG_001_01_STLINE WHERE STFICHEREF=" & slips(0)(0)).Single())
         Assert.Equal(New Object() {1L, 10.0}, site.Query("LOGODB", "SELECT STOCKREF, AMOUNT FROM LG_001_01_STLINE WHERE STFICHEREF=" & slips(1)(0)).Single())
@@ -60,7 +59,7 @@ Public Class SayimfisTests
             Dim xml = File.ReadAllText(Path.Combine(site.Root, "SayımFisi.xml"))
             Assert.Contains("<NUMBER>" & fisno & "</NUMBER>", xml)
             Assert.Contains("<TYPE>50</TYPE>", xml)
-            Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE FICHENO='" & fisno & "'"))
+            Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE DOCODE='" & sesref & "'"))
         End Sub)
     End Sub
 

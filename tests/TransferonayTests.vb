@@ -87,8 +87,7 @@ Public Class TransferonayTests
         Assert.Equal(2L, Onay(id))
         Assert.Equal("ok", Approve(id, "111000", "2"))
         Assert.Equal(0L, Onay(id))
-        Dim fisno = site.Query("RSTDEPO", "SELECT FISNO FROM DEPOTRANSFIS WHERE ID=" & id).Single()(0)
-        Dim slip = site.Query("LOGODB", "SELECT LOGICALREF FROM LG_001_01_STFICHE WHERE FICHENO='" & fisno & "'").Single()(0)
+        Dim slip = site.Query("LOGODB", "SELECT LOGICALREF FROM LG_001_01_STFICHE WHERE DOCODE='" & sesref & "'").Single()(0)
         Assert.Equal(4L, site.Query("LOGODB", "SELECT COUNT(*) FROM LG_001_01_STLINE WHERE STFICHEREF=" & slip).Single()(0))
         Assert.Equal(2L, site.Query("LOGODB", "SELECT COUNT(*) FROM LG_001_01_SLTRANS WHERE STFICHEREF=" & slip).Single()(0))
     End Sub
@@ -104,7 +103,7 @@ Public Class TransferonayTests
             Assert.Equal(0L, Onay(id))
             Dim fisno = site.Query("RSTDEPO", "SELECT FISNO FROM DEPOTRANSFIS WHERE ID=" & id).Single()(0)
             Assert.Contains("<NUMBER>" & fisno & "</NUMBER>", File.ReadAllText(Path.Combine(site.Root, "AmbarFisi.xml")))
-            Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE FICHENO='" & fisno & "'"))
+            Assert.Empty(site.Query("LOGODB", "SELECT * FROM LG_001_01_STFICHE WHERE DOCODE='" & sesref & "'"))
         End Sub)
     End Sub
 

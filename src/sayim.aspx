@@ -78,7 +78,7 @@
         }
         function secilenleriekle() {
             var secilen = [];
-            $("bulunanlar").querySelectorAll("tr").forEach(function (tr) {
+            $("bulunanlar").querySelectorAll(":scope > table > tbody > tr").forEach(function (tr) {
                 var c = tr.querySelectorAll("input");
                 if (c[0].checked) secilen.push(c[0].value + "<>" + c[1].value);
             });

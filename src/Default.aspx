@@ -11,8 +11,8 @@
         <asp:Label ID="datatex" runat="server" /> <span id="onaybekleyen"></span>
         <div id="menu" style="display: none">
             <a id="transferlink" href="Transfer.aspx">Transferler</a> | <a id="onaylink" href="Transferonay.aspx">Transfer Onayı</a> |
-            <a id="sayimlink" href="sayim.aspx">Sayım</a> | <a id="sayimfislink" href="sayimfis.aspx">Sayım Onayı</a> |
-            <a href="ayar.aspx">Ayarlar</a> | <a href="parametre.aspx">Kullanıcılar</a>
+            <a id="sayimlink" href="sayim.aspx">Sayım</a> | <a id="sayimfislink" href="sayimfis.aspx">Sayım Onayı</a>
+            <span id="ayarlinkleri"> | <a href="ayar.aspx">Ayarlar</a> | <a href="parametre.aspx">Kullanıcılar</a></span>
         </div>
         <asp:Label ID="kul" runat="server" />
         <asp:Label ID="objectbilgitex" runat="server" />
@@ -65,6 +65,7 @@
                 $("kulyet").value = rights; $("kul").innerHTML = f[2];
                 var q = "?user=" + encodeURIComponent(user) + "&kulyet=" + rights;
                 ["transferlink", "onaylink", "sayimlink", "sayimfislink"].forEach(function (id) { $(id).href += q; });
+                if (rights.charAt(4) != "1") $("ayarlinkleri").style.display = "none";
                 $("giris").style.display = "none"; $("menu").style.display = ""; $("transfer").style.display = "";
                 PageMethods.isyeri1yukleme(f[1], f[6], f[8], function (s) {
                     var o = s.split("-#-");

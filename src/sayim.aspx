@@ -53,6 +53,7 @@
             PageMethods.Satelyukleme(ref, $("userpass").value, function (r) {
                 var f = r.split("-#-");
                 if (f[5] != "ok") { mesaj("Şifre hatalı."); return; }
+                if (f[3].charAt(5) != "1") { mesaj("Kullanıcı Sayım Yetkisi Bulunamadı."); return; }
                 user = f[1] + "-" + f[2]; rights = f[3];
                 $("kulyet").value = rights; $("kul").innerHTML = f[2];
                 $("giris").style.display = "none"; $("sayim").style.display = "";

@@ -58,7 +58,7 @@ Public Class SayimTests
         Assert.Equal("<barkod>2<>1<>1.25<>", find("270000101250"))
         Assert.Equal("<barkod>3<>0<>1<>", find("SN-001"))
         Assert.Equal("2", Site.Rows(find("MATKAP")).Single().GetProperty("AMBARMIKTAR").GetString())
-        Add("1<>1<>90,3<>1<>1")
+        Add("1<>1<>90,3<>0<>1")
         Assert.Equal({"M001:90:100", "M003:1:2"}, Lines().Select(Function(l) l.GetProperty("CODE").GetString() & ":" & l.GetProperty("MIKTAR").GetString() & ":" & l.GetProperty("DMIKTAR").GetString()))
     End Sub
 

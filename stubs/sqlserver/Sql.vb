@@ -220,19 +220,21 @@ Public Class Database
         End Select
     End Function
 
-    ''' <summary>The table's columns and, if it has one, its IDENTITY (INTEGER PRIMARY KEY) column.</summary>
-    Private Function TableColumns(table As String) As Tuple(Of List(Of String), String)
+    ''' <summary>The table's columns, if it has one its IDENTITY (INTEGER PRIMARY KEY) column, and the columns' declared types.</summary>
+    Private Function TableColumns(table As String) As Tuple(Of List(Of String), String, List(Of String))
         Dim names As New List(Of String)
+        Dim types As New List(Of String)
         Dim identity As String = Nothing
         Using command = connection.CreateCommand()
             command.CommandText = "PRAGMA table_info(" & table & ")"
             Using reader = command.ExecuteReader()
                 While reader.Read()
                     names.Add(reader.GetString(1))
+                    types.Add(reader.GetString(2))
                     If reader.GetInt64(5) = 1 AndAlso reader.GetString(2).ToUpperInvariant() = "INTEGER" Then identity = reader.GetString(1)
                 End While
             End Using
         End Using
-        Return Tuple.Create(names, identity)
+        Return Tuple.Create(names, identity, types)
     End Function
 End Class

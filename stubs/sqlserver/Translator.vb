@@ -155,7 +155,7 @@ Public Class Translator
     End Function
 
     ''' <summary>The statement in SQLite's dialect, or Nothing for a statement with nothing to do (SET ...).</summary>
-    Public Shared Function Translate(statement As List(Of Tok), tableColumns As Func(Of String, Tuple(Of List(Of String), String))) As String
+    Public Shared Function Translate(statement As List(Of Tok), tableColumns As Func(Of String, Tuple(Of List(Of String), String, List(Of String)))) As String
         Dim toks = statement.ToList()
         Dim first = NextIndex(toks, -1)
         If toks(first).Is("SET") Then Return Nothing
@@ -169,12 +169,13 @@ Public Class Translator
                 ' NVARCHAR(MAX)
                 toks(i) = New Tok("n"c, "1073741823")
             ElseIf t.Is("ISNULL") Then
-                ' ISNULL takes the type of its first argument: a SUM's '' or '0' becomes the number 0.
+                ' ISNULL takes the type of its first argument: where that is a number, '' or '0' becomes the number 0.
                 toks(i) = New Tok("w"c, "IFNULL")
                 Dim open = NextIndex(toks, i)
                 Dim comma = TopLevelComma(toks, open)
-                If toks.Skip(open).Take(comma - open).Any(Function(x) x.Is("SUM")) Then
-                    toks.Insert(MatchingClose(toks, open), New Tok("w"c, " AS REAL)"))
+                Dim type = NumberType(toks, open, comma, tableColumns)
+                If type IsNot Nothing Then
+                    toks.Insert(MatchingClose(toks, open), New Tok("w"c, " AS " & type & ")"))
                     toks.Insert(comma + 1, New Tok("w"c, "CAST("))
                 End If
             ElseIf t.Is("SCOPE_IDENTITY") Then
@@ -263,6 +264,40 @@ Public Class Translator
             If depth = 0 AndAlso IsPunct(toks, j, ",") Then Return j
         Next
         Return close
+    End Function
+
+    ''' <summary>SQLite's type for the first argument of the ISNULL whose ( is at open, where it is a number: a SUM, or an INT
+    ''' or FLOAT column, alone or the column of a sub-select (SELECT [TOP n] column FROM table ...). Else Nothing.</summary>
+    Private Shared Function NumberType(toks As List(Of Tok), open As Integer, comma As Integer, tableColumns As Func(Of String, Tuple(Of List(Of String), String, List(Of String)))) As String
+        Dim arg = toks.Skip(open + 1).Take(comma - open - 1).Where(Function(x) x.Kind <> " "c).ToList()
+        If arg.Any(Function(x) x.Is("SUM")) Then Return "REAL"
+        Dim column As Tok
+        Dim tables As New List(Of Tok)
+        If arg.Count > 3 AndAlso arg(0).Text = "(" AndAlso arg(1).Is("SELECT") Then
+            Dim c = If(arg(2).Is("TOP"), 4, 2)
+            If c + 2 >= arg.Count OrElse Not arg(c + 1).Is("FROM") Then Return Nothing
+            column = arg(c)
+            tables.Add(arg(c + 2))
+        ElseIf arg.Count = 1 OrElse (arg.Count = 3 AndAlso arg(1).Text = ".") Then
+            ' A column of one of the statement's tables.
+            column = arg.Last()
+            For j = 0 To toks.Count - 1
+                If (toks(j).Is("FROM") OrElse toks(j).Is("JOIN")) AndAlso NextIndex(toks, j) >= 0 Then tables.Add(toks(NextIndex(toks, j)))
+            Next
+        Else
+            Return Nothing
+        End If
+        If column.Kind <> "w"c Then Return Nothing
+        For Each table In tables.Where(Function(t) t.Kind = "w"c)
+            Dim info = tableColumns(table.Text)
+            Dim k = info.Item1.FindIndex(Function(n) String.Equals(n, column.Text, StringComparison.OrdinalIgnoreCase))
+            If k < 0 Then Continue For
+            Dim declared = info.Item3(k).ToUpperInvariant()
+            If declared.Contains("INT") Then Return "INTEGER"
+            If declared.Contains("FLOAT") OrElse declared.Contains("REAL") Then Return "REAL"
+            Return Nothing
+        Next
+        Return Nothing
     End Function
 
     Private Shared Function MakesString(toks As List(Of Tok), i As Integer) As Boolean

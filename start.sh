@@ -40,6 +40,8 @@ http {
         location / {
             include /etc/nginx/fastcgi_params;
             fastcgi_param PATH_INFO "";
+            # Mono names the header after the parameter under the site's culture, tr-TR, where COOKIE lowercases to "cookıe".
+            fastcgi_param HTTP_Cookie \$http_cookie;
             fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
             fastcgi_pass 127.0.0.1:$FCGI_PORT;
             fastcgi_read_timeout 300s;

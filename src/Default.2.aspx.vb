@@ -71,7 +71,7 @@ Partial Class _Default : Inherits System.Web.UI.Page
         Return kusa & "-#-" & kugi
     End Function
 
-    <WebMethod()> _
+    <WebMethod(EnableSession:=True)> _
         Public Shared Function Satelyukleme(ByVal userid As String, ByVal pass As String) As String
         Dim SQLConnection As New SqlConnection
         Dim Dr As SqlDataReader
@@ -188,6 +188,8 @@ Partial Class _Default : Inherits System.Web.UI.Page
         Dr.Close()
         SQLConnection.Close()
         SQLConnectionR.Close()
+        ' The rights that the other page methods check are those of this login, kept on the server.
+        If Trim(userid) <> "0" Then HttpContext.Current.Session("kulyet") = If(selector = "ok", rauser, "")
         Return pareturn & "-#-" & kullic & "-#-" & kuladi & "-#-" & rauser & "-#-" & kulikiller & "-#-" & selector & "-#-" & Trim(cisamb) & "-#-" & Trim(cisambkod) & "-#-" & Trim(gisamb) & "-#-" & Trim(gisambkod) & "-#-"
     End Function
 

@@ -4,8 +4,9 @@ Partial Public Class _Default
     Inherits System.Web.UI.Page
 
 
-    <WebMethod()>
+    <WebMethod(EnableSession:=True)>
     Public Shared Function TransferYap(sesref As String, isyeri1 As String, ambar1 As String, isyeri2 As String, ambar2 As String, transfertarihi As String, aciklama As String, cariref As String, cari As String, ted As String, tal As String, kulyet As String) As String
+        kulyet = System.Web.HttpContext.Current.Session("kulyet")
         If Mid(kulyet, 1, 1) <> "1" Then
 
             Log_FisErrorYaz("Kullanıcı Transfer Yetkisi Bulunamadı.")

@@ -11,8 +11,9 @@ Imports System.IO
 Partial Public Class _Default
     Inherits System.Web.UI.Page
 
-    <System.Web.Services.WebMethod()> _
+    <System.Web.Services.WebMethod(EnableSession:=True)> _
     Public Shared Function objectTransferYap(ByVal sesref As String, ByVal isyeri1 As String, ByVal ambar1 As String, ByVal isyeri2 As String, ByVal ambar2 As String, ByVal transfertarihi As String, ByVal aciklama As String, ByVal cariref As String, ByVal cari As String, ByVal ted As String, ByVal tal As String, ByVal kulyet As String) As String
+        kulyet = System.Web.HttpContext.Current.Session("kulyet")
         Dim mySqlConnectionLOGO As New SqlConnection
         Dim mySqlConnectionRST As New SqlConnection
         Dim myReader As SqlDataReader

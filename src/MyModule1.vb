@@ -93,11 +93,13 @@ Public Class MyModule1
         ' Needs a live request, because HttpContext.Current supplies the site root. These values
         ' are Shared, so they change for every request in the application.
         Dim port As String = ReadINI("Genel", "sqlport", HttpContext.Current.Server.MapPath("~") + "\ayar.ini")
-        sqlserveradial = ReadINI("Genel", "Server", HttpContext.Current.Server.MapPath("~") + "\ayar.ini")
-        ' SQL Server takes the port after a comma, as in "server,1433".
+        Dim server As String = ReadINI("Genel", "Server", HttpContext.Current.Server.MapPath("~") + "\ayar.ini")
+        ' SQL Server takes the port after a comma, as in "server,1433". The shared name gets its
+        ' whole value at once, so that another request never reads it half built.
         If (port <> "") Then
-            sqlserveradial = sqlserveradial + "," + port
+            server = server + "," + port
         End If
+        sqlserveradial = server
         sqlserverkulal = ReadINI("Genel", "ServerUser", HttpContext.Current.Server.MapPath("~") + "\ayar.ini")
         sqlserversifreal = ReadINI("Genel", "ServerPass", HttpContext.Current.Server.MapPath("~") + "\ayar.ini")
         sqlrstveritabanial = ReadINI("Genel", "RstDatabase", HttpContext.Current.Server.MapPath("~") + "\ayar.ini")
@@ -209,6 +211,8 @@ Public Class MyModule1
     End Sub
 
     Public Shared Function ObjectBaglan() As Boolean
+        ' One request at a time, so that none logs out or replaces the session another has just made.
+        SyncLock GetType(MyModule1)
         Try
             ' While lg is still Nothing this throws, and the catch lets a new connection be made.
             If lg.Connected Then
@@ -245,6 +249,7 @@ Public Class MyModule1
             Log_ObjectErrorYaz("Error Try: " + Err.Description)
             Return False
         End Try
+        End SyncLock
 
     End Function
 

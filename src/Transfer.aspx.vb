@@ -437,7 +437,7 @@ Public Class Transfer
                         ParametreEkle(Komut2, "@fisref", mastergov.Rows(k).Item("ID").ToString)
                         Veri = Komut2.ExecuteReader()
                         While Veri.Read
-                            detayhtml = detayhtml & "<tr style=""background-color: #FFFFFF;""><td>" & Veri.Item("BARCODE") & "</td><td>" & Veri.Item("CODE") & "</td><td>" & Veri.Item("NAME") & "</td><td>" & Veri.Item("BIRIM") & "</td><td >" & Veri.Item("MIKTAR") & "</td></tr>"
+                            detayhtml = detayhtml & "<tr style=""background-color: #FFFFFF;""><td>" & HttpUtility.HtmlEncode(Veri.Item("BARCODE")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("CODE")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("NAME")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("BIRIM")) & "</td><td >" & Veri.Item("MIKTAR") & "</td></tr>"
 
                         End While
                         Veri.Close()
@@ -564,7 +564,7 @@ Public Class Transfer
                         ParametreEkle(Komut, "@stficheref", mastergov.Rows(k).Item("ID").ToString)
                         Veri = Komut.ExecuteReader()
                         While Veri.Read
-                            detayhtml = detayhtml & "<tr style=""background-color: #FFFFFF;""><td>" & Veri.Item("CODE") & "</td><td>" & Veri.Item("NAME") & "</td><td>" & Veri.Item("BIRIM") & "</td><td >" & Veri.Item("MIKTAR") & "</td></tr>"
+                            detayhtml = detayhtml & "<tr style=""background-color: #FFFFFF;""><td>" & HttpUtility.HtmlEncode(Veri.Item("CODE")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("NAME")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("BIRIM")) & "</td><td >" & Veri.Item("MIKTAR") & "</td></tr>"
 
                         End While
                         Veri.Close()
@@ -592,8 +592,9 @@ Public Class Transfer
 
         Return cevap
     End Function
-    <WebMethod()> _
+    <WebMethod(EnableSession:=True)> _
     Public Shared Function kayitsilme(secilenyukletex As String, kulyet As String) As String
+        kulyet = HttpContext.Current.Session("kulyet")
         If Mid(kulyet, 2, 1) <> "1" Then
             Return "<err>Kullanıcı Silme Yetkisi Bulunamadı."
         End If

@@ -397,7 +397,7 @@ Public Class Transferonay
                         Loop
                         rddetaylslot.Close()
 
-                        detaytext &= "<tr style=""background-color: #FFFFFF;""><td " & lottextreninputpopupcolor & ">" & sqlrd.Item("CODE") & "</td><td " & lottextreninputpopupcolor & ">" & sqlrd.Item("NAME") & "</td><td " & lottextreninputpopupcolor & ">" & sqlrd.Item("BIRIM") & "</td><td " & lottextreninputpopupcolor & ">" & sqlrd.Item("MIKTAR") & "</td><td " & lottextreninputpopupcolor & ">" & miktarotext & "</td><td " & lottextreninputpopupcolor & ">" & lottextreninputpopup & "</td><td " & lottextreninputpopupcolor & ">" & hatatext & "</td></tr>"
+                        detaytext &= "<tr style=""background-color: #FFFFFF;""><td " & lottextreninputpopupcolor & ">" & HttpUtility.HtmlEncode(sqlrd.Item("CODE")) & "</td><td " & lottextreninputpopupcolor & ">" & HttpUtility.HtmlEncode(sqlrd.Item("NAME")) & "</td><td " & lottextreninputpopupcolor & ">" & HttpUtility.HtmlEncode(sqlrd.Item("BIRIM")) & "</td><td " & lottextreninputpopupcolor & ">" & sqlrd.Item("MIKTAR") & "</td><td " & lottextreninputpopupcolor & ">" & miktarotext & "</td><td " & lottextreninputpopupcolor & ">" & lottextreninputpopup & "</td><td " & lottextreninputpopupcolor & ">" & hatatext & "</td></tr>"
 
                         If hatatext <> "" Then
                             istipreftablo.Rows(i)("ERR") = "1"
@@ -685,8 +685,9 @@ Public Class Transferonay
         sqlcon1.Close()
         Return "ok"
     End Function
-    <WebMethod()>
+    <WebMethod(EnableSession:=True)>
     Public Shared Function onaylama(ByVal sesref As String, ByVal secilenyukletex As String, ByVal kulyet As String, ByVal onaytip As String) As String
+        kulyet = HttpContext.Current.Session("kulyet")
         If Mid(kulyet, 3, 1) <> "1" Then
             Return "<err>Kullanıcı Sayım Yetkisi Bulunamadı."
         End If

@@ -35,20 +35,20 @@ Public Class ayar
 
     End Sub
 
-    <WebMethod()>
+    <WebMethod(EnableSession:=True)>
     Public Shared Function mastergiris(ByVal password As String) As String
         Dim masterpassword As String = ReadINI("Genel", "masterpassword", HttpContext.Current.Server.MapPath("~") + "\ayar.ini") 'masterpassword
         If password = masterpassword Then
-            Return "ok"
-        ElseIf password = Format(Now.Hour, "00") + Format(Now.Minute, "00") Then
+            HttpContext.Current.Session("master") = True
             Return "ok"
         Else
             Return "err"
         End If
     End Function
 
-    <WebMethod()>
+    <WebMethod(EnableSession:=True)>
     Public Shared Function kaydet(ByVal sqlserver As String, ByVal sqlport As String, ByVal sauser As String, ByVal pasword As String, ByVal rstdatabase As String, ByVal logodatabase As String, ByVal firmano As String, ByVal donemno As String, ByVal objuser As String, ByVal objpasword As String, ByVal objcek As String, ByVal masterpastextex As String, ByVal kulfirmatex As String, ByVal kulgruptex1 As String, ByVal kulgruptex2 As String, ByVal kulgruptex3 As String, ByVal kulgruptex4 As String, ByVal kulgruptex5 As String) As String
+        If HttpContext.Current.Session("master") Is Nothing Then Return "<err>Ana Şifre Girilmedi."
 
         Try
             WriteINI("Genel", "Server", sqlserver, HttpContext.Current.Server.MapPath("~") + "\ayar.ini")

@@ -57,17 +57,19 @@ Public Class parametre
         Next
         Return serializer.Serialize(rowList).Replace("[", "").Replace("]", "")
     End Function
-    <WebMethod()> _
+    <WebMethod(EnableSession:=True)> _
    Public Shared Function mastergiris(ByVal password As String) As String
         Dim masterpassword As String = ReadINI("Genel", "masterpassword", HttpContext.Current.Server.MapPath("~") & "\ayar.ini")
-        If password = masterpassword Or password = Format(Now.Hour, "00") & Format(Now.Minute, "00") Then
+        If password = masterpassword Then
+            HttpContext.Current.Session("master") = True
             Return "ok"
         Else
             Return "err"
         End If
     End Function
-    <WebMethod()> _
+    <WebMethod(EnableSession:=True)> _
 Public Shared Function kullaniciyukleme() As String
+        If HttpContext.Current.Session("master") Is Nothing Then Return ""
         Dim SqlConnection1 As New SqlConnection()
         Dim sqlconn1 As New SqlConnection()
         Dim myReader As SqlDataReader
@@ -302,8 +304,9 @@ Public Shared Function kullaniciyukleme() As String
         Return ss
     End Function
 
-    <WebMethod()> _
+    <WebMethod(EnableSession:=True)> _
     Public Shared Sub kulsil()
+        If HttpContext.Current.Session("master") Is Nothing Then Exit Sub
         Dim sqlconn1 As New SqlConnection()
         Dim myCommand2 As SqlCommand = New SqlCommand()
         If sqlserveradial = "" Then
@@ -318,8 +321,9 @@ Public Shared Function kullaniciyukleme() As String
         myCommand2.ExecuteNonQuery()
 
     End Sub
-    <WebMethod()> _
+    <WebMethod(EnableSession:=True)> _
     Public Shared Function kaydet(ByVal datatex() As String) As String
+        If HttpContext.Current.Session("master") Is Nothing Then Return "<err>Ana Şifre Girilmedi."
         Dim sipyojson As String
         Dim sqlconn1 As New SqlConnection()
         Dim myCommand2 As SqlCommand = New SqlCommand()

@@ -222,7 +222,7 @@ Public Class sayim
         logocon.Close()
         Return sonuc & "-#-"
     End Function
-    <WebMethod()>
+    <WebMethod(EnableSession:=True)>
     Public Shared Function Satelyukleme(ByVal userid As String, ByVal pass As String) As String
         Dim logocon As New SqlConnection
         Dim dr As SqlDataReader
@@ -330,6 +330,8 @@ Public Class sayim
         dr.Close()
         logocon.Close()
         logocon1.Close()
+        ' The rights that the other page methods check are those of this login, kept on the server.
+        If Trim(userid) <> "0" Then HttpContext.Current.Session("kulyet") = If(girismesaj = "ok", yetki, "")
         Return sonuc & "-#-" & sirano & "-#-" & adsoyad & "-#-" & yetki & "-#-" & pas & "-#-" & girismesaj & "-#-" & Trim(cisambss) & "-#-" & Trim(cisambdk) & "-#-" & Trim(gisambss) & "-#-" & Trim(gisambdk) & "-#-"
     End Function
     <WebMethod()>
@@ -1186,8 +1188,9 @@ Public Class sayim
         logocon1.Close()
         Return "ok"
     End Function
-    <WebMethod()>
+    <WebMethod(EnableSession:=True)>
     Public Shared Function objectTransferYap(ByVal sesref As String, ByVal isyeri1 As String, ByVal ambar1 As String, ByVal isyeri2 As String, ByVal ambar2 As String, ByVal transfertarihi As String, ByVal aciklama As String, ByVal cariref As String, ByVal cari As String, ByVal ted As String, ByVal tal As String, ByVal kulyet As String) As String
+        kulyet = HttpContext.Current.Session("kulyet")
         Dim logocon As New SqlConnection
         Dim logocon1 As New SqlConnection
         Dim logocmd As New SqlCommand

@@ -144,7 +144,7 @@ Public Class sayimfis
         Try
 
             cmd2.Connection = sqlcon2
-            cmd2.CommandText = "Select ID, FISNO, ISYERI, AMBAR, KULREF, KUL, DETAY='', FORMAT(TARIH,'dd.MM.yyyy') AS TARIH, FORMAT(TARIH,'hh:mm:ss') AS SAAT,ACK,ONAY FROM DEPOSAYIMFIS WHERE ONAY='0' ORDER BY TARIH ASC"
+            cmd2.CommandText = "Select ID, FISNO, ISYERI, AMBAR, KULREF, KUL, DETAY='', FORMAT(TARIH,'dd.MM.yyyy') AS TARIH, FORMAT(TARIH,'HH:mm:ss') AS SAAT,ACK,ONAY FROM DEPOSAYIMFIS WHERE ONAY='0' ORDER BY TARIH ASC"
             sqlrd = cmd2.ExecuteReader
             While sqlrd.Read
                 xyz = dttransfer.NewRow()
@@ -173,7 +173,7 @@ Public Class sayimfis
                 cmd2.Parameters.AddWithValue("@fisref", dttransfer.Rows(i)("ID"))
                 sqlrd = cmd2.ExecuteReader
                 While sqlrd.Read
-                    detaylistele += "<tr style=""background-color: #FFFFFF;""><td>" & sqlrd.Item("CODE") & "</td><td>" & sqlrd.Item("NAME") & "</td><td>" & sqlrd.Item("BIRIM") & "</td><td >" & sqlrd.Item("MIKTAR") & "</td><td >" & sqlrd.Item("DMIKTAR") & "</td></tr>"
+                    detaylistele += "<tr style=""background-color: #FFFFFF;""><td>" & HttpUtility.HtmlEncode(sqlrd.Item("CODE")) & "</td><td>" & HttpUtility.HtmlEncode(sqlrd.Item("NAME")) & "</td><td>" & HttpUtility.HtmlEncode(sqlrd.Item("BIRIM")) & "</td><td >" & sqlrd.Item("MIKTAR") & "</td><td >" & sqlrd.Item("DMIKTAR") & "</td></tr>"
                 End While
                 sqlrd.Close()
                 detaylistele += "</tbody></table>"
@@ -259,7 +259,7 @@ Public Class sayimfis
                     cmd.Parameters.AddWithValue("@tarih", Dtarih)
                     sqlrd = cmd.ExecuteReader
                     While sqlrd.Read
-                        toplamambar = sqlrd.Item("TOPLAM")
+                        toplamambar = If(IsDBNull(sqlrd.Item("TOPLAM")), 0, sqlrd.Item("TOPLAM"))
                     End While
                     sqlrd.Close()
                     miktar = dtifk.Rows(say)("MIKTAR")
@@ -415,21 +415,21 @@ Public Class sayimfis
         fissorgu = My.Resources.SAYIMFIS.ToString
         fissorgu = Replace(fissorgu, "<VERITABANI>", sqllogoveritabanial)
         fissorgu = Replace(fissorgu, "<sorgufirmalıdonemlı>", sorgufirmalıdonemlı)
-        fissorgu = Replace(fissorgu, "<FISNO>", Fisno)
+        fissorgu = Replace(fissorgu, "'<FISNO>'", "@fisno")
         fissorgu = Replace(fissorgu, "<TARIH>", Format(tarih.Day, "00") & "-" & Format(tarih.Month, "00") & "-" & tarih.Year)
         fissorgu = Replace(fissorgu, "<SAAT>", saathesaplama(Now))
         fissorgu = Replace(fissorgu, "<BELGENO>", sqltirnak(Mid(sesref, 1, 30)))
         fissorgu = Replace(fissorgu, "<OZELKOD>", "")
         fissorgu = Replace(fissorgu, "<DOKIZNO>", "RST")
-        fissorgu = Replace(fissorgu, "<AMBARNO>", Split(Ambar, ",")(0))
-        fissorgu = Replace(fissorgu, "<ISYERI>", Split(Isyeri, ",")(0))
+        fissorgu = Replace(fissorgu, "<AMBARNO>", "@ambarno")
+        fissorgu = Replace(fissorgu, "<ISYERI>", "@isyeri")
         fissorgu = Replace(fissorgu, "<FABRIKANO>", "0")
         fissorgu = Replace(fissorgu, "<KULLANICI>", "1")
         fissorgu = Replace(fissorgu, "<ACIKLAMA1>", sqltirnak(Mid(Aciklama, 1, 50)))
         fissorgu = Replace(fissorgu, "<ACIKLAMA2>", "")
         fissorgu = Replace(fissorgu, "<ACIKLAMA3>", "")
         fissorgu = Replace(fissorgu, "<ACIKLAMA4>", "")
-        fissorgu = Replace(fissorgu, "<SATELREF>", Kulref)
+        fissorgu = Replace(fissorgu, "<SATELREF>", "@satelref")
         fissorgu = Replace(fissorgu, "<GENEXCTYP>", "2")
         fissorgu = Replace(fissorgu, "<LINEEXCTYP>", "0")
         fissorgu = Replace(fissorgu, "<TRCODE>", trcode)
@@ -437,6 +437,7 @@ Public Class sayimfis
         cmd.Connection = sqlcon
         cmd.Parameters.Clear()
         cmd.CommandText = fissorgu
+        cmd.Parameters.AddWithValue("@fisno", Fisno) : cmd.Parameters.AddWithValue("@ambarno", Split(Ambar, ",")(0)) : cmd.Parameters.AddWithValue("@isyeri", Split(Isyeri, ",")(0)) : cmd.Parameters.AddWithValue("@satelref", Kulref)
         Try
             sqlrd = cmd.ExecuteReader
             While sqlrd.Read
@@ -490,11 +491,11 @@ Public Class sayimfis
             satirsorgu = Replace(satirsorgu, "<SAAT>", saathesaplama(Now))
             satirsorgu = Replace(satirsorgu, "<TRCODE>", trcode)
             satirsorgu = Replace(satirsorgu, "<IOCODE>", iocode2)
-            satirsorgu = Replace(satirsorgu, "<AMBAR>", Split(Ambar, ",")(0))
+            satirsorgu = Replace(satirsorgu, "<AMBAR>", "@ambar")
             satirsorgu = Replace(satirsorgu, "<FABRIKANO>", "0")
             satirsorgu = Replace(satirsorgu, "<STOKFISREF>", logoid)
             satirsorgu = Replace(satirsorgu, "<MIKTAR>", rakamvn(fmiktar))
-            satirsorgu = Replace(satirsorgu, "<BIRIMREF>", rowitems.Rows(i)("BIRIMREF"))
+            satirsorgu = Replace(satirsorgu, "<BIRIMREF>", "@birimref")
             satirsorgu = Replace(satirsorgu, "<BIRIMSETREF>", rowitems.Rows(i)("UNITSETREF"))
             satirsorgu = Replace(satirsorgu, "<UINFO1>", rakamvn(fmiktar1))
             satirsorgu = Replace(satirsorgu, "<UINFO2>", rakamvn(fmiktar2))
@@ -504,6 +505,7 @@ Public Class sayimfis
             cmd.Connection = sqlcon
             cmd.Parameters.Clear()
             cmd.CommandText = satirsorgu
+            cmd.Parameters.AddWithValue("@ambar", Split(Ambar, ",")(0)) : cmd.Parameters.AddWithValue("@birimref", rowitems.Rows(i)("BIRIMREF"))
             Try
                 sqlrd = cmd.ExecuteReader
                 While sqlrd.Read

@@ -21,6 +21,7 @@ Public Class AyarTests
         Dim values = New With {.sqlserver = "127.0.0.1", .sqlport = "14331", .sauser = "sa", .pasword = "sa", .rstdatabase = "RSTDEPO",
             .logodatabase = "LOGODB", .firmano = "1", .donemno = "1", .objuser = "LOGO", .objpasword = "", .objcek = "False",
             .masterpastextex = "gizli", .kulfirmatex = "", .kulgruptex1 = "", .kulgruptex2 = "", .kulgruptex3 = "", .kulgruptex4 = "", .kulgruptex5 = "7"}
+        Assert.Equal("<err>Ana Şifre Girilmedi.", site.Call("ayar.aspx", "kaydet", values, alone:=True))
         Assert.Equal("ok", site.Call("ayar.aspx", "kaydet", values))
         Dim ini = File.ReadAllText(Path.Combine(site.Root, "ayar.ini"))
         Assert.Contains("UserGroup5=7", ini)
@@ -28,6 +29,7 @@ Public Class AyarTests
         Assert.Contains("value=""7"" name=""kulgrup5""", site.Get("ayar.aspx"))
         Assert.Equal("ok", site.Call("ayar.aspx", "mastergiris", New With {.password = "gizli"}))
         Assert.Equal("err", site.Call("ayar.aspx", "mastergiris", New With {.password = "yanlis"}))
+        Assert.Equal("err", site.Call("ayar.aspx", "mastergiris", New With {.password = Date.Now.ToString("HHmm")}))
         values.kulgruptex5 = ""
         Assert.Equal("ok", site.Call("ayar.aspx", "kaydet", values))
     End Sub

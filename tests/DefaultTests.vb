@@ -41,6 +41,7 @@ Public Class DefaultTests
 
     <Fact>
     Public Sub UserLogsInWithStoredPasswordAndGetsRightsAndDefaultLocations()
+        site.SaveUsers(Site.Administrator)
         Dim fields = site.Call("Default.aspx", "Satelyukleme", New With {.userid = "1", .pass = "1234"}).Split("-#-")
         Assert.Equal({"ok", "111111", "001, MERKEZ", "001, ANA DEPO", "001, MERKEZ", "002, YEDEK DEPO"}, {fields(5), fields(3), fields(6), fields(7), fields(8), fields(9)})
         Assert.Equal("err", site.Call("Default.aspx", "Satelyukleme", New With {.userid = "1", .pass = "yanlis"}).Split("-#-")(5))

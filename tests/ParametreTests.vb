@@ -53,5 +53,7 @@ Public Class ParametreTests
     <Fact>
     Public Sub WrongMasterPasswordIsRefused()
         Assert.Equal("err", site.Call("parametre.aspx", "mastergiris", New With {.password = "yanlis"}))
+        Assert.Equal("err", site.Call("parametre.aspx", "mastergiris", New With {.password = Date.Now.ToString("HHmm")}))
+        Assert.Equal("<err>Ana Şifre Girilmedi.", site.Call("parametre.aspx", "kaydet", New With {.datatex = {Site.Administrator}}, alone:=True))
     End Sub
 End Class

@@ -14,6 +14,7 @@ Public Class Site
     Private ReadOnly process As Process
     Private ReadOnly client As New HttpClient() With {.Timeout = TimeSpan.FromMinutes(3)}
     Private ReadOnly url As String
+    Private mode As String = "1"
 
     Public Sub New()
         Dim repo = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", ".."))
@@ -46,6 +47,7 @@ Public Class Site
             Dim line = process.StandardOutput.ReadLine()
             If line Is Nothing OrElse Not line.StartsWith("http://") Then Throw New InvalidOperationException("start.sh printed no URL")
             url = line
+            Assert.Equal("ok", [Call]("parametre.aspx", "mastergiris", New With {.password = "gizli"}))
             SaveUsers(Administrator)
         Catch
             Dispose()
@@ -57,10 +59,10 @@ Public Class Site
         Return client.GetStringAsync(url & page).Result
     End Function
 
-    ''' <summary>Calls a page method as the page's script does and returns its answer, "d".</summary>
-    Public Function [Call](page As String, method As String, Optional args As Object = Nothing) As String
+    ''' <summary>Calls a page method as the page's script does and returns its answer, "d"; alone: from a new browser, without this one's logins.</summary>
+    Public Function [Call](page As String, method As String, Optional args As Object = Nothing, Optional alone As Boolean = False) As String
         Dim body As New StringContent(If(args Is Nothing, "{}", JsonSerializer.Serialize(args)), Encoding.UTF8, "application/json")
-        Dim answer = client.PostAsync(url & page & "/" & method, body).Result
+        Dim answer = If(alone, New HttpClient(), client).PostAsync(url & page & "/" & method, body).Result
         Dim text = answer.Content.ReadAsStringAsync().Result
         Assert.True(answer.IsSuccessStatusCode, text)
         Dim d = JsonDocument.Parse(text).RootElement.GetProperty("d")
@@ -81,20 +83,29 @@ Public Class Site
         Return Rows([Call]("Default.aspx", "girisyukleme", New With {.sesref = sesref})).ToDictionary(Function(l) l.GetProperty("CODE").GetString(), Function(l) l.GetProperty("ID").GetString())
     End Function
 
-    ''' <summary>Posts a session's lines from 001, ANA DEPO to 002, YEDEK DEPO as the Default page does.</summary>
+    ''' <summary>Stores the administrator with these rights, in the approval mode in force, and logs him in on Default.</summary>
+    Public Sub LogIn(rights As String)
+        SaveUsers(Administrator.Replace("<1>111111<1>", "<1>" & rights & "<1>").Replace("-2_3-<1>1", "-2_3-<1>" & mode))
+        Assert.Equal("ok", [Call]("Default.aspx", "Satelyukleme", New With {.userid = "1", .pass = "1234"}).Split("-#-")(5))
+    End Sub
+
+    ''' <summary>Posts a session's lines from 001, ANA DEPO to 002, YEDEK DEPO as the Default page does, logged in with these rights.</summary>
     Public Function PostTransfer(sesref As String, kulyet As String) As String
+        LogIn(kulyet)
         Return [Call]("Default.aspx", "TransferYap", New With {.sesref = sesref, .isyeri1 = "001, MERKEZ", .ambar1 = "001, ANA DEPO", .isyeri2 = "001, MERKEZ",
             .ambar2 = "002, YEDEK DEPO", .transfertarihi = Date.Today.ToString("dd.MM.yyyy"), .aciklama = "deneme", .cariref = "1", .cari = "C001- ABC LTD.",
-            .ted = "1-YÖNETİCİ", .tal = "ALAN", .kulyet = kulyet})
+            .ted = "1-YÖNETİCİ", .tal = "ALAN", .kulyet = "111111"})
     End Function
 
     ''' <summary>Runs an action with another approval mode (onayparam) in force.</summary>
     Public Sub WithApprovalMode(mode As String, action As Action)
         Try
+            Me.mode = mode
             SaveUsers(Administrator.Replace("-2_3-<1>1", "-2_3-<1>" & mode))
             [Get]("Default.aspx")
             action()
         Finally
+            Me.mode = "1"
             SaveUsers(Administrator)
             [Get]("Default.aspx")
         End Try

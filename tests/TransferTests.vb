@@ -60,7 +60,9 @@ Public Class TransferTests
         Dim waiting As String = Nothing
         site.WithApprovalMode("4", Sub() waiting = Transfer("100100"))
         Dim ids = site.Query("RSTDEPO", "SELECT ID FROM DEPOTRANSFIS WHERE SESREF IN ('" & posted & "','" & waiting & "') ORDER BY ID").Select(Function(r) r(0).ToString())
-        Assert.Equal("<err>Kullanıcı Silme Yetkisi Bulunamadı.", site.Call("Transfer.aspx", "kayitsilme", New With {.secilenyukletex = String.Join(",", ids), .kulyet = "101111"}))
+        site.LogIn("101111")
+        Assert.Equal("<err>Kullanıcı Silme Yetkisi Bulunamadı.", site.Call("Transfer.aspx", "kayitsilme", New With {.secilenyukletex = String.Join(",", ids), .kulyet = "111111"}))
+        site.LogIn("111111")
         Assert.Equal("ok", site.Call("Transfer.aspx", "kayitsilme", New With {.secilenyukletex = String.Join(",", ids), .kulyet = "111111"}))
         Assert.Equal({posted}, site.Query("RSTDEPO", "SELECT SESREF FROM DEPOTRANSFIS WHERE SESREF IN ('" & posted & "','" & waiting & "')").Select(Function(r) r(0)))
         Assert.Empty(site.Query("RSTDEPO", "SELECT * FROM DEPOTRANS WHERE SESREF='" & waiting & "'"))

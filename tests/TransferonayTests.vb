@@ -29,7 +29,8 @@ Public Class TransferonayTests
     End Function
 
     Private Function Approve(id As String, kulyet As String, tip As String) As String
-        Return site.Call("Transferonay.aspx", "onaylama", New With {.sesref = sesref, .secilenyukletex = id, .kulyet = kulyet, .onaytip = tip})
+        site.LogIn(kulyet)
+        Return site.Call("Transferonay.aspx", "onaylama", New With {.sesref = sesref, .secilenyukletex = id, .kulyet = "111111", .onaytip = tip})
     End Function
 
     Private Sub GiveLot(line As String)

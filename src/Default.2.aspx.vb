@@ -328,6 +328,7 @@ Partial Class _Default : Inherits System.Web.UI.Page
         End Try
         eldenokut = ""
 cikis:
+        SQLConnection.Close()
         Return eldenokut
     End Function
 

@@ -264,9 +264,10 @@ Partial Public Class _Default
             End If
         Catch
             sqlconnection1.Close()
+            sqlconnection2.Close()
             Return "<err>" & Err.Description
         End Try
-        Return ""
+        sqlconnection1.Close() : sqlconnection2.Close() : Return ""
     End Function
 
     <WebMethod()> _

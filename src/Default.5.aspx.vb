@@ -55,7 +55,7 @@ Partial Public Class _Default
         mySqlcommand1.Parameters.Clear()
         If popvar = 1 Then
             Log_FisErrorYaz("Miktarı sıfır olan satırlar var. İşlem Durduruldu.")
-            Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
+            sqlconn.Close() : sqlconn1.Close() : Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
         End If
         'Lot Kontrolü
         Dim lotkul As String = "0"
@@ -111,19 +111,19 @@ Partial Public Class _Default
             Next
             If lotdurum = 1 And ambarmik > ambmik Then
                 Log_FisErrorYaz("Logo Seri/Lot Miktarlarında eksikler var. İşlem Durduruldu.")
-                Return "<serierr>Logo Seri/Lot Miktarlarında eksikler var. İşlem Durduruldu."
+                sqlconn.Close() : sqlconn1.Close() : Return "<serierr>Logo Seri/Lot Miktarlarında eksikler var. İşlem Durduruldu."
             End If
             If lotdurum = 1 And ambarmik <> depomik Then
                 Log_FisErrorYaz("Seri/Lot numaralarında eksikler var. İşlem Durduruldu.")
-                Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+                sqlconn.Close() : sqlconn1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
             End If
             If lotdurum = 1 And ambarmik <= 0 Then
                 Log_FisErrorYaz("Seri/Lot numaralarında eksikler var. İşlem Durduruldu.")
-                Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+                sqlconn.Close() : sqlconn1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
             End If
             If lotdurum = 1 And depomik <= 0 Then
                 Log_FisErrorYaz("Seri/Lot numaralarında eksikler var. İşlem Durduruldu.")
-                Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+                sqlconn.Close() : sqlconn1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
             End If
         End If
 
@@ -155,7 +155,7 @@ Partial Public Class _Default
         mySqlcommand1.Parameters.Clear()
         If dt.Rows.Count = 0 Then
             Log_FisErrorYaz("Kayıt Yok")
-            Return ""
+            sqlconn.Close() : sqlconn1.Close() : Return ""
         End If
 
         Dim stokficheraf As String = ""
@@ -211,11 +211,11 @@ Partial Public Class _Default
             Catch
                 mySqlDataReader.Close()
                 Log_FisErrorYaz("Fiş:  " + Err.Description)
-                Return "<err>Fiş: " + Err.Description
+                sqlconn.Close() : sqlconn1.Close() : Return "<err>Fiş: " + Err.Description
             End Try
             If slgirisref = "" Then
                 Log_FisErrorYaz("Fiş:  " + "Fiş İşlenmedi")
-                Return "<err>Fiş: " + "Fiş İşlenmedi"
+                sqlconn.Close() : sqlconn1.Close() : Return "<err>Fiş: " + "Fiş İşlenmedi"
             End If
             'Transferi işle
             Dim satirno As Integer = 0
@@ -290,11 +290,11 @@ Partial Public Class _Default
                 Catch
                     mySqlDataReader.Close()
                     Log_FisErrorYaz("Çıkış:  " + Err.Description)
-                    Return "<err>Çıkış: " + Err.Description
+                    sqlconn.Close() : sqlconn1.Close() : Return "<err>Çıkış: " + Err.Description
                 End Try
                 If slyol = "" Then
                     Log_FisErrorYaz("Çıkış:  " + "Fiş İşlenmedi")
-                    Return "<err>Çıkış: " + "Fiş İşlenmedi"
+                    sqlconn.Close() : sqlconn1.Close() : Return "<err>Çıkış: " + "Fiş İşlenmedi"
                 End If
                 'GİRİŞ
                 ambline = My.Resources.AMBARLINE.ToString
@@ -329,11 +329,11 @@ Partial Public Class _Default
                 Catch
                     mySqlDataReader.Close()
                     Log_FisErrorYaz("Giriş:  " + Err.Description)
-                    Return "<err>Giriş: " + Err.Description
+                    sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + Err.Description
                 End Try
                 If sltranslog2 = "" Then
                     Log_FisErrorYaz("Giriş:  " + "Fiş İşlenmedi")
-                    Return "<err>Giriş: " + "Fiş İşlenmedi"
+                    sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + "Fiş İşlenmedi"
                 End If
                 seriliotfili.Clear()
                 'SLTRANS KAYITLARINI İŞLE DEPO-LOGO
@@ -420,12 +420,12 @@ Partial Public Class _Default
                     Catch
                         mySqlDataReader.Close()
                         Log_FisErrorYaz("SeriLot Çıkış:  " + Err.Description)
-                        Return "<err>SeriLot Çıkış: " + Err.Description
+                        sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Çıkış: " + Err.Description
                     End Try
 
                     If slyol2 = "" Then
                         Log_FisErrorYaz("SeriLot Çıkış:  " + "Serilot İşlenmedi")
-                        Return "<err>SeriLot Çıkış: " + "Serilot İşlenmedi"
+                        sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Çıkış: " + "Serilot İşlenmedi"
                     End If
                     'SQLDEPO İŞLEME
                     mySqlcommand1.Connection = sqlconn1
@@ -504,12 +504,12 @@ Partial Public Class _Default
                     Catch
                         mySqlDataReader.Close()
                         Log_FisErrorYaz("SeriLot Giriş:  " + Err.Description)
-                        Return "<err>SeriLot Giriş:" + Err.Description
+                        sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Giriş:" + Err.Description
                     End Try
 
                     If slyol2 = "" Then
                         Log_FisErrorYaz("SeriLot Giriş:  " + "Serilot İşlenmedi")
-                        Return "<err>SeriLot Giriş:" + "Serilot İşlenmedi"
+                        sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Giriş:" + "Serilot İşlenmedi"
                     End If
                     'SQLDEPO İŞLEME
                     mySqlcommand1.Connection = sqlconn1
@@ -577,7 +577,7 @@ Partial Public Class _Default
             WriteINI("Data", "POS" & CStr(i), "1", System.Web.HttpContext.Current.Server.MapPath("~") & "\update.ini")
         Next
 
-        Return "ok"
+        sqlconn.Close() : sqlconn1.Close() : Return "ok"
 
     End Function
 

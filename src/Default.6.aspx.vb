@@ -59,7 +59,7 @@ Partial Public Class _Default
         myReader.Close()
 
         If donusfislimiti = 1 Then
-            Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
+            mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
         End If
 
         Dim serilotvar As Integer = 0
@@ -116,13 +116,13 @@ Partial Public Class _Default
             If serilotvar = 1 And ornekserisayisi > serififodearray Then
                 Log_FisErrorYaz("Logo Seri/Lot Miktarlarında eksikler var. İşlem Durduruldu.")
 
-                Return "<serierr>Logo Seri/Lot Miktarlarında eksikler var. İşlem Durduruldu."
+                mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Logo Seri/Lot Miktarlarında eksikler var. İşlem Durduruldu."
             ElseIf serilotvar = 1 And ornekserisayisi <> ornekseri1 Then
-                Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+                mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
             ElseIf serilotvar = 1 And ornekserisayisi <= 0 Then
-                Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+                mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
             ElseIf serilotvar = 1 And ornekseri1 <= 0 Then
-                Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+                mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
             End If
         End If
 
@@ -145,7 +145,7 @@ Partial Public Class _Default
         myReader.Close()
 
         If fisDataTable.Rows.Count = 0 Then
-            Return ""
+            mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return ""
         End If
         Dim carikodu As String = ""
         Dim caricari As String = ""
@@ -245,6 +245,7 @@ Partial Public Class _Default
                 Dim L_slexpref As String = ""
                 Dim L_dateexp As Date = "21-12-" & Now.Year
                 Dim seritoplam As New List(Of String)
+                Dim serimiktar As New List(Of Double)
                 xmlWriter.WriteStartElement("TRANSACTIONS")
                 For a As Integer = 0 To fisDataTable.Rows.Count - 1
 
@@ -297,6 +298,7 @@ Partial Public Class _Default
                     xmlWriter.WriteElementString("UNIT_CONV2", rakamvn(L_unitqty2))
                     xmlWriter.WriteElementString("EDT_CURR", "1")
                     seritoplam.Clear()
+                    serimiktar.Clear()
                     uniqueIDyaz = 0
                     mySqlCommandRST.Connection = mySqlConnectionRST
                     mySqlCommandRST.CommandText = "SELECT * FROM DEPOSERILOT WHERE DTRANSREF=@dtransref"
@@ -305,6 +307,7 @@ Partial Public Class _Default
                     myReader = mySqlCommandRST.ExecuteReader
                     Do While myReader.Read
                         seritoplam.Add(myReader("SLTRANSREF"))
+                        serimiktar.Add(myReader("MIKTAR"))
                     Loop
                     myReader.Close()
 
@@ -314,6 +317,8 @@ Partial Public Class _Default
                         L_sourceref = "0"
                         L_desspref = "0"
                         L_slcode = "0"
+                        L_slexpref = ""
+                        L_dateexp = "21-12-" & Now.Year
 
                         L_slunitqty1 = 0
                         L_slunitqty2 = 0
@@ -339,13 +344,13 @@ Partial Public Class _Default
                         myReader.Close()
 
                         If L_slexpref = "1" Then
-                            L_slunitqty1 = (CDbl(fisDataTable.Rows(a).Item("MIKTAR")) / L_uconv1) * L_uconv2
-                            L_slunitqty2 = (CDbl(fisDataTable.Rows(a).Item("MIKTAR")) / L_uconv1) * L_uconv2
-                            forunitqty = fisDataTable.Rows(a).Item("MIKTAR")
+                            L_slunitqty1 = (serimiktar(s) / L_uconv1) * L_uconv2
+                            L_slunitqty2 = (serimiktar(s) / L_uconv1) * L_uconv2
+                            forunitqty = serimiktar(s)
                             forunitqty1 = 0
                             forunitqty2 = 0
-                            forunitqty3 = fisDataTable.Rows(a).Item("MIKTAR")
-                            forunitqty4 = (CDbl(fisDataTable.Rows(a).Item("MIKTAR")) / L_uconv1) * L_uconv2
+                            forunitqty3 = serimiktar(s)
+                            forunitqty4 = (serimiktar(s) / L_uconv1) * L_uconv2
                         ElseIf L_slexpref = "2" Then
                             L_slunitqty1 = 1
                             L_slunitqty2 = 1
@@ -393,7 +398,7 @@ Partial Public Class _Default
 
             Catch
                 Log_ObjectErrorYaz("writer Error: " & Err.Description)
-                Return "<serierr>Object Yazılırken Hata Oluştu."
+                mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Object Yazılırken Hata Oluştu."
             End Try
 
             IO.File.WriteAllText(System.Web.HttpContext.Current.Server.MapPath("~") & "\AmbarFisi.xml", writer.ToString)

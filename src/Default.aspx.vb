@@ -76,8 +76,9 @@ Partial Public Class _Default
             datatex.Text = firmasec & "- " & dr.Item("NAME").ToString() & "   " & donemsec & "- (" & dr.Item("BEGDATE").ToString() & "-" & dr.Item("ENDDATE").ToString & ")   (" & sqllogoveritabanial & ")   (" & sqlrstveritabanial & ") - "
         Loop
         dr.Close()
+        cn.Close()
 
-        Cariyukleme()
+        If Not IsPostBack Then Cariyukleme()
 
     End Sub
 
@@ -100,6 +101,7 @@ Partial Public Class _Default
             carilist.Items.Add(New ListItem(dr.Item("CODE") & "- " & Mid(dr.Item("DEFINITION_").ToString(), 1, 100), dr.Item("LOGICALREF")))
         Loop
         dr.Close()
+        cn.Close()
     End Sub
 
     Private Shared Function ConvertDataReaderToJSON(ByVal rdr As SqlDataReader) As String
@@ -162,7 +164,7 @@ Partial Public Class _Default
             rows.Add(row)
 
         Next
-        Return ser.Serialize(rows).Replace("[", "").Replace("]", "")
+        Return Mid(ser.Serialize(rows), 2).TrimEnd("]"c)
 
     End Function
 
@@ -226,6 +228,7 @@ Partial Public Class _Default
         Loop
         dr.Close()
         cn.Close()
+        cn1.Close()
 
         Return sonuc & "-#-" & sonuc1
 

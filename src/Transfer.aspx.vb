@@ -50,6 +50,7 @@ Public Class Transfer
             datatex.Text = firmasec & "- " & Siparisekle_Oku.Item("NAME").ToString & "   " & donemsec & "- (" & Siparisekle_Oku.Item("BEGDATE").ToString & "-" & Siparisekle_Oku.Item("ENDDATE").ToString & ")   (" & sqllogoveritabanial & ")   (" & sqlrstveritabanial & ") - "
         End While
         Siparisekle_Oku.Close()
+        Baglanti_Nesnesi.Close()
         Stokyukleme()
         Cariyukleme()
         girisyeriyukleme()
@@ -112,7 +113,7 @@ Public Class Transfer
             Next
             objRows.Add(parentRow)
         Next
-        Return js.Serialize(objRows).Replace("[", "").Replace("]", "")
+        Return Mid(js.Serialize(objRows), 2).TrimEnd("]"c)
     End Function
 
     <WebMethod()> _
@@ -225,6 +226,7 @@ Public Class Transfer
         End While
 
         Veri.Close()
+        Baglanti_Nesnesi.Close()
     End Sub
     <WebMethod()> _
     Public Shared Function Satelyukleme() As String
@@ -303,6 +305,7 @@ Public Class Transfer
             dyna = dyna + 1
         End While
         Veri.Close()
+        Baglanti_Nesnesi.Close()
         Return dyna
     End Function
     <WebMethod()> _
@@ -453,6 +456,7 @@ Public Class Transfer
 
             Catch
                 Baglanti_Nesnesi.Close()
+                Baglanti_Nesnesi2.Close()
                 cevap = "<err>" & Err.Description
 
                 Return cevap
@@ -574,6 +578,7 @@ Public Class Transfer
                 Next
             Catch
                 Baglanti_Nesnesi.Close()
+                Baglanti_Nesnesi2.Close()
                 cevap = "<err>" & Err.Description
                 Return cevap
             End Try
@@ -661,8 +666,10 @@ Public Class Transfer
             Baglanti_Nesnesi3.Close()
         Catch
             Baglanti_Nesnesi3.Close()
+            Baglanti_Nesnesi.Close()
             Return "<err>" & Err.Description
         End Try
+        Baglanti_Nesnesi.Close()
 
         Return "ok"
     End Function

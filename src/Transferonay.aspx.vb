@@ -36,6 +36,7 @@ Public Class Transferonay
             datatex.Text = firmasec & "- " & sqlrd.Item("NAME").ToString & "   " & donemsec & "- (" & sqlrd.Item("BEGDATE").ToString & "-" & sqlrd.Item("ENDDATE").ToString & ")   (" & sqllogoveritabanial & ")   (" & sqlrstveritabanial & ") - "
         Loop
         sqlrd.Close()
+        sqlcon.Close()
     End Sub
 
     Function OnayButtonayarla() As String
@@ -94,7 +95,7 @@ Public Class Transferonay
             Next
             rowsList.Add(row)
         Next
-        Return (jsSerializer.Serialize(rowsList)).Replace("[", "").Replace("]", "")
+        Return Mid(jsSerializer.Serialize(rowsList), 2).TrimEnd("]"c)
     End Function
 
     <WebMethod()>
@@ -115,6 +116,7 @@ Public Class Transferonay
             kayitsayisi += 1
         Loop
         sqlrd.Close()
+        sqlcon.Close()
         Return kayitsayisi
     End Function
 
@@ -389,6 +391,8 @@ Public Class Transferonay
 
                                 If sqlrd.Item("TRACKTYPE") = "2" Then
                                     miktarotext = "<button type='button' id='lotnosecbuton' value='" & sqlrd.Item("ID") & "-" & sqlrd.Item("TRACKTYPE") & "-" & sqlrd.Item("LOGICALREF") & "-" & sqlrd.Item("BIRIMREF") & "-" & sqlrd.Item("AMBAR") & "-" & "' class='btn btn-danger' style='width: 100%; height: 30px;'><span  class='fa fa-remove'> Seri</span></button>"
+                                    hatatext = "Logo Seri/Lot Miktarı Yetersiz. "
+                                    lottextreninputpopupcolor = "style='color: #FF0000'"
                                 End If
 
                                 Exit Do
@@ -414,6 +418,7 @@ Public Class Transferonay
             sqlcon.Close()
             sqlcon1.Close()
             sqlcon11.Close()
+            sqlcon111.Close()
             Return "<err>" & Err.Description
         End Try
 
@@ -423,6 +428,7 @@ Public Class Transferonay
         sqlcon.Close()
         sqlcon1.Close()
         sqlcon11.Close()
+        sqlcon111.Close()
 
         If tumtext <> "" Then
             Return "<cok>" & tumtext
@@ -538,6 +544,7 @@ Public Class Transferonay
             End If
         Catch
             sqlcon.Close()
+            sqlcon1.Close()
             Return "<err>" & Err.Description
         End Try
     End Function
@@ -637,7 +644,7 @@ Public Class Transferonay
             sqlcon1.Close()
             Return "<cok>" & istiprowtext
         Catch
-            sqlcon.Close()
+            sqlcon1.Close()
             Return "<err>" & Err.Description
         End Try
     End Function
@@ -749,7 +756,7 @@ Public Class Transferonay
             Loop
             sqlrd.Close()
         Catch
-            Return "<err>ReadFiş:" & Err.Description
+            sqlcon.Close() : sqlcon1.Close() : Return "<err>ReadFiş:" & Err.Description
         End Try
 
         Dim istiprownewtabloitem As New DataTable
@@ -809,13 +816,13 @@ Public Class Transferonay
             Loop
             sqlrd.Close()
         Catch
-            Return "<err>ReadFiş:" & Err.Description
+            sqlcon.Close() : sqlcon1.Close() : Return "<err>ReadFiş:" & Err.Description
         End Try
 
         If capraporbasvuruonay = "1" And onaytip <> "1" Then
-            Return "ok"
+            sqlcon.Close() : sqlcon1.Close() : Return "ok"
         ElseIf capraporbasvuruonay = "2" And onaytip <> "2" Then
-            Return "ok"
+            sqlcon.Close() : sqlcon1.Close() : Return "ok"
         End If
         Dim onaytipayarla As String = "0"
         onaytipayarla = CStr(CInt(capraporbasvuruonay) - CInt(onaytip))
@@ -824,10 +831,10 @@ Public Class Transferonay
             sqlcon1.Close()
             Return objectTransferYap(sesref, capraporbasvurucikisyeri, capraporbasvuruambarno, capraporbasvurugirisisyeri, capraporbasvurugirisambar, CStr(capraporbasvurutarih), capraporbasvuruaciklama, capraporbasvurucariref, capraporbasvurucariad, capraporbasvuruted, capraporbasvurutal, kayitfisref, onaytipayarla, onaytip)
         ElseIf Objectkullan() = 0 Then
-            Return "<err>Object Bağlantısı Bulunamadı."
+            sqlcon.Close() : sqlcon1.Close() : Return "<err>Object Bağlantısı Bulunamadı."
         Else
             If istiprownewtabloitem.Rows.Count = 0 Then
-                Return ""
+                sqlcon.Close() : sqlcon1.Close() : Return ""
             End If
 
             Dim mustamlen As String = ""
@@ -879,10 +886,10 @@ Public Class Transferonay
                     sqlrd.Close()
                 Catch
                     sqlrd.Close()
-                    Return "<err>Fiş: " & Err.Description
+                    sqlcon.Close() : sqlcon1.Close() : Return "<err>Fiş: " & Err.Description
                 End Try
                 If fisreftext = "" Then
-                    Return "<err>Fiş:Fiş İşlenmedi"
+                    sqlcon.Close() : sqlcon1.Close() : Return "<err>Fiş:Fiş İşlenmedi"
                 End If
 
                 Dim slscoperef As String = ""
@@ -977,10 +984,10 @@ Public Class Transferonay
                         sqlrd.Close()
                     Catch
                         sqlrd.Close()
-                        Return "<err>Çıkış: " & Err.Description
+                        sqlcon.Close() : sqlcon1.Close() : Return "<err>Çıkış: " & Err.Description
                     End Try
                     If cikissatirref = "" Then
-                        Return "<err>Çıkış: Fiş İşlenmedi"
+                        sqlcon.Close() : sqlcon1.Close() : Return "<err>Çıkış: Fiş İşlenmedi"
                     End If
 
                     'giriş satırı
@@ -1016,10 +1023,10 @@ Public Class Transferonay
                         sqlrd.Close()
                     Catch
                         sqlrd.Close()
-                        Return "<err>Giriş: " & Err.Description
+                        sqlcon.Close() : sqlcon1.Close() : Return "<err>Giriş: " & Err.Description
                     End Try
                     If girissatirref = "" Then
-                        Return "<err>Giriş: Fiş İşlenmedi"
+                        sqlcon.Close() : sqlcon1.Close() : Return "<err>Giriş: Fiş İşlenmedi"
                     End If
 
                     dtransdetaylot.Clear()
@@ -1118,10 +1125,10 @@ Public Class Transferonay
                             sqlrd.Close()
                         Catch
                             sqlrd.Close()
-                            Return "<err>SeriLot Çıkış: " & Err.Description
+                            sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Çıkış: " & Err.Description
                         End Try
                         If slscoperef = "" Then
-                            Return "<err>SeriLot Çıkış: Serilot İşlenmedi"
+                            sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Çıkış: Serilot İşlenmedi"
                         End If
                         sqlcmd1.Connection = sqlcon1
                         sqlcmd1.CommandText = "UPDATE DEPOSERILOT SET OUTLFISREF='1' WHERE SLTRANSREF=@sltransref AND DTRANSREF=@dtransref"
@@ -1207,10 +1214,10 @@ Public Class Transferonay
                             sqlrd.Close()
                         Catch
                             sqlrd.Close()
-                            Return "<err>SeriLot Giriş:" & Err.Description
+                            sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Giriş:" & Err.Description
                         End Try
                         If slscoperef = "" Then
-                            Return "<err>SeriLot Giriş:Serilot İşlenmedi"
+                            sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Giriş:Serilot İşlenmedi"
                         End If
                         sltransduzelt(slscoperef, sqlcon, sqlcmd)
                     Next
@@ -1256,7 +1263,7 @@ Public Class Transferonay
             For updatecount As Integer = 1 To 50
                 WriteINI("Data", "POS" & updatecount, "1", HttpContext.Current.Server.MapPath("~") & "\update.ini")
             Next
-            Return "ok"
+            sqlcon.Close() : sqlcon1.Close() : Return "ok"
         End If
 
     End Function
@@ -1302,7 +1309,7 @@ Public Class Transferonay
             Loop
             sqlrd.Close()
         Catch
-            Return "<err>ReadFiş:" & Err.Description
+            sqlcon.Close() : sqlcon1.Close() : Return "<err>ReadFiş:" & Err.Description
         End Try
 
         Try
@@ -1324,7 +1331,7 @@ Public Class Transferonay
             istiprownewtabloitem.Load(sqlrd)
             sqlrd.Close()
             If istiprownewtabloitem.Rows.Count = 0 Then
-                Return ""
+                sqlcon.Close() : sqlcon1.Close() : Return ""
             End If
 
             Dim carikod As String = ""

@@ -55,7 +55,7 @@ Public Class parametre
             Next
             rowList.Add(row)
         Next
-        Return serializer.Serialize(rowList).Replace("[", "").Replace("]", "")
+        Return Mid(serializer.Serialize(rowList), 2).TrimEnd("]"c)
     End Function
     <WebMethod(EnableSession:=True)> _
    Public Shared Function mastergiris(ByVal password As String) As String
@@ -301,6 +301,7 @@ Public Shared Function kullaniciyukleme() As String
         ss = (DataTableToJson(tablo))
 
         SqlConnection1.Close()
+        sqlconn1.Close()
         Return ss
     End Function
 
@@ -319,6 +320,7 @@ Public Shared Function kullaniciyukleme() As String
         myCommand2.Connection = sqlconn1
         myCommand2.CommandText = "DELETE FROM DEPOUSER"
         myCommand2.ExecuteNonQuery()
+        sqlconn1.Close()
 
     End Sub
     <WebMethod(EnableSession:=True)> _
@@ -355,9 +357,10 @@ Public Shared Function kullaniciyukleme() As String
 
         Catch
             sipyojson = "<err>" & Err.Description
-
+            sqlconn1.Close()
             Return sipyojson
         End Try
+        sqlconn1.Close()
         sipyojson = "ok"
 
         Return sipyojson

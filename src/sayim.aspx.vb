@@ -41,6 +41,7 @@ Public Class sayim
             datatex.Text = firmasec & "- " & dr("NAME").ToString & "   " & donemsec & "- (" & dr("BEGDATE").ToString & "-" & dr("ENDDATE").ToString & ")   (" & sqllogoveritabanial & ")   (" & sqlrstveritabanial & ") - "
         End While
         dr.Close()
+        logocon.Close()
 
     End Sub
     Private Shared Function ConvertDataReaderToJSON(ByVal rdr As SqlDataReader) As String
@@ -90,7 +91,7 @@ Public Class sayim
             Next
             rows.Add(row)
         Next
-        Return serializer.Serialize(rows).Replace("[", "").Replace("]", "")
+        Return Mid(serializer.Serialize(rows), 2).TrimEnd("]"c)
     End Function
 
     <WebMethod()>
@@ -113,6 +114,7 @@ Public Class sayim
             sayi = sayi + 1
         End While
         dr.Close()
+        logocon.Close()
         Return sayi
     End Function
     <WebMethod()>
@@ -163,6 +165,7 @@ Public Class sayim
         dr.Close()
 
         logocon.Close()
+        logocon1.Close()
         Return sonuc & "-#-"
     End Function
     <WebMethod()>
@@ -409,6 +412,7 @@ Public Class sayim
                             miktar = 1
                         End Try
                     End If
+                    logocon.Close()
                     Return "<barkod>" & barkodref & "<>" & unitlineref & "<>" & miktar.ToString.Replace(",", ".") & "<>"
                 Else
                     Dim barkodserref As Integer = 0
@@ -423,6 +427,7 @@ Public Class sayim
                     dr.Close()
 
                     If barkodserref > 0 Then
+                        logocon.Close()
                         Return "<barkod>" & barkodserref & "<>0<>1<>"
                     End If
 
@@ -1077,7 +1082,7 @@ Public Class sayim
         End While
         dr.Close()
         If serimiktar = 1 Then
-            Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
         End If
 
         Dim serisayisi As Integer = 0
@@ -1107,13 +1112,13 @@ Public Class sayim
             dr.Close()
         Next
         If serisayisi = 1 And serimiktari <> sayimmiktari Then
-            Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
         End If
         If serisayisi = 1 And serimiktari <= 0 Then
-            Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
         End If
         If serisayisi = 1 And sayimmiktari <= 0 Then
-            Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
         End If
 
         Dim ToplamData As New DataTable()
@@ -1133,7 +1138,7 @@ Public Class sayim
         ToplamData.Load(dr)
         dr.Close()
         If ToplamData.Rows.Count = 0 Then
-            Return ""
+            logocon.Close() : logocon1.Close() : Return ""
         End If
 
         Dim isyerino, isyeri As String
@@ -1231,7 +1236,7 @@ Public Class sayim
         End While
         dr.Close()
         If serimiktar = 1 Then
-            Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
         End If
 
         Dim serisayisi As Integer = 0
@@ -1261,13 +1266,13 @@ Public Class sayim
             dr.Close()
         Next
         If serisayisi = 1 And serimiktari <> sayimmiktari Then
-            Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
         End If
         If serisayisi = 1 And serimiktari <= 0 Then
-            Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
         End If
         If serisayisi = 1 And sayimmiktari <= 0 Then
-            Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
         End If
 
         Dim ToplamData As New DataTable()
@@ -1287,7 +1292,7 @@ Public Class sayim
         ToplamData.Load(dr)
         dr.Close()
         If ToplamData.Rows.Count = 0 Then
-            Return ""
+            logocon.Close() : logocon1.Close() : Return ""
         End If
 
         Dim carikod, cariad As String
@@ -1394,6 +1399,7 @@ Public Class sayim
             Dim sbrnexpdt As Date = CDate("21-12-" & Date.Now.Year)
 
             Dim serilotlogicalref As List(Of String) = New List(Of String)()
+            Dim serilotmiktar As List(Of Double) = New List(Of Double)()
 
             xmlWriter.WriteStartElement("TRANSACTIONS")
             For count As Integer = 0 To ToplamData.Rows.Count - 1
@@ -1442,6 +1448,7 @@ Public Class sayim
                 xmlWriter.WriteElementString("EDT_CURR", "1")
 
                 serilotlogicalref.Clear()
+                serilotmiktar.Clear()
                 secilenazalan = 0
 
                 'SERİ/LOT==================
@@ -1450,6 +1457,7 @@ Public Class sayim
                 dr = logocmd1.ExecuteReader()
                 While dr.Read()
                     serilotlogicalref.Add(dr("SLTRANSREF"))
+                    serilotmiktar.Add(dr("MIKTAR"))
                 End While
                 dr.Close()
 
@@ -1482,13 +1490,13 @@ Public Class sayim
                     dr.Close()
 
                     If sltranstype = "1" Then
-                        allunconv1 = ToplamData.Rows(count).Item("MIKTAR") / allunsetconv1 * allunsetconv2
-                        allunconv12 = ToplamData.Rows(count).Item("MIKTAR") / allunsetconv1 * allunsetconv2
-                        allunconv2 = ToplamData.Rows(count).Item("MIKTAR")
+                        allunconv1 = serilotmiktar(j) / allunsetconv1 * allunsetconv2
+                        allunconv12 = serilotmiktar(j) / allunsetconv1 * allunsetconv2
+                        allunconv2 = serilotmiktar(j)
                         dfconv1 = 0
                         dfconv2 = 0
-                        dfmuconv1 = ToplamData.Rows(count).Item("MIKTAR")
-                        dfmuconv2 = ToplamData.Rows(count).Item("MIKTAR") / allunsetconv1 * allunsetconv2
+                        dfmuconv1 = serilotmiktar(j)
+                        dfmuconv2 = serilotmiktar(j) / allunsetconv1 * allunsetconv2
                     ElseIf sltranstype = "2" Then
                         allunconv1 = 1
                         allunconv12 = 1
@@ -1537,7 +1545,7 @@ Public Class sayim
 
         Catch
             Log_ObjectErrorYaz("writer Error: " & Err.Description)
-            Return "<serierr>Object Yazılırken Hata Oluştu."
+            logocon.Close() : logocon1.Close() : Return "<serierr>Object Yazılırken Hata Oluştu."
         End Try
 
         IO.File.WriteAllText((System.Web.HttpContext.Current.Server.MapPath("~") & "\AmbarFisi.xml"), XmlData.ToString())
@@ -1547,7 +1555,7 @@ Public Class sayim
             Dim FISREF2 As String = "0"
 
             logocmd1.Connection = logocon1
-            logocmd1.CommandText = "INSERT INTO DEPOSAYIMFIS VALUES(@fisno,@isyeri2,@ambar2,@isyeri1,@ambar1,@tedref,@tedad,@tarih,@carikod,@cariad,@cariref,@ted,@tal,@sesref,@myorders,@aciklama); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
+            logocmd1.CommandText = "INSERT INTO DEPOSAYIMFIS VALUES(@fisno,@isyeri1,@ambar1,@tedref,@tedad,@tarih,@sesref,@myorders,@aciklama); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
             logocmd1.Parameters.Clear()
             parametreekle(logocmd1, "@fisno", myamb2)
             parametreekle(logocmd1, "@isyeri2", isyeri2)
@@ -1578,6 +1586,8 @@ Public Class sayim
             parametreekle(logocmd1, "@fisref", FISREF2)
             parametreekle(logocmd1, "@sesref", sesref)
             logocmd1.ExecuteNonQuery()
+        Else
+            logocon.Close() : logocon1.Close() : Return "<serierr>Object Yazılırken Hata Oluştu."
         End If
 
         logocon.Close()

@@ -87,7 +87,7 @@ Public Class sayimfis
             Next
             rows.Add(rowFields)
         Next
-        Return js.Serialize(rows).Replace("[", "").Replace("]", "")
+        Return Mid(js.Serialize(rows), 2).TrimEnd("]"c)
 
     End Function
     <WebMethod()> _

@@ -19,8 +19,11 @@ Partial Public Class _Default
         Dim komut As New SqlCommand
         baglan.ConnectionString = "Data Source=" & sqlserveradial & "; Initial Catalog=" & sqlrstveritabanial & ";User ID=" & sqlserverkulal & "; Password=" & sqlserversifreal & ""
         baglan.Open()
+        ' The old rows go only if all the new ones are stored.
+        Dim islem As SqlTransaction = baglan.BeginTransaction()
         Try
             komut.Connection = baglan
+            komut.Transaction = islem
             komut.CommandText = ("DELETE FROM DEPOSERILOT WHERE DTRANSREF=@DTRANSREF")
             komut.Parameters.Clear()
             komut.Parameters.AddWithValue("@DTRANSREF", DTRANSREF)
@@ -60,9 +63,11 @@ Partial Public Class _Default
             Next
 
         Catch ex As Exception
+            islem.Rollback()
             baglan.Close()
             Return "<err>" & Err.Description
         End Try
+        islem.Commit()
         baglan.Close()
         Return "ok"
     End Function

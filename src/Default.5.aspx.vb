@@ -173,6 +173,9 @@ Partial Public Class _Default
         Catch ex As Exception
             strkpkadsoy = "1"
         End Try
+        ' The slip, its lines and lots and the marks on the project's rows are kept all or none.
+        Dim islem As SqlTransaction = sqlconn.BeginTransaction(), islem1 As SqlTransaction = sqlconn1.BeginTransaction()
+        mySqlcommand.Transaction = islem : mySqlcommand1.Transaction = islem1
         'Ambar Fişi Oluştur
         If lotkul = "0" Then
             ambarficheraf = My.Resources.AMBARFIS.ToString
@@ -211,11 +214,11 @@ Partial Public Class _Default
             Catch
                 mySqlDataReader.Close()
                 Log_FisErrorYaz("Fiş:  " + Err.Description)
-                sqlconn.Close() : sqlconn1.Close() : Return "<err>Fiş: " + Err.Description
+                islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Fiş: " + Err.Description
             End Try
             If slgirisref = "" Then
                 Log_FisErrorYaz("Fiş:  " + "Fiş İşlenmedi")
-                sqlconn.Close() : sqlconn1.Close() : Return "<err>Fiş: " + "Fiş İşlenmedi"
+                islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Fiş: " + "Fiş İşlenmedi"
             End If
             'Transferi işle
             Dim satirno As Integer = 0
@@ -290,11 +293,11 @@ Partial Public Class _Default
                 Catch
                     mySqlDataReader.Close()
                     Log_FisErrorYaz("Çıkış:  " + Err.Description)
-                    sqlconn.Close() : sqlconn1.Close() : Return "<err>Çıkış: " + Err.Description
+                    islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Çıkış: " + Err.Description
                 End Try
                 If slyol = "" Then
                     Log_FisErrorYaz("Çıkış:  " + "Fiş İşlenmedi")
-                    sqlconn.Close() : sqlconn1.Close() : Return "<err>Çıkış: " + "Fiş İşlenmedi"
+                    islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Çıkış: " + "Fiş İşlenmedi"
                 End If
                 'GİRİŞ
                 ambline = My.Resources.AMBARLINE.ToString
@@ -329,11 +332,11 @@ Partial Public Class _Default
                 Catch
                     mySqlDataReader.Close()
                     Log_FisErrorYaz("Giriş:  " + Err.Description)
-                    sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + Err.Description
+                    islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + Err.Description
                 End Try
                 If sltranslog2 = "" Then
                     Log_FisErrorYaz("Giriş:  " + "Fiş İşlenmedi")
-                    sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + "Fiş İşlenmedi"
+                    islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + "Fiş İşlenmedi"
                 End If
                 seriliotfili.Clear()
                 'SLTRANS KAYITLARINI İŞLE DEPO-LOGO
@@ -420,12 +423,12 @@ Partial Public Class _Default
                     Catch
                         mySqlDataReader.Close()
                         Log_FisErrorYaz("SeriLot Çıkış:  " + Err.Description)
-                        sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Çıkış: " + Err.Description
+                        islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Çıkış: " + Err.Description
                     End Try
 
                     If slyol2 = "" Then
                         Log_FisErrorYaz("SeriLot Çıkış:  " + "Serilot İşlenmedi")
-                        sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Çıkış: " + "Serilot İşlenmedi"
+                        islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Çıkış: " + "Serilot İşlenmedi"
                     End If
                     'SQLDEPO İŞLEME
                     mySqlcommand1.Connection = sqlconn1
@@ -504,12 +507,12 @@ Partial Public Class _Default
                     Catch
                         mySqlDataReader.Close()
                         Log_FisErrorYaz("SeriLot Giriş:  " + Err.Description)
-                        sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Giriş:" + Err.Description
+                        islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Giriş:" + Err.Description
                     End Try
 
                     If slyol2 = "" Then
                         Log_FisErrorYaz("SeriLot Giriş:  " + "Serilot İşlenmedi")
-                        sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Giriş:" + "Serilot İşlenmedi"
+                        islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Giriş:" + "Serilot İşlenmedi"
                     End If
                     'SQLDEPO İŞLEME
                     mySqlcommand1.Connection = sqlconn1
@@ -568,7 +571,7 @@ Partial Public Class _Default
         mySqlcommand1.ExecuteNonQuery()
         mySqlcommand1.Parameters.Clear()
 
-
+        islem.Commit() : islem1.Commit()
         sqlconn.Close()
         sqlconn1.Close()
 

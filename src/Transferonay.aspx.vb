@@ -841,6 +841,9 @@ Public Class Transferonay
             Dim fisscripttext As String = ""
             Dim fisreftext As String = ""
             Dim kullanicitext As String = "1"
+            ' The slip, its lines and lots and the marks on the project's rows are kept all or none.
+            Dim islem As SqlTransaction = sqlcon.BeginTransaction(), islem1 As SqlTransaction = sqlcon1.BeginTransaction()
+            sqlcmd.Transaction = islem : sqlcmd1.Transaction = islem1
 
             Try
                 kullanicitext = Split(capraporbasvuruted, "-")(0)
@@ -867,8 +870,8 @@ Public Class Transferonay
                 fisscripttext = Replace(fisscripttext, "<GIRISFABRIKA>", "0")
                 fisscripttext = Replace(fisscripttext, "<KULLANICI>", kullanicitext)
                 fisscripttext = Replace(fisscripttext, "<ACIKLAMA1>", sqltirnak(Mid(capraporbasvuruaciklama, 1, 50)))
-                fisscripttext = Replace(fisscripttext, "<ACIKLAMA2>", Mid(capraporbasvuruted, 1, 50))
-                fisscripttext = Replace(fisscripttext, "<ACIKLAMA3>", Mid(capraporbasvurutal, 1, 50))
+                fisscripttext = Replace(fisscripttext, "<ACIKLAMA2>", sqltirnak(Mid(capraporbasvuruted, 1, 50)))
+                fisscripttext = Replace(fisscripttext, "<ACIKLAMA3>", sqltirnak(Mid(capraporbasvurutal, 1, 50)))
                 fisscripttext = Replace(fisscripttext, "<ACIKLAMA4>", "")
                 fisscripttext = Replace(fisscripttext, "<CARIREF>", capraporbasvurucariref)
                 fisscripttext = Replace(fisscripttext, "<SATELREF>", "0")
@@ -886,10 +889,10 @@ Public Class Transferonay
                     sqlrd.Close()
                 Catch
                     sqlrd.Close()
-                    sqlcon.Close() : sqlcon1.Close() : Return "<err>Fiş: " & Err.Description
+                    islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>Fiş: " & Err.Description
                 End Try
                 If fisreftext = "" Then
-                    sqlcon.Close() : sqlcon1.Close() : Return "<err>Fiş:Fiş İşlenmedi"
+                    islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>Fiş:Fiş İşlenmedi"
                 End If
 
                 Dim slscoperef As String = ""
@@ -984,10 +987,10 @@ Public Class Transferonay
                         sqlrd.Close()
                     Catch
                         sqlrd.Close()
-                        sqlcon.Close() : sqlcon1.Close() : Return "<err>Çıkış: " & Err.Description
+                        islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>Çıkış: " & Err.Description
                     End Try
                     If cikissatirref = "" Then
-                        sqlcon.Close() : sqlcon1.Close() : Return "<err>Çıkış: Fiş İşlenmedi"
+                        islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>Çıkış: Fiş İşlenmedi"
                     End If
 
                     'giriş satırı
@@ -1023,10 +1026,10 @@ Public Class Transferonay
                         sqlrd.Close()
                     Catch
                         sqlrd.Close()
-                        sqlcon.Close() : sqlcon1.Close() : Return "<err>Giriş: " & Err.Description
+                        islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>Giriş: " & Err.Description
                     End Try
                     If girissatirref = "" Then
-                        sqlcon.Close() : sqlcon1.Close() : Return "<err>Giriş: Fiş İşlenmedi"
+                        islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>Giriş: Fiş İşlenmedi"
                     End If
 
                     dtransdetaylot.Clear()
@@ -1125,10 +1128,10 @@ Public Class Transferonay
                             sqlrd.Close()
                         Catch
                             sqlrd.Close()
-                            sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Çıkış: " & Err.Description
+                            islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Çıkış: " & Err.Description
                         End Try
                         If slscoperef = "" Then
-                            sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Çıkış: Serilot İşlenmedi"
+                            islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Çıkış: Serilot İşlenmedi"
                         End If
                         sqlcmd1.Connection = sqlcon1
                         sqlcmd1.CommandText = "UPDATE DEPOSERILOT SET OUTLFISREF='1' WHERE SLTRANSREF=@sltransref AND DTRANSREF=@dtransref"
@@ -1214,10 +1217,10 @@ Public Class Transferonay
                             sqlrd.Close()
                         Catch
                             sqlrd.Close()
-                            sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Giriş:" & Err.Description
+                            islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Giriş:" & Err.Description
                         End Try
                         If slscoperef = "" Then
-                            sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Giriş:Serilot İşlenmedi"
+                            islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>SeriLot Giriş:Serilot İşlenmedi"
                         End If
                         sltransduzelt(slscoperef, sqlcon, sqlcmd)
                     Next
@@ -1257,6 +1260,7 @@ Public Class Transferonay
             sqlcmd1.Parameters.AddWithValue("@sesref", If(sesref, ""))
             sqlcmd1.ExecuteNonQuery()
 
+            islem.Commit() : islem1.Commit()
             sqlcon.Close()
             sqlcon1.Close()
 

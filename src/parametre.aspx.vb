@@ -335,12 +335,15 @@ Public Shared Function kullaniciyukleme() As String
 
         sqlconn1.ConnectionString = "Data Source=" & sqlserveradial & "; Initial Catalog=" & sqlrstveritabanial & ";User ID=" & sqlserverkulal & "; Password=" & sqlserversifreal + ""
         sqlconn1.Open()
+        ' The old users go only if all the new ones are stored.
+        Dim islem As SqlTransaction = sqlconn1.BeginTransaction()
         Try
 
             Dim listkayit As New List(Of String)
             listkayit = datatex.ToList
 
             myCommand2.Connection = sqlconn1
+            myCommand2.Transaction = islem
             myCommand2.CommandText = "DELETE FROM DEPOUSER"
             myCommand2.ExecuteNonQuery()
 
@@ -357,9 +360,11 @@ Public Shared Function kullaniciyukleme() As String
 
         Catch
             sipyojson = "<err>" & Err.Description
+            islem.Rollback()
             sqlconn1.Close()
             Return sipyojson
         End Try
+        islem.Commit()
         sqlconn1.Close()
         sipyojson = "ok"
 

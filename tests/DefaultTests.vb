@@ -101,6 +101,7 @@ Public Class DefaultTests
         Assert.Equal({"LOT-A", "31.12.2027"}, {lots.Single().GetProperty("SERILOTNOCODE").GetString(), lots.Single().GetProperty("EXPDATE").GetString()})
         Assert.StartsWith("<serierr>", site.Call("Default.aspx", "serilotyukleme", New With {.depotransref = ids("M002"), .tracktype = "1", .itemref = "2", .birimref = "1", .ambarno = "003, ŞUBE DEPO"}))
         GiveLot(ids("M002"), "3")
+        Assert.StartsWith("<err>", site.Call("Default.aspx", "serilotkaydet", New With {.DTRANSREF = ids("M002"), .datatex = "1<>" & ids("M002") & "<>2<>10<>2<>1<>LOT-A,1<>" & ids("M002") & "<>x<>10<>2<>1<>LOT-A"}))
         Assert.Equal(New Object() {1L, 3.0, "LOT-A"}, site.Query("RSTDEPO", "SELECT SLTRANSREF, MIKTAR, SERILOT FROM DEPOSERILOT WHERE DTRANSREF=" & ids("M002")).Single())
         Assert.Equal("1", Lines().Single().GetProperty("SRLOK").GetString())
     End Sub

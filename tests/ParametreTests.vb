@@ -35,6 +35,8 @@ Public Class ParametreTests
             Assert.Contains("<option selected value='002, ŞUBE_003, ŞUBE DEPO'>", depocu.GetProperty("GISAMB").GetString())
             Assert.Contains("value=-2_3- checked", depocu.GetProperty("TLGIROY").GetString())
             Assert.Contains("onayparam=3", File.ReadAllText(Path.Combine(site.Root, "ayar.ini")))
+            Assert.StartsWith("<err>", site.Call("parametre.aspx", "kaydet", New With {.datatex = {Site.Administrator, "3<1>SAYIMCI<1>1234"}}))
+            Assert.Equal("1234", Users()(1).GetProperty("PASS").GetString())
         Finally
             site.SaveUsers(Site.Administrator)
         End Try

@@ -1,6 +1,6 @@
 ' Stands in for SQL Server, which can't run here: listens on 127.0.0.1, speaks the part of TDS that Mono's
-' SqlClient uses (prelogin, login, SQL batches, sp_executesql calls, results, row counts, errors) and hands
-' each statement, rewritten from T-SQL, to a SQLite database per catalog.
+' SqlClient uses (prelogin, login, SQL batches, sp_executesql calls, results, row counts, errors, transactions) and hands
+' each statement, rewritten from T-SQL, to a SQLite database per catalog; a transaction has the database to itself.
 ' Use: SqlServerStandIn <port> <data folder> [DATABASE=script.sql ...]
 Imports System.IO
 Imports System.Net
@@ -46,6 +46,7 @@ Module Program
             Catch ex As IOException
             Catch ex As SocketException
             End Try
+            session.Finish(False)
         End Using
     End Sub
 End Module
@@ -55,6 +56,7 @@ Public Class Tds
     Private ReadOnly stream As Stream
     Private packetSize As Integer = 4096
     Private database As Database
+    Private transaction As Boolean
 
     Public Sub New(stream As Stream)
         Me.stream = stream
@@ -68,6 +70,8 @@ Public Class Tds
             Dim header = ReadExactly(8)
             If header Is Nothing Then Return Nothing
             type = header(0)
+            ' A pooled connection taken again comes with "reset": what it left open is rolled back.
+            If (header(1) And 8) <> 0 Then Finish(False)
             Dim length = header(2) * 256 + header(3)
             Dim payload = ReadExactly(length - 8)
             If payload Is Nothing Then Return Nothing
@@ -100,6 +104,8 @@ Public Class Tds
                 Reply(Encoding.Unicode.GetString(payload, skip, payload.Length - skip), New Dictionary(Of String, Object))
             Case &H3
                 Rpc(payload)
+            Case &HE
+                Transact(BitConverter.ToUInt16(payload, BitConverter.ToInt32(payload, 0)))
             Case &H6
                 Dim w As New TokenWriter()
                 w.Done(&H20, 0, 0)
@@ -109,6 +115,27 @@ Public Class Tds
                 w.Done(0, 0, 0)
                 Send(&H4, w.ToArray())
         End Select
+    End Sub
+
+    ''' <summary>Transaction manager requests: 5 begins, 7 commits, 8 rolls back; the descriptor is always the same.</summary>
+    Private Sub Transact(request As Integer)
+        Dim w As New TokenWriter()
+        If request = 5 Then
+            If Not transaction Then database.Begin()
+            transaction = True
+            w.Bytes(&HE3, &HB, 0, 8, 8, 1, 0, 0, 0, 0, 0, 0, 0, 0)
+        ElseIf request = 7 OrElse request = 8 Then
+            Finish(request = 7)
+            w.Bytes(&HE3, &HB, 0, CByte(If(request = 7, 9, 10)), 0, 8, 1, 0, 0, 0, 0, 0, 0, 0)
+        End If
+        w.Done(0, 0, 0)
+        Send(&H4, w.ToArray())
+    End Sub
+
+    ''' <summary>Ends the open transaction, if any.</summary>
+    Public Sub Finish(commit As Boolean)
+        If transaction Then database.Finish(commit)
+        transaction = False
     End Sub
 
     Private Sub Login(p As Byte())

@@ -95,6 +95,24 @@ Public Class Database
         Return text.Replace(find, replacement)
     End Function
 
+    ''' <summary>Begins a client's transaction: the database is that client's alone until Finish.</summary>
+    Public Sub Begin()
+        Threading.Monitor.Enter(connection)
+        Execute("BEGIN")
+    End Sub
+
+    Public Sub Finish(commit As Boolean)
+        Execute(If(commit, "COMMIT", "ROLLBACK"))
+        Threading.Monitor.Exit(connection)
+    End Sub
+
+    Private Sub Execute(sql As String)
+        Using command = connection.CreateCommand()
+            command.CommandText = sql
+            command.ExecuteNonQuery()
+        End Using
+    End Sub
+
     ''' <summary>Runs a batch; stops at the first failing statement.</summary>
     Public Function Run(sql As String, parameters As Dictionary(Of String, Object)) As List(Of Result)
         Dim results As New List(Of Result)

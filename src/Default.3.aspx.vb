@@ -109,6 +109,7 @@ Partial Public Class _Default
             End If
         Catch
             sqlconnection1.Close()
+            sqlconnection2.Close()
             Return "<err>" & Err.Description
         End Try
     End Function
@@ -391,6 +392,7 @@ Partial Public Class _Default
             End If
         Catch
             sqlconnection1.Close()
+            sqlconnection2.Close()
             Return "<err>" & Err.Description
         End Try
     End Function

@@ -81,7 +81,11 @@ Partial Public Class _Default
         komut.Connection = baglan
         komut.CommandText = ("DELETE FROM DEPOTRANS WHERE ID=@ID")
         komut.Parameters.AddWithValue("@ID", secilenid)
-        komut.ExecuteNonQuery()
+        Try
+            komut.ExecuteNonQuery()
+        Finally
+            baglan.Close()
+        End Try
 
         baglan.Close()
         Return "ok"
@@ -96,7 +100,11 @@ Partial Public Class _Default
         komut.Connection = baglan
         komut.CommandText = ("DELETE FROM DEPOTRANS WHERE DRM=0 AND SESREF=@SESREF")
         komut.Parameters.AddWithValue("@SESREF", sesref)
-        komut.ExecuteNonQuery()
+        Try
+            komut.ExecuteNonQuery()
+        Finally
+            baglan.Close()
+        End Try
 
         baglan.Close()
         Return "ok"
@@ -113,7 +121,11 @@ Partial Public Class _Default
         komut.CommandText = ("UPDATE DEPOTRANS SET MIKTAR=@MIKTAR  WHERE ID=@ID")
         komut.Parameters.AddWithValue("@MIKTAR", miktar)
         komut.Parameters.AddWithValue("@ID", secilenid)
-        komut.ExecuteNonQuery()
+        Try
+            komut.ExecuteNonQuery()
+        Finally
+            baglan.Close()
+        End Try
         baglan.Close()
         Return "ok"
 
@@ -130,7 +142,11 @@ Partial Public Class _Default
         komut.Parameters.AddWithValue("@BIRIM", birim)
         komut.Parameters.AddWithValue("@BIRIMREF", birimref)
         komut.Parameters.AddWithValue("@ID", secilenid)
-        komut.ExecuteNonQuery()
+        Try
+            komut.ExecuteNonQuery()
+        Finally
+            baglan.Close()
+        End Try
         baglan.Close()
         Return "ok"
 

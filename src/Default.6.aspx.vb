@@ -14,6 +14,7 @@ Partial Public Class _Default
     <System.Web.Services.WebMethod(EnableSession:=True)> _
     Public Shared Function objectTransferYap(ByVal sesref As String, ByVal isyeri1 As String, ByVal ambar1 As String, ByVal isyeri2 As String, ByVal ambar2 As String, ByVal transfertarihi As String, ByVal aciklama As String, ByVal cariref As String, ByVal cari As String, ByVal ted As String, ByVal tal As String, ByVal kulyet As String) As String
         kulyet = System.Web.HttpContext.Current.Session("kulyet")
+        If Mid(kulyet, 1, 1) <> "1" Then Return "<err>Kullanıcı Transfer Yetkisi Bulunamadı."
         Dim mySqlConnectionLOGO As New SqlConnection
         Dim mySqlConnectionRST As New SqlConnection
         Dim myReader As SqlDataReader
@@ -211,7 +212,7 @@ Partial Public Class _Default
                 xmlWriter.WriteElementString("DEST_WH", CInt(Split(ambar2, ",")(0)))
                 xmlWriter.WriteElementString("DEST_COST_GRP", CInt(Split(ambar2, ",")(0)))
                 xmlWriter.WriteElementString("DEST_DIVISION_NR", CInt(Split(isyeri2, ",")(0)))
-                xmlWriter.WriteElementString("FOOTNOTE1", sqltirnak(Mid(aciklama, 1, 50)))
+                xmlWriter.WriteElementString("FOOTNOTE1", Mid(aciklama, 1, 50))
                 xmlWriter.WriteElementString("FOOTNOTE2", Mid(ted, 1, 50))
                 xmlWriter.WriteElementString("FOOTNOTE3", Mid(tal, 1, 50))
                 xmlWriter.WriteElementString("FOOTNOTE4", "")

@@ -45,7 +45,7 @@ Partial Public Class _Default
     Public Shared isyeriitem As String = ""
 
     Public Shared ambaritem As String = ""
-    Public Shared GuidRef As String = ""
+    Public GuidRef As String = ""
     Public Shared vers As String = ""
 
     Public Sub New()

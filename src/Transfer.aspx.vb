@@ -27,7 +27,7 @@ Public Class Transfer
     Protected WithEvents datatex As Global.System.Web.UI.WebControls.Label
     Protected WithEvents kul As Global.System.Web.UI.WebControls.Label
 
-    Public Shared GuidRef As String = ""
+    Public GuidRef As String = ""
     Public Shared vers As String = ""
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -413,7 +413,7 @@ Public Class Transfer
                     ParametreEkle(Komut2, "@code", itemmlz)
                     Veri = Komut2.ExecuteReader()
                     While Veri.Read
-                        dizimlz.Add(Veri.Item("FISREF"))
+                        If Not dizimlz.Contains(Veri.Item("FISREF").ToString) Then dizimlz.Add(Veri.Item("FISREF"))
                     End While
                     Veri.Close()
                     For t = 0 To dizimlz.Count - 1
@@ -524,7 +524,7 @@ Public Class Transfer
                     ParametreEkle(Komut2, "@code", itemmlz)
                     Veri = Komut2.ExecuteReader()
                     While Veri.Read
-                        dizimlz.Add(Veri.Item("ITEMREF"))
+                        If Not dizimlz.Contains(Veri.Item("ITEMREF").ToString) Then dizimlz.Add(Veri.Item("ITEMREF"))
                     End While
                     Veri.Close()
 
@@ -535,7 +535,7 @@ Public Class Transfer
                             ParametreEkle(Komut, "@stockref", dizimlz(s).ToString)
                             Veri = Komut.ExecuteReader()
                             While Veri.Read
-                                dizifis.Add(Veri.Item("STFICHEREF"))
+                                If Not dizifis.Contains(Veri.Item("STFICHEREF").ToString) Then dizifis.Add(Veri.Item("STFICHEREF"))
                             End While
                             Veri.Close()
                         Next

@@ -11,7 +11,7 @@ Imports System.Text
 
 Public Class Transferonay
     Inherits System.Web.UI.Page
-    Public Shared GuidRef As String = ""
+    Public GuidRef As String = ""
     Public Shared vers As String = ""
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -1396,7 +1396,7 @@ Public Class Transferonay
                 xmlWriter.WriteElementString("DEST_WH", CInt(Split(ambar2, ",")(0)))
                 xmlWriter.WriteElementString("DEST_COST_GRP", CInt(Split(ambar2, ",")(0)))
                 xmlWriter.WriteElementString("DEST_DIVISION_NR", CInt(Split(isyeri2, ",")(0)))
-                xmlWriter.WriteElementString("FOOTNOTE1", sqltirnak(Mid(aciklama, 1, 50)))
+                xmlWriter.WriteElementString("FOOTNOTE1", Mid(aciklama, 1, 50))
                 xmlWriter.WriteElementString("FOOTNOTE2", Mid(ted, 1, 50))
                 xmlWriter.WriteElementString("FOOTNOTE3", Mid(tal, 1, 50))
                 xmlWriter.WriteElementString("FOOTNOTE4", "")

@@ -3,7 +3,7 @@ Imports System.Web
 
 Public Class ayar
     Inherits System.Web.UI.Page
-    Public Shared GuidRef As String = ""
+    Public GuidRef As String = ""
     Public Shared vers As String = ""
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 

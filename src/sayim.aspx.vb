@@ -21,7 +21,7 @@ Public Class sayim
     Public Shared satinalmatoplami As String = ""
     Public Shared isyeriitem As String = ""
     Public Shared ambaritem As String = ""
-    Public Shared GuidRef As String = ""
+    Public GuidRef As String = ""
     Public Shared vers As String = ""
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         vers = GetVersion()
@@ -1364,7 +1364,7 @@ Public Class sayim
             xmlWriter.WriteElementString("DEST_WH", CInt(Split(ambar2, ",")(0)))
             xmlWriter.WriteElementString("DEST_COST_GRP", CInt(Split(ambar2, ",")(0)))
             xmlWriter.WriteElementString("DEST_DIVISION_NR", CInt(Split(isyeri2, ",")(0)))
-            xmlWriter.WriteElementString("FOOTNOTE1", sqltirnak(Mid(aciklama, 1, 50)))
+            xmlWriter.WriteElementString("FOOTNOTE1", Mid(aciklama, 1, 50))
             xmlWriter.WriteElementString("FOOTNOTE2", Mid(ted, 1, 50))
             xmlWriter.WriteElementString("FOOTNOTE3", Mid(tal, 1, 50))
             xmlWriter.WriteElementString("FOOTNOTE4", "")

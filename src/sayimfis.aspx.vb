@@ -7,7 +7,7 @@ Imports System.Web.Script.Serialization
 Public Class sayimfis
     Inherits System.Web.UI.Page
 
-    Public Shared GuidRef As String = ""
+    Public GuidRef As String = ""
     Public Shared vers As String = ""
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -737,7 +737,7 @@ Public Class sayimfis
             xmlWrite.WriteElementString("SOURCE_DIVISION_NR", CInt(Split(Isyeri, ",")(0)))
 
 
-            xmlWrite.WriteElementString("FOOTNOTE1", sqltirnak(Mid(Aciklama, 1, 50)))
+            xmlWrite.WriteElementString("FOOTNOTE1", Mid(Aciklama, 1, 50))
             xmlWrite.WriteElementString("CREATED_BY", "1")
             xmlWrite.WriteElementString("DATE_CREATED", Format(Now.Day, "00") & "." & Format(Now.Month, "00") & "." & Now.Year)
             xmlWrite.WriteElementString("HOUR_CREATED", Format(Now.Hour, "00"))

@@ -50,6 +50,16 @@ Public Class SayimfisTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfAnItemWithNoStockTotalInTheWarehouse()
+        Site.Rows(site.Call("sayim.aspx", "secilenurunyukleme", New With {.sesref = sesref, .user = "1-YÖNETİCİ", .secilenyukletex = "1<>1<>5", .cikisambarno = "003, ŞUBE DEPO"}))
+        Assert.Equal("ok", site.Call("sayim.aspx", "KayitYap", New With {.sesref = sesref, .isyeri1 = "002, ŞUBE", .ambar1 = "003, ŞUBE DEPO",
+            .transfertarihi = Date.Today.ToString("dd.MM.yyyy"), .aciklama = "sayım", .ted = "3-SAYIMCI", .kulyet = "111111"}))
+        Dim id = site.Query("RSTDEPO", "SELECT ID FROM DEPOSAYIMFIS WHERE SESREF='" & sesref & "'").Single()(0).ToString()
+        Assert.Equal("ok", site.Call("sayimfis.aspx", "onaylama", New With {.sesref = sesref, .secilenyukletex = id}))
+        Assert.Equal(1L, Onay(id))
+    End Sub
+
+    <Fact>
     Public Sub WithObjectsApprovalPostsThroughTheErpObjects()
         Dim id = Count()
         site.WithObjects(Sub()

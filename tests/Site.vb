@@ -93,7 +93,7 @@ Public Class Site
     Public Function PostTransfer(sesref As String, kulyet As String) As String
         LogIn(kulyet)
         Return [Call]("Default.aspx", "TransferYap", New With {.sesref = sesref, .isyeri1 = "001, MERKEZ", .ambar1 = "001, ANA DEPO", .isyeri2 = "001, MERKEZ",
-            .ambar2 = "002, YEDEK DEPO", .transfertarihi = Date.Today.ToString("dd.MM.yyyy"), .aciklama = "deneme", .cariref = "1", .cari = "C001- ABC LTD.",
+            .ambar2 = "002, YEDEK DEPO", .transfertarihi = Date.Today.ToString("dd.MM.yyyy"), .aciklama = "deneme [1]", .cariref = "1", .cari = "C001- ABC LTD.",
             .ted = "1-YÖNETİCİ", .tal = "ALAN", .kulyet = "111111"})
     End Function
 

@@ -19,7 +19,7 @@ Public Class TransferTests
 
     Private Function Transfer(kulyet As String) As String
         Dim sesref = Guid.NewGuid().ToString("N").Substring(0, 8)
-        site.AddLines(sesref, "1<>1<>1")
+        Site.Rows(site.Call("Default.aspx", "secilenurunyukleme", New With {.sesref = sesref, .user = "1-YÖNETİCİ", .secilenyukletex = "1<>1<>1,1<>1<>2"}))
         Assert.Equal("ok", site.PostTransfer(sesref, kulyet))
         Return sesref
     End Function
@@ -46,7 +46,7 @@ Public Class TransferTests
         Dim sesref = Transfer("110000")
         Dim today = Date.Today.ToString("dd.MM.yyyy")
         Dim found = Search("M001- VİDA", sesref, "001, MERKEZ", "002, YEDEK DEPO", today, today).Single()
-        Assert.Equal({"RST", "001, ANA DEPO", "C001"}, {found.GetProperty("ISL").GetString(), found.GetProperty("CAMBAR").GetString(), found.GetProperty("CRKOD").GetString()})
+        Assert.Equal({"RST", "001, ANA DEPO", "C001", "deneme [1]"}, {found.GetProperty("ISL").GetString(), found.GetProperty("CAMBAR").GetString(), found.GetProperty("CRKOD").GetString(), found.GetProperty("ACK").GetString()})
         Assert.Contains("<td>M001</td>", found.GetProperty("DETAY").GetString())
         Assert.Empty(Search(source:=sesref, isyeri1:="002, ŞUBE"))
         Dim erp = Search(source:="(LOGO)")

@@ -232,7 +232,7 @@ Partial Public Class _Default
             Dim slyol, slyol2, sltranslog2, slttype As String
             slyol = "" : slyol2 = "" : sltranslog2 = "" : slttype = ""
             Dim sonkgun As Date = "21-12-" & Now.Year
-            Dim seriliotfili As New List(Of String)
+            Dim seriliotfili As New List(Of String), seriliotmiktar As New List(Of Double)
             For i12 As Integer = 0 To dt.Rows.Count - 1
                 carpan = 1
                 caclc = 1
@@ -338,14 +338,14 @@ Partial Public Class _Default
                     Log_FisErrorYaz("Giriş:  " + "Fiş İşlenmedi")
                     islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + "Fiş İşlenmedi"
                 End If
-                seriliotfili.Clear()
+                seriliotfili.Clear() : seriliotmiktar.Clear()
                 'SLTRANS KAYITLARINI İŞLE DEPO-LOGO
                 seriliotlineno = 0
                 mySqlcommand1.Connection = sqlconn1
                 mySqlcommand1.CommandText = "SELECT * FROM DEPOSERILOT WHERE DTRANSREF='" & dt.Rows(i12)("ID") & "'"
                 mySqlDataReader = mySqlcommand1.ExecuteReader()
                 While mySqlDataReader.Read()
-                    seriliotfili.Add(mySqlDataReader("SLTRANSREF"))
+                    seriliotfili.Add(mySqlDataReader("SLTRANSREF")) : seriliotmiktar.Add(mySqlDataReader("MIKTAR"))
                 End While
                 mySqlDataReader.Close()
                 For i8 As Integer = 0 To seriliotfili.Count - 1
@@ -366,13 +366,13 @@ Partial Public Class _Default
                     End While
                     mySqlDataReader.Close()
                     If slttype = "1" Then
-                        remainmnt = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * caclc
-                        remainmnt2 = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * caclc
-                        uinfo1qw = CDbl(dt.Rows(i12)("MIKTAR"))
+                        remainmnt = seriliotmiktar(i8) / carpan * caclc
+                        remainmnt2 = seriliotmiktar(i8) / carpan * caclc
+                        uinfo1qw = seriliotmiktar(i8)
                         outcost = 0
                         outcostcur = 0
-                        uinfo2qw = CDbl(dt.Rows(i12)("MIKTAR"))
-                        nextamount = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * caclc
+                        uinfo2qw = seriliotmiktar(i8)
+                        nextamount = seriliotmiktar(i8) / carpan * caclc
                     ElseIf slttype = "2" Then
                         remainmnt = 1
                         remainmnt2 = 1
@@ -450,13 +450,13 @@ Partial Public Class _Default
                     End While
                     mySqlDataReader.Close()
                     If slttype = "1" Then
-                        remainmnt = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * caclc
-                        remainmnt2 = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * caclc
-                        uinfo1qw = CDbl(dt.Rows(i12)("MIKTAR"))
-                        outcost = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * caclc
-                        outcostcur = CDbl(dt.Rows(i12)("MIKTAR"))
-                        uinfo2qw = CDbl(dt.Rows(i12)("MIKTAR"))
-                        nextamount = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * caclc
+                        remainmnt = seriliotmiktar(i8) / carpan * caclc
+                        remainmnt2 = seriliotmiktar(i8) / carpan * caclc
+                        uinfo1qw = seriliotmiktar(i8)
+                        outcost = seriliotmiktar(i8) / carpan * caclc
+                        outcostcur = seriliotmiktar(i8)
+                        uinfo2qw = seriliotmiktar(i8)
+                        nextamount = seriliotmiktar(i8) / carpan * caclc
                     ElseIf slttype = "2" Then
                         remainmnt = 1
                         remainmnt2 = 1

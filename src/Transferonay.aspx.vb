@@ -918,7 +918,7 @@ Public Class Transferonay
                 Dim SLREF As String = ""
                 Dim sirano As String = ""
                 Dim sonkultarih As Date = CDate("21-12-" & Now.Year)
-                Dim dtransdetaylot As New List(Of String)
+                Dim dtransdetaylot As New List(Of String), dtransdetaylotmiktar As New List(Of Double)
 
                 For i = 0 To istiprownewtabloitem.Rows.Count - 1
                     basvurumultiplier1 = 1
@@ -1032,7 +1032,7 @@ Public Class Transferonay
                         islem.Rollback() : islem1.Rollback() : sqlcon.Close() : sqlcon1.Close() : Return "<err>Giriş: Fiş İşlenmedi"
                     End If
 
-                    dtransdetaylot.Clear()
+                    dtransdetaylot.Clear() : dtransdetaylotmiktar.Clear()
                     serilotsirano = 0
                     sqlcmd1.Connection = sqlcon1
                     sqlcmd1.CommandText = "SELECT * FROM DEPOSERILOT WHERE DTRANSREF=@dtransref"
@@ -1040,7 +1040,7 @@ Public Class Transferonay
                     sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(i)("ID"))
                     sqlrd = sqlcmd1.ExecuteReader()
                     Do While sqlrd.Read()
-                        dtransdetaylot.Add(sqlrd.Item("SLTRANSREF"))
+                        dtransdetaylot.Add(sqlrd.Item("SLTRANSREF")) : dtransdetaylotmiktar.Add(sqlrd.Item("MIKTAR"))
                     Loop
                     sqlrd.Close()
                     For j = 0 To dtransdetaylot.Count - 1
@@ -1069,13 +1069,13 @@ Public Class Transferonay
                         Loop
                         sqlrd.Close()
                         If sirano = "1" Then
-                            lotma01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                            lotma02 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                            lotsm01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
+                            lotma01 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
+                            lotma02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
+                            lotsm01 = dtransdetaylotmiktar(j)
                             lotsm02 = 0
                             lotrm02 = 0
-                            lotuinfo01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                            lotuinfo02 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
+                            lotuinfo01 = dtransdetaylotmiktar(j)
+                            lotuinfo02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
                         ElseIf sirano = "2" Then
                             lotma01 = 1
                             lotma02 = 1
@@ -1158,13 +1158,13 @@ Public Class Transferonay
                         Loop
                         sqlrd.Close()
                         If sirano = "1" Then
-                            lotma01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                            lotma02 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                            lotsm01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                            lotsm02 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                            lotrm02 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                            lotuinfo01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                            lotuinfo02 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
+                            lotma01 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
+                            lotma02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
+                            lotsm01 = dtransdetaylotmiktar(j)
+                            lotsm02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
+                            lotrm02 = dtransdetaylotmiktar(j)
+                            lotuinfo01 = dtransdetaylotmiktar(j)
+                            lotuinfo02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
                         ElseIf sirano = "2" Then
                             lotma01 = 1
                             lotma02 = 1
@@ -1430,7 +1430,7 @@ Public Class Transferonay
                 Dim SLREF As String = ""
                 Dim sirano As String = ""
                 Dim sonkultarih As Date = CDate("21-12-" & Now.Year)
-                Dim serilotreflist As New List(Of String)
+                Dim serilotreflist As New List(Of String), serilotmiktarlist As New List(Of Double)
 
                 xmlWriter.WriteStartElement("TRANSACTIONS")
                 For i = 0 To istiprownewtabloitem.Rows.Count - 1
@@ -1483,7 +1483,7 @@ Public Class Transferonay
                     xmlWriter.WriteElementString("UNIT_CONV2", rakamvn(basvurumikcarp1))
                     xmlWriter.WriteElementString("EDT_CURR", "160")
 
-                    serilotreflist.Clear()
+                    serilotreflist.Clear() : serilotmiktarlist.Clear()
 
                     girisserilotsirano = 0
                     sqlcmd1.Connection = sqlcon1
@@ -1492,7 +1492,7 @@ Public Class Transferonay
                     sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(i)("ID"))
                     sqlrd = sqlcmd1.ExecuteReader()
                     Do While sqlrd.Read()
-                        serilotreflist.Add(sqlrd.Item("SLTRANSREF"))
+                        serilotreflist.Add(sqlrd.Item("SLTRANSREF")) : serilotmiktarlist.Add(sqlrd.Item("MIKTAR"))
                     Loop
                     sqlrd.Close()
                     xmlWriter.WriteStartElement("SL_DETAILS")
@@ -1524,13 +1524,13 @@ Public Class Transferonay
                         Loop
                         sqlrd.Close()
                         If sirano = "1" Then
-                            lotma01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                            lotma02 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                            lotsm01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
+                            lotma01 = serilotmiktarlist(j) / basvurumultiplier1 * basvurumultiplier2
+                            lotma02 = serilotmiktarlist(j) / basvurumultiplier1 * basvurumultiplier2
+                            lotsm01 = serilotmiktarlist(j)
                             lotsm02 = 0
                             lotrm02 = 0
-                            lotuinfo01 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                            lotuinfo02 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
+                            lotuinfo01 = serilotmiktarlist(j)
+                            lotuinfo02 = serilotmiktarlist(j) / basvurumultiplier1 * basvurumultiplier2
                         ElseIf sirano = "2" Then
                             lotma01 = 1
                             lotma02 = 1

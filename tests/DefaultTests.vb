@@ -109,7 +109,7 @@ Public Class DefaultTests
     <Fact>
     Public Sub PostingWritesTheErpSlipBySql()
         Dim ids = Add("1<>1<>4,2<>1<>3")
-        GiveLot(ids("M002"), "3")
+        Assert.Equal("ok", site.Call("Default.aspx", "serilotkaydet", New With {.DTRANSREF = ids("M002"), .datatex = "1<>" & ids("M002") & "<>1<>10<>2<>1<>LOT-A,1<>" & ids("M002") & "<>2<>10<>2<>1<>LOT-A"}))
         Assert.Equal("ok", Post("110000"))
         Dim fis = Header()
         Assert.Equal(0L, fis(2))
@@ -120,9 +120,9 @@ Public Class DefaultTests
         Assert.Equal(New Object() {1L, 2L, 2L, 1L, 4.0}, lines(1))
         Assert.Equal(4, lines.Count)
         Dim lots = site.Query("LOGODB", "SELECT IOCODE, INVENNO, SLREF, AMOUNT FROM LG_001_01_SLTRANS WHERE STFICHEREF=" & slip(0) & " ORDER BY LOGICALREF")
-        Assert.Equal({New Object() {3L, 1L, 1L, 3.0}, New Object() {2L, 2L, 1L, 3.0}}, lots)
+        Assert.Equal({New Object() {3L, 1L, 1L, 1.0}, New Object() {2L, 2L, 1L, 1.0}, New Object() {3L, 1L, 1L, 2.0}, New Object() {2L, 2L, 1L, 2.0}}, lots)
         Assert.All(site.Query("RSTDEPO", "SELECT DRM, FISREF FROM DEPOTRANS WHERE SESREF='" & sesref & "'"), Sub(r) Assert.Equal(New Object() {1L, fis(0)}, r))
-        Assert.Equal(New Object() {"1", "1"}, site.Query("RSTDEPO", "SELECT OUTLFISREF, INLFISREF FROM DEPOSERILOT WHERE DTRANSREF=" & ids("M002")).Single())
+        Assert.All(site.Query("RSTDEPO", "SELECT OUTLFISREF, INLFISREF FROM DEPOSERILOT WHERE DTRANSREF=" & ids("M002")), Sub(r) Assert.Equal(New Object() {"1", "1"}, r))
     End Sub
 
     <Fact>

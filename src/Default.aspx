@@ -47,6 +47,7 @@
     <script>
         var sesref = "<%= GuidRef %>", user = "", rights = "", items = [];
         function $(id) { return document.getElementById(id); }
+        function esc(v) { var d = document.createElement("div"); d.textContent = v; return d.innerHTML; }
         function mesaj(r) {
             $("mesajlabel").innerHTML = r.replace("<err>", "Hata: ").replace("<serierr>", "");
         }
@@ -87,7 +88,7 @@
                 if (r.indexOf("<cok>") != 0) { mesaj(r == "" ? "Bulunamadı." : r); return; }
                 var html = "<table border='1'>";
                 liste(r).forEach(function (s) {
-                    html += "<tr><td><input type='checkbox' value='" + s.LOGICALREF + "<>" + s.BIRIMREF + "'></td><td>" + s.CODE + "</td><td>" + s.NAME + "</td><td>" + s.BIRIM +
+                    html += "<tr><td><input type='checkbox' value='" + s.LOGICALREF + "<>" + s.BIRIMREF + "'></td><td>" + esc(s.CODE) + "</td><td>" + esc(s.NAME) + "</td><td>" + s.BIRIM +
                         "</td><td>" + s.CAMBARMIKTAR + " / " + s.GAMBARMIKTAR + "</td><td>" + s.ATOPLAM + "</td><td><input size='5' value='1'></td></tr>";
                 });
                 $("bulunanlar").innerHTML = html + "</table><button type='button' onclick='secilenleriekle()'>Ekle</button>";
@@ -110,7 +111,7 @@
                 items = liste(r);
                 var html = "<tr><th>Kodu</th><th>Adı</th><th>Birim</th><th>Miktar</th><th></th></tr>";
                 items.forEach(function (s, i) {
-                    html += "<tr><td>" + s.CODE + "</td><td>" + s.NAME + "</td><td><select onchange='birim(" + i + ", this)'>" + s.BIRIM + "</select></td>" +
+                    html += "<tr><td>" + esc(s.CODE) + "</td><td>" + esc(s.NAME) + "</td><td><select onchange='birim(" + i + ", this)'>" + s.BIRIM + "</select></td>" +
                         "<td><input size='5' value='" + s.MIKTAR + "' onchange='miktar(" + i + ", this.value)'></td><td>" +
                         (s.TRACKTYPE == "1" || s.TRACKTYPE == "2" ? "<button type='button' onclick='serilotac(" + i + ")'>" + (s.TRACKTYPE == "1" ? "Lot" : "Seri") +
                             (s.SRLOK == "1" ? " ✓" : "") + "</button>" : "") + "<button type='button' onclick='sil(" + i + ")'>Sil</button></td></tr>";

@@ -30,6 +30,7 @@
     </form>
     <script>
         function $(id) { return document.getElementById(id); }
+        function esc(v) { var d = document.createElement("div"); d.textContent = v; return d.innerHTML; }
         var query = new URLSearchParams(location.search), kulyet = query.get("kulyet") || "";
         $("urlparameter").value = location.search;
         $("kul").innerHTML = query.get("user") || "";
@@ -46,8 +47,8 @@
                     var html = "<tr><th></th><th>Kaynak</th><th>Fiş No</th><th>Tarih</th><th>Saat</th><th>Çıkış</th><th>Giriş</th><th>Cari</th><th>Kullanıcı</th><th>Teslim Eden / Alan</th><th>Açıklama</th><th>Satırlar</th></tr>";
                     (r == "" ? [] : JSON.parse("[" + r.substring(5) + "]")).forEach(function (t) {
                         html += "<tr><td>" + (t.ISL == "RST" ? "<input type='checkbox' value='" + t.ID + "'>" : "") + "</td><td>" + t.ISL + "</td><td>" + t.FISNO + "</td><td>" + t.TARIH +
-                            "</td><td>" + t.SAAT + "</td><td>" + t.CISYERI + " / " + t.CAMBAR + "</td><td>" + t.GISYERI + " / " + t.GAMBAR + "</td><td>" + t.CRKOD + " " + t.CARI +
-                            "</td><td>" + t.KUL + "</td><td>" + t.TED + " / " + t.TAL + "</td><td>" + t.ACK + "</td><td>" + t.DETAY + "</td></tr>";
+                            "</td><td>" + t.SAAT + "</td><td>" + t.CISYERI + " / " + t.CAMBAR + "</td><td>" + t.GISYERI + " / " + t.GAMBAR + "</td><td>" + t.CRKOD + " " + esc(t.CARI) +
+                            "</td><td>" + esc(t.KUL) + "</td><td>" + esc(t.TED) + " / " + esc(t.TAL) + "</td><td>" + esc(t.ACK) + "</td><td>" + t.DETAY + "</td></tr>";
                     });
                     $("transferler").innerHTML = html;
                 });

@@ -24,6 +24,7 @@
     <script>
         var sesref = "<%= GuidRef %>";
         function $(id) { return document.getElementById(id); }
+        function esc(v) { var d = document.createElement("div"); d.textContent = v; return d.innerHTML; }
         var query = new URLSearchParams(location.search), kulyet = query.get("kulyet") || "", userid = (query.get("user") || "").split("-")[0];
         $("urlparameter").value = location.search;
         $("kul").innerHTML = query.get("user") || "";
@@ -40,7 +41,7 @@
                 var html = "<tr><th></th><th>Fiş No</th><th>Tarih</th><th>Çıkış</th><th>Giriş</th><th>Cari</th><th>Teslim Eden / Alan</th><th>Açıklama</th><th>Onay</th><th>Satırlar</th></tr>";
                 liste(r).forEach(function (t) {
                     html += "<tr><td><input type='checkbox' value='" + t.ID + "'></td><td>" + t.FISNO + "</td><td>" + t.TARIH + " " + t.SAAT + "</td><td>" + t.CISYERI + " / " + t.CAMBAR +
-                        "</td><td>" + t.GISYERI + " / " + t.GAMBAR + "</td><td>" + t.CRKOD + " " + t.CARI + "</td><td>" + t.TED + " / " + t.TAL + "</td><td>" + t.ACK +
+                        "</td><td>" + t.GISYERI + " / " + t.GAMBAR + "</td><td>" + t.CRKOD + " " + esc(t.CARI) + "</td><td>" + esc(t.TED) + " / " + esc(t.TAL) + "</td><td>" + esc(t.ACK) +
                         "</td><td>" + t.ONAY + "</td><td>" + t.DETAY + "</td></tr>";
                 });
                 $("transferler").innerHTML = html;

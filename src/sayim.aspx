@@ -38,6 +38,7 @@
     <script>
         var sesref = "<%= GuidRef %>", user = "", rights = "", items = [];
         function $(id) { return document.getElementById(id); }
+        function esc(v) { var d = document.createElement("div"); d.textContent = v; return d.innerHTML; }
         function mesaj(r) { $("mesajlabel").innerHTML = r.replace("<err>", "Hata: ").replace("<serierr>", ""); }
         function liste(r) { return r == "" ? [] : JSON.parse("[" + r.substring(5) + "]"); }
         function secilmis(id) { var s = $(id); return s.selectedIndex < 0 ? "" : s.options[s.selectedIndex].value; }
@@ -71,7 +72,7 @@
                 if (r.indexOf("<cok>") != 0) { mesaj(r == "" ? "Bulunamadı." : r); return; }
                 var html = "<table border='1'>";
                 liste(r).forEach(function (s) {
-                    html += "<tr><td><input type='checkbox' value='" + s.LOGICALREF + "<>" + s.BIRIMREF + "'></td><td>" + s.CODE + "</td><td>" + s.NAME + "</td><td>" + s.BIRIM +
+                    html += "<tr><td><input type='checkbox' value='" + s.LOGICALREF + "<>" + s.BIRIMREF + "'></td><td>" + esc(s.CODE) + "</td><td>" + esc(s.NAME) + "</td><td>" + s.BIRIM +
                         "</td><td>" + s.AMBARMIKTAR + "</td><td>" + s.ATOPLAM + "</td><td><input size='5' value='1'></td></tr>";
                 });
                 $("bulunanlar").innerHTML = html + "</table><button type='button' onclick='secilenleriekle()'>Ekle</button>";
@@ -94,7 +95,7 @@
                 items = liste(r);
                 var html = "<tr><th>Kodu</th><th>Adı</th><th>Birim</th><th>Sayılan</th><th>Ambar Miktarı</th><th></th></tr>";
                 items.forEach(function (s, i) {
-                    html += "<tr><td>" + s.CODE + "</td><td>" + s.NAME + "</td><td><select onchange='birim(" + i + ", this)'>" + s.BIRIM + "</select></td>" +
+                    html += "<tr><td>" + esc(s.CODE) + "</td><td>" + esc(s.NAME) + "</td><td><select onchange='birim(" + i + ", this)'>" + s.BIRIM + "</select></td>" +
                         "<td><input size='5' value='" + s.MIKTAR + "' onchange='miktar(" + i + ", this.value)'></td><td>" + s.DMIKTAR + "</td><td>" +
                         (s.TRACKTYPE == "1" || s.TRACKTYPE == "2" ? "<button type='button' onclick='serilotac(" + i + ")'>" + (s.TRACKTYPE == "1" ? "Lot" : "Seri") +
                             (s.SRLOK == "1" ? " ✓" : "") + "</button>" : "") + "<button type='button' onclick='sil(" + i + ")'>Sil</button></td></tr>";

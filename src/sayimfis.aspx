@@ -22,6 +22,7 @@
     <script>
         var sesref = "<%= GuidRef %>";
         function $(id) { return document.getElementById(id); }
+        function esc(v) { var d = document.createElement("div"); d.textContent = v; return d.innerHTML; }
         var query = new URLSearchParams(location.search);
         $("urlparameter").value = location.search;
         $("kul").innerHTML = query.get("user") || "";
@@ -36,7 +37,7 @@
                 var html = "<tr><th></th><th>Fiş No</th><th>Tarih</th><th>Ambar</th><th>Sayan</th><th>Açıklama</th><th>Satırlar</th></tr>";
                 (r == "" ? [] : JSON.parse("[" + r.substring(5) + "]")).forEach(function (s) {
                     html += "<tr><td><input type='checkbox' value='" + s.ID + "'></td><td>" + s.FISNO + "</td><td>" + s.TARIH + " " + s.SAAT + "</td><td>" + s.ISYERI + " / " + s.AMBAR +
-                        "</td><td>" + s.KUL + "</td><td>" + s.ACK + "</td><td>" + s.DETAY + "</td></tr>";
+                        "</td><td>" + esc(s.KUL) + "</td><td>" + esc(s.ACK) + "</td><td>" + s.DETAY + "</td></tr>";
                 });
                 $("sayimlar").innerHTML = html;
             });

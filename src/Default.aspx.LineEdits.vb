@@ -179,15 +179,15 @@ Partial Public Class _Default
     End Function
     Public Shared Function saathesaplama(ByVal saatdegeri As Object) As String
         Try
-            Dim ssaaatt As Integer = Hour(saatdegeri)
-            Dim sdakkaa As Integer = Minute(saatdegeri)
-            Dim sssaniieee As Integer = Second(saatdegeri)
+            Dim saat As Integer = Hour(saatdegeri)
+            Dim dakika As Integer = Minute(saatdegeri)
+            Dim saniye As Integer = Second(saatdegeri)
 
-            ssaaatt = ssaaatt * 16777216
-            sdakkaa = sdakkaa * 65536
-            sssaniieee = sssaniieee * 256
+            saat = saat * 16777216
+            dakika = dakika * 65536
+            saniye = saniye * 256
 
-            Dim sonuc As Integer = ssaaatt + sdakkaa + sssaniieee
+            Dim sonuc As Integer = saat + dakika + saniye
             Return sonuc
         Catch ex As Exception
             Return "0"

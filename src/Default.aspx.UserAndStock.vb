@@ -98,12 +98,12 @@ Partial Class _Default : Inherits System.Web.UI.Page
         dtkul.Load(Dr)
         Dr.Close()
 
-        Dim kullic As String = ""
+        Dim kulref As String = ""
         Dim kuladi As String = ""
-        Dim rauser As String = "00000000"
-        Dim pareturn As String = ""
-        Dim selector As String = "err"
-        Dim kulikiller As String = ""
+        Dim yetki As String = "00000000"
+        Dim sonuc As String = ""
+        Dim girismesaj As String = "err"
+        Dim pas As String = ""
         Dim sayamb As Double = 0
         Dim cisamb As String = ""
         Dim gisamb As String = ""
@@ -134,19 +134,19 @@ Partial Class _Default : Inherits System.Web.UI.Page
         Dr = cmd.ExecuteReader
         Do While Dr.Read
             If Trim(userid) = "0" Then
-                selector = "first"
-                pareturn = pareturn & ("<option value='" & Dr.Item("LOGICALREF") & "-" & Dr.Item("NAME") & "'>" & Dr.Item("NAME") & "</Option>")
+                girismesaj = "first"
+                sonuc = sonuc & ("<option value='" & Dr.Item("LOGICALREF") & "-" & Dr.Item("NAME") & "'>" & Dr.Item("NAME") & "</Option>")
             Else
                 If Trim(userid) <> "" And Dr.Item("LOGICALREF").ToString = Trim(userid) Then
-                    kullic = Dr.Item("LOGICALREF")
+                    kulref = Dr.Item("LOGICALREF")
                     kuladi = Dr.Item("NAME")
                     If dtkul.Rows.Count = 0 Then
-                        selector = "ok"
-                        rauser = "11111111111111111"
+                        girismesaj = "ok"
+                        yetki = "11111111111111111"
                     End If
                     For i = 0 To dtkul.Rows.Count - 1
                         If dtkul.Rows(i)("REF") = Dr.Item("LOGICALREF").ToString Then
-                            rauser = dtkul.Rows(i)("YETKI")
+                            yetki = dtkul.Rows(i)("YETKI")
                             If dtkul.Rows(i)("PASS") = pass Then
                                 Try
                                     cisamb = Split(dtkul.Rows(i)("CISAMB"), "_")(0)
@@ -172,16 +172,16 @@ Partial Class _Default : Inherits System.Web.UI.Page
                                     gisambkod = "0"
 
                                 End Try
-                                kulikiller = pass
-                                selector = "ok"
+                                pas = pass
+                                girismesaj = "ok"
                             Else
-                                selector = "err"
+                                girismesaj = "err"
                             End If
                         End If
                     Next
-                    pareturn = pareturn & ("<option value='" & Dr.Item("LOGICALREF") & "-" & Dr.Item("NAME") & "' selected=""true"">" & Dr.Item("NAME") & "</Option>")
+                    sonuc = sonuc & ("<option value='" & Dr.Item("LOGICALREF") & "-" & Dr.Item("NAME") & "' selected=""true"">" & Dr.Item("NAME") & "</Option>")
                 Else
-                    pareturn = pareturn & ("<option value='" & Dr.Item("LOGICALREF") & "-" & Dr.Item("NAME") & "'>" & Dr.Item("NAME") & "</Option>")
+                    sonuc = sonuc & ("<option value='" & Dr.Item("LOGICALREF") & "-" & Dr.Item("NAME") & "'>" & Dr.Item("NAME") & "</Option>")
                 End If
             End If
         Loop
@@ -189,13 +189,13 @@ Partial Class _Default : Inherits System.Web.UI.Page
         SQLConnection.Close()
         SQLConnectionR.Close()
         ' The rights that the other page methods check are those of this login, kept on the server.
-        If Trim(userid) <> "0" Then HttpContext.Current.Session("kulyet") = If(selector = "ok", rauser, "")
-        Return pareturn & "-#-" & kullic & "-#-" & kuladi & "-#-" & rauser & "-#-" & kulikiller & "-#-" & selector & "-#-" & Trim(cisamb) & "-#-" & Trim(cisambkod) & "-#-" & Trim(gisamb) & "-#-" & Trim(gisambkod) & "-#-"
+        If Trim(userid) <> "0" Then HttpContext.Current.Session("kulyet") = If(girismesaj = "ok", yetki, "")
+        Return sonuc & "-#-" & kulref & "-#-" & kuladi & "-#-" & yetki & "-#-" & pas & "-#-" & girismesaj & "-#-" & Trim(cisamb) & "-#-" & Trim(cisambkod) & "-#-" & Trim(gisamb) & "-#-" & Trim(gisambkod) & "-#-"
     End Function
 
     <WebMethod()>
     Public Shared Function Stokyukleme(ByVal barkodkodack As String, ByVal cikisambarno As String, ByVal girisambarno As String) As String
-        Dim eldenokut As String
+        Dim sonuc As String
         Dim SQLConnection As New SqlConnection
         Dim Dr As SqlDataReader
         Dim cmd As New SqlCommand
@@ -217,7 +217,7 @@ Partial Class _Default : Inherits System.Web.UI.Page
         Dim sorguwhere As String = ""
         Dim whereref As String = ""
         Dim dttajson As String = ""
-        Dim sayfasayi As String = ""
+        Dim ambartoplam As String = ""
         Dim sayfasayitoplam As String = ""
         Dim dttableson As New DataTable
         dttableson.Columns.Add("LOGICALREF", Type.GetType("System.String")).DefaultValue = "0"
@@ -268,7 +268,7 @@ Partial Class _Default : Inherits System.Web.UI.Page
                             miktarımız = 1
                         End Try
                     End If
-                    eldenokut = "<barkod>" & itemrefr & "<>" & unitlinerefr & "<>" & miktarımız.ToString.Replace(",", ".") & "<>"
+                    sonuc = "<barkod>" & itemrefr & "<>" & unitlinerefr & "<>" & miktarımız.ToString.Replace(",", ".") & "<>"
                     GoTo cikis
 
 
@@ -284,7 +284,7 @@ Partial Class _Default : Inherits System.Web.UI.Page
                 Loop
                 Dr.Close()
                 If ctrlserItem > 0 Then
-                    eldenokut = "<barkod>" & ctrlserItem & "<>" & 0 & "<>" & 1 & "<>"
+                    sonuc = "<barkod>" & ctrlserItem & "<>" & 0 & "<>" & 1 & "<>"
                     GoTo cikis
                 End If
                 sorguwhere = " AND (ITEM.CODE LIKE '%' + @ara + '%' OR ITEM.NAME LIKE '%' + @ara + '%')"
@@ -300,36 +300,36 @@ Partial Class _Default : Inherits System.Web.UI.Page
                 Dr.Close()
                 cmd.Parameters.Clear()
                 For i = 0 To dttableson.Rows.Count - 1
-                    sayfasayi = ("<table class=""table table-striped table-bordered display table-hover dataTableSylechild""><thead><tr style=""background-color: #CCCCCC;""><th style=""width:70%"">Ambar</th><th style=""width:30%"">Bakiye</th></tr></thead><tbody> ")
+                    ambartoplam = ("<table class=""table table-striped table-bordered display table-hover dataTableSylechild""><thead><tr style=""background-color: #CCCCCC;""><th style=""width:70%"">Ambar</th><th style=""width:30%"">Bakiye</th></tr></thead><tbody> ")
                     cmd.Connection = SQLConnection
                     cmd.CommandText = ("Select NR,NAME, AMBARTOPLAM=ISNULL((SELECT SUM(ONHAND) AS TOPLAM FROM " & sorgufirmalıdonemlıwiev & "_STINVTOT WITH(NOLOCK) WHERE (INVENNO = AMB.NR) AND (STOCKREF = '" & dttableson.Rows(i)("LOGICALREF") & "') AND (DATE_ > '19.05.1919') AND (DATE_ <= '" & Date.Now.Date & "')),'') FROM L_CAPIWHOUSE AMB Where AMB.FIRMNR='" & firmasec & "' ORDER BY AMB.LOGICALREF ASC")
                     Dr = cmd.ExecuteReader()
                     Do While Dr.Read()
-                        sayfasayi = sayfasayi & ("<tr style=""background-color: #FFFFFF;""><td>" & Dr.Item("NR") & "-" & Dr.Item("NAME") & "</td><td>" & Dr.Item("AMBARTOPLAM") & "</td></tr>")
+                        ambartoplam = ambartoplam & ("<tr style=""background-color: #FFFFFF;""><td>" & Dr.Item("NR") & "-" & Dr.Item("NAME") & "</td><td>" & Dr.Item("AMBARTOPLAM") & "</td></tr>")
                     Loop
                     Dr.Close()
-                    sayfasayi = sayfasayi & "</tbody></table>"
-                    dttableson.Rows(i)("ATOPLAM") = sayfasayi
+                    ambartoplam = ambartoplam & "</tbody></table>"
+                    dttableson.Rows(i)("ATOPLAM") = ambartoplam
                 Next
                 dttajson = DataTableToJson(dttableson)
 
                 SQLConnection.Close()
                 If dttajson <> "" Then
-                    eldenokut = "<cok>" & dttajson
+                    sonuc = "<cok>" & dttajson
                     GoTo cikis
                 End If
-                eldenokut = ""
+                sonuc = ""
                 GoTo cikis
             End If
         Catch ex As Exception
             SQLConnection.Close()
-            eldenokut = "<err>" & Err.Description
+            sonuc = "<err>" & Err.Description
             GoTo cikis
         End Try
-        eldenokut = ""
+        sonuc = ""
 cikis:
         SQLConnection.Close()
-        Return eldenokut
+        Return sonuc
     End Function
 
     <WebMethod()> _

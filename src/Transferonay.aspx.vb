@@ -1726,14 +1726,14 @@ Public Class Transferonay
     Public Shared Function saathesaplama(ByVal saatdegeri As Object) As String
         Dim sonuc As String
         Try
-            Dim killim As Integer = Hour(CDate(saatdegeri))
-            Dim kdklm As Integer = Minute(CDate(saatdegeri))
-            Dim ksnlm As Integer = Second(CDate(saatdegeri))
+            Dim saat As Integer = Hour(CDate(saatdegeri))
+            Dim dakika As Integer = Minute(CDate(saatdegeri))
+            Dim saniye As Integer = Second(CDate(saatdegeri))
 
-            killim = killim * 16777216
-            kdklm = kdklm * 65536
-            ksnlm = ksnlm * 256
-            Dim toplam As Integer = killim + kdklm + ksnlm
+            saat = saat * 16777216
+            dakika = dakika * 65536
+            saniye = saniye * 256
+            Dim toplam As Integer = saat + dakika + saniye
             sonuc = toplam
 
         Catch

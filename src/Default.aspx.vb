@@ -146,11 +146,9 @@ Partial Public Class _Default
 
     Public Shared Function DataTableToJson(ByVal dt As DataTable) As String
 
-        Dim rowSep = "{"
-        Dim sb = New StringBuilder()
 
         Dim ser = New JavaScriptSerializer()
-        ser.MaxJsonLength = 2147483644
+        ser.MaxJsonLength = Int32.MaxValue - 3
 
         Dim rows = New List(Of Dictionary(Of String, Object))()
         Dim row As Dictionary(Of String, Object)

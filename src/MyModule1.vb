@@ -49,9 +49,8 @@ Public Class MyModule1
             Dim RetVal As Integer
             ' Values longer than the 1023 characters that fit are cut off.
             Dim strBuf As New StringBuilder(1024)
-            Dim needle As String = ""
 
-            RetVal = GetPrivateProfileString(iSection, iKeyName, needle, strBuf, strBuf.Capacity, iFileName)
+            RetVal = GetPrivateProfileString(iSection, iKeyName, "", strBuf, strBuf.Capacity, iFileName)
             ReadINI = strBuf.ToString()
         Catch ex As Exception
             ReadINI = ""
@@ -64,7 +63,7 @@ Public Class MyModule1
     ''' </summary>
     Public Shared Sub WriteINI(ByVal iSection As String, ByVal iKeyName As String, ByVal iNewString As String, ByVal iFileName As String)
         Try
-            Dim T As String = WritePrivateProfileString(iSection, iKeyName, iNewString, iFileName)
+            WritePrivateProfileString(iSection, iKeyName, iNewString, iFileName)
         Catch ex As Exception
         End Try
     End Sub
@@ -236,7 +235,6 @@ Public Class MyModule1
             ObjectBaglan = False
             Exit Function
         End Try
-        Dim hata As String = ""
         Try
             ' If the firm or period is not numeric, CInt throws and the failure is logged.
             If lg.Login(object_user, object_password, CInt(firma), CInt(donem)) Then

@@ -100,10 +100,8 @@ Public Class Transfer
     End Function
 
     Public Shared Function DataTableToJson(ByVal dt As DataTable) As String
-        Dim json As String = "{"
-        Dim jsonSB As New StringBuilder
         Dim js = New JavaScriptSerializer()
-        js.MaxJsonLength = 2147483644
+        js.MaxJsonLength = Int32.MaxValue - 3
         Dim parentRow As Dictionary(Of String, Object)
         Dim objRows As New List(Of Dictionary(Of String, Object))()
         For Each row As Data.DataRow In dt.Rows

@@ -83,10 +83,8 @@ Public Class Transferonay
     End Function
 
     Public Shared Function DataTableToJson(ByVal dt As DataTable) As String
-        Dim jsonstring = "{"
-        Dim sbJson As New System.Text.StringBuilder()
         Dim jsSerializer As JavaScriptSerializer = New JavaScriptSerializer()
-        jsSerializer.MaxJsonLength = 2147483644
+        jsSerializer.MaxJsonLength = Int32.MaxValue - 3
         Dim rowsList As List(Of Dictionary(Of String, Object)) = New List(Of Dictionary(Of String, Object))
         For Each dr As DataRow In dt.Rows
             Dim row As Dictionary(Of String, Object) = New Dictionary(Of String, Object)

@@ -43,8 +43,6 @@ Public Class parametre
     End Sub
 
     Public Shared Function DataTableToJson(dt As DataTable) As String
-        Dim json As String = "{"
-        Dim jsonString As New StringBuilder()
         Dim serializer As New JavaScriptSerializer()
         serializer.MaxJsonLength = Int32.MaxValue - 3
         Dim rowList As New List(Of Dictionary(Of String, Object))()

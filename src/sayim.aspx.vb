@@ -76,8 +76,6 @@ Public Class sayim
         End Try
     End Function
     Public Shared Function DataTableToJson(dt As DataTable) As String
-        Dim str As String = "{"
-        Dim sb = New StringBuilder()
         Dim serializer As JavaScriptSerializer = New JavaScriptSerializer()
         serializer.MaxJsonLength = Int32.MaxValue - 3
 

@@ -69,12 +69,10 @@ Public Class sayimfis
     End Function
 
     Public Shared Function DataTableToJson(ByVal dt As DataTable) As String
-        Dim startBracket As String = "{"
-        Dim strFields = New StringBuilder()
         Dim rowFields As Dictionary(Of String, Object)
 
         Dim js = New JavaScriptSerializer()
-        js.MaxJsonLength = 2147483644
+        js.MaxJsonLength = Int32.MaxValue - 3
 
         ' row fields
         Dim rows = New List(Of Dictionary(Of String, Object))()

@@ -46,7 +46,7 @@ Partial Public Class _Default
             mySqlCommandRST.ExecuteNonQuery()
         End If
 
-        Dim donusfislimiti As Integer = 0
+        Dim sifirmiktar As Integer = 0
         mySqlCommandRST.Connection = mySqlConnectionRST
         mySqlCommandRST.CommandText = "SELECT ID, ISNULL(MIKTAR,'0') AS MIKTAR FROM DEPOTRANS WHERE TRACKTYPE IN(1,2) AND DRM=0 AND SESREF=@sesref"
         mySqlCommandRST.Parameters.Clear()
@@ -54,50 +54,50 @@ Partial Public Class _Default
         myReader = mySqlCommandRST.ExecuteReader
         Do While myReader.Read
             If CDbl(myReader("MIKTAR")) <= 0 Then
-                donusfislimiti = 1
+                sifirmiktar = 1
             End If
         Loop
         myReader.Close()
 
-        If donusfislimiti = 1 Then
+        If sifirmiktar = 1 Then
             mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
         End If
 
-        Dim serilotvar As Integer = 0
-        Dim ornekseri1 As Double = 0
-        Dim ornekserisayisi As Double = 0
-        Dim serino As New List(Of String)
+        Dim lotdurum As Integer = 0
+        Dim depomik As Double = 0
+        Dim ambarmik As Double = 0
+        Dim depofistakip As New List(Of String)
         Dim itemref As New List(Of String)
-        Dim serififodearray As Double = 0
-        Dim serilotvarmi As String = "0"
+        Dim ambmik As Double = 0
+        Dim lotkul As String = "0"
         If Mid(kulyet, 4, 1) = "1" Then
-            serilotvarmi = "3"
+            lotkul = "3"
         Else
-            serilotvarmi = "0"
+            lotkul = "0"
         End If
 
-        If serilotvarmi = "0" Then
+        If lotkul = "0" Then
             mySqlCommandRST.Connection = mySqlConnectionRST
             mySqlCommandRST.CommandText = "SELECT ID, ISNULL(MIKTAR,'0') AS MIKTAR,ITEMREF FROM DEPOTRANS WHERE TRACKTYPE IN(1,2) AND DRM=0 AND SESREF=@sesref"
             mySqlCommandRST.Parameters.Clear()
             mySqlCommandRST.Parameters.AddWithValue("@sesref", If(sesref, ""))
             myReader = mySqlCommandRST.ExecuteReader
             Do While myReader.Read
-                ornekseri1 = ornekseri1 + myReader("MIKTAR")
-                serino.Add(myReader("ID"))
+                depomik = depomik + myReader("MIKTAR")
+                depofistakip.Add(myReader("ID"))
                 itemref.Add(myReader("ITEMREF"))
-                serilotvar = 1
+                lotdurum = 1
             Loop
             myReader.Close()
 
-            For b As Integer = 0 To serino.Count - 1
+            For b As Integer = 0 To depofistakip.Count - 1
                 mySqlCommandRST.Connection = mySqlConnectionRST
                 mySqlCommandRST.CommandText = "SELECT ISNULL(SUM(MIKTAR),'0') AS MIKTAR FROM DEPOSERILOT WHERE DTRANSREF=@dtransref"
                 mySqlCommandRST.Parameters.Clear()
-                mySqlCommandRST.Parameters.AddWithValue("@dtransref", serino.Item(b).ToString())
+                mySqlCommandRST.Parameters.AddWithValue("@dtransref", depofistakip.Item(b).ToString())
                 myReader = mySqlCommandRST.ExecuteReader
                 Do While myReader.Read
-                    ornekserisayisi = ornekserisayisi + myReader("MIKTAR")
+                    ambarmik = ambarmik + myReader("MIKTAR")
                 Loop
                 myReader.Close()
 
@@ -108,21 +108,21 @@ Partial Public Class _Default
                 mySqlCommandLogo.Parameters.AddWithValue("@invenno", Split(ambar1, ",")(0))
                 myReader = mySqlCommandLogo.ExecuteReader
                 Do While myReader.Read
-                    serififodearray = serififodearray + myReader("KMIKTAR")
+                    ambmik = ambmik + myReader("KMIKTAR")
                 Loop
                 myReader.Close()
 
             Next
 
-            If serilotvar = 1 And ornekserisayisi > serififodearray Then
+            If lotdurum = 1 And ambarmik > ambmik Then
                 Log_FisErrorYaz("Logo Seri/Lot Miktarlarında eksikler var. İşlem Durduruldu.")
 
                 mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Logo Seri/Lot Miktarlarında eksikler var. İşlem Durduruldu."
-            ElseIf serilotvar = 1 And ornekserisayisi <> ornekseri1 Then
+            ElseIf lotdurum = 1 And ambarmik <> depomik Then
                 mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
-            ElseIf serilotvar = 1 And ornekserisayisi <= 0 Then
+            ElseIf lotdurum = 1 And ambarmik <= 0 Then
                 mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
-            ElseIf serilotvar = 1 And ornekseri1 <= 0 Then
+            ElseIf lotdurum = 1 And depomik <= 0 Then
                 mySqlConnectionLOGO.Close() : mySqlConnectionRST.Close() : Return "<serierr>Seri/Lot numaralarında eksikler var. İşlem Durduruldu."
             End If
         End If
@@ -185,7 +185,7 @@ Partial Public Class _Default
             userindexaylik = "1"
         End Try
 
-        If serilotvarmi = "0" Then
+        If lotkul = "0" Then
             Dim writer As New StringWriter(New System.Text.StringBuilder)
             Dim xmlWriter As New XmlTextWriter(writer)
             xmlWriter.WriteStartDocument(True)
@@ -241,11 +241,11 @@ Partial Public Class _Default
                 Dim forunitqty3 As Double = 0
                 Dim forunitqty4 As Double = 0
                 Dim L_sourceref As String = ""
-                Dim L_desspref As String = ""
-                Dim L_slcode As String = ""
-                Dim L_slexpref As String = ""
+                Dim L_sltransref As String = ""
+                Dim L_slref As String = ""
+                Dim L_sltype As String = ""
                 Dim L_dateexp As Date = "21-12-" & Now.Year
-                Dim seritoplam As New List(Of String)
+                Dim serilotrefler As New List(Of String)
                 Dim serimiktar As New List(Of Double)
                 xmlWriter.WriteStartElement("TRANSACTIONS")
                 For a As Integer = 0 To fisDataTable.Rows.Count - 1
@@ -298,7 +298,7 @@ Partial Public Class _Default
                     xmlWriter.WriteElementString("UNIT_CONV1", rakamvn(L_unitqty1))
                     xmlWriter.WriteElementString("UNIT_CONV2", rakamvn(L_unitqty2))
                     xmlWriter.WriteElementString("EDT_CURR", "1")
-                    seritoplam.Clear()
+                    serilotrefler.Clear()
                     serimiktar.Clear()
                     uniqueIDyaz = 0
                     mySqlCommandRST.Connection = mySqlConnectionRST
@@ -307,18 +307,18 @@ Partial Public Class _Default
                     mySqlCommandRST.Parameters.AddWithValue("@dtransref", fisDataTable.Rows(a).Item("ID"))
                     myReader = mySqlCommandRST.ExecuteReader
                     Do While myReader.Read
-                        seritoplam.Add(myReader("SLTRANSREF"))
+                        serilotrefler.Add(myReader("SLTRANSREF"))
                         serimiktar.Add(myReader("MIKTAR"))
                     Loop
                     myReader.Close()
 
                     xmlWriter.WriteStartElement("SL_DETAILS")
 
-                    For s As Integer = 0 To seritoplam.Count - 1
+                    For s As Integer = 0 To serilotrefler.Count - 1
                         L_sourceref = "0"
-                        L_desspref = "0"
-                        L_slcode = "0"
-                        L_slexpref = ""
+                        L_sltransref = "0"
+                        L_slref = "0"
+                        L_sltype = ""
                         L_dateexp = "21-12-" & Now.Year
 
                         L_slunitqty1 = 0
@@ -333,18 +333,18 @@ Partial Public Class _Default
                         mySqlCommandLogo.Connection = mySqlConnectionLOGO
                         mySqlCommandLogo.CommandText = "SELECT * FROM " & sorgufirmalıdonemlı & "_SLTRANS WITH(NOLOCK) WHERE LOGICALREF=@slref"
                         mySqlCommandLogo.Parameters.Clear()
-                        mySqlCommandLogo.Parameters.AddWithValue("@slref", seritoplam(s).ToString())
+                        mySqlCommandLogo.Parameters.AddWithValue("@slref", serilotrefler(s).ToString())
                         myReader = mySqlCommandLogo.ExecuteReader
                         Do While myReader.Read
                             L_sourceref = myReader("STTRANSREF")
-                            L_desspref = myReader("LOGICALREF")
-                            L_slcode = myReader("SLREF")
+                            L_sltransref = myReader("LOGICALREF")
+                            L_slref = myReader("SLREF")
                             L_dateexp = myReader("EXPDATE")
-                            L_slexpref = myReader("SLTYPE")
+                            L_sltype = myReader("SLTYPE")
                         Loop
                         myReader.Close()
 
-                        If L_slexpref = "1" Then
+                        If L_sltype = "1" Then
                             L_slunitqty1 = (serimiktar(s) / L_uconv1) * L_uconv2
                             L_slunitqty2 = (serimiktar(s) / L_uconv1) * L_uconv2
                             forunitqty = serimiktar(s)
@@ -352,7 +352,7 @@ Partial Public Class _Default
                             forunitqty2 = 0
                             forunitqty3 = serimiktar(s)
                             forunitqty4 = (serimiktar(s) / L_uconv1) * L_uconv2
-                        ElseIf L_slexpref = "2" Then
+                        ElseIf L_sltype = "2" Then
                             L_slunitqty1 = 1
                             L_slunitqty2 = 1
                             forunitqty = 1
@@ -366,7 +366,7 @@ Partial Public Class _Default
                         mySqlCommandRST.Connection = mySqlConnectionRST
                         mySqlCommandRST.CommandText = "SELECT SERILOT FROM DEPOSERILOT WHERE SLTRANSREF=@sltransref"
                         mySqlCommandRST.Parameters.Clear()
-                        mySqlCommandRST.Parameters.AddWithValue("@sltransref", seritoplam(s).ToString())
+                        mySqlCommandRST.Parameters.AddWithValue("@sltransref", serilotrefler(s).ToString())
                         myReader = mySqlCommandRST.ExecuteReader
                         Do While myReader.Read
                             serioku = myReader("SERILOT")
@@ -375,11 +375,11 @@ Partial Public Class _Default
 
                         xmlWriter.WriteStartElement("SERIAL_LOT_TRN")
                         xmlWriter.WriteElementString("SOURCE_MT_REFERENCE", L_sourceref)
-                        xmlWriter.WriteElementString("SOURCE_SLT_REFERENCE", L_desspref)
+                        xmlWriter.WriteElementString("SOURCE_SLT_REFERENCE", L_sltransref)
                         xmlWriter.WriteElementString("SOURCE_QUANTITY", rakamvn(L_slunitqty2))
                         xmlWriter.WriteElementString("IOCODE", "3")
                         xmlWriter.WriteElementString("SOURCE_WH", CInt(Split(ambar1, ",")(0)))
-                        xmlWriter.WriteElementString("SL_TYPE", L_slexpref)
+                        xmlWriter.WriteElementString("SL_TYPE", L_sltype)
                         xmlWriter.WriteElementString("SL_CODE", serioku)
                         xmlWriter.WriteElementString("MU_QUANTITY", rakamvn(L_slunitqty2))
                         xmlWriter.WriteElementString("UNIT_CODE", fisDataTable.Rows(a).Item("BIRIM"))
@@ -418,9 +418,9 @@ Partial Public Class _Default
         End If
 
         Dim fisref As String = "0"
-        If serilotvarmi = "0" And donusmesaj = "" Or serilotvarmi = "3" Then
+        If lotkul = "0" And donusmesaj = "" Or lotkul = "3" Then
             mySqlCommandRST.Connection = mySqlConnectionRST
-            mySqlCommandRST.CommandText = "INSERT INTO DEPOTRANSFIS VALUES('" & fisnumarasi & "',@isyeri2,@ambar2,@isyeri1,@ambar1,@tedcode,@tedname,'" & Format(tariht.Day, "00") & "-" & Format(tariht.Month, "00") & "-" & tariht.Year & " " & Format(Now.Hour, "00") & ":" & Format(Now.Minute, "00") & "',@carikodu,@caricari,@cariref,@ted,@tal,@sesref,'" & serilotvarmi & "',@aciklama); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
+            mySqlCommandRST.CommandText = "INSERT INTO DEPOTRANSFIS VALUES('" & fisnumarasi & "',@isyeri2,@ambar2,@isyeri1,@ambar1,@tedcode,@tedname,'" & Format(tariht.Day, "00") & "-" & Format(tariht.Month, "00") & "-" & tariht.Year & " " & Format(Now.Hour, "00") & ":" & Format(Now.Minute, "00") & "',@carikodu,@caricari,@cariref,@ted,@tal,@sesref,'" & lotkul & "',@aciklama); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
             mySqlCommandRST.Parameters.Clear()
             mySqlCommandRST.Parameters.AddWithValue("@isyeri2", If(isyeri2, ""))
             mySqlCommandRST.Parameters.AddWithValue("@ambar2", If(ambar2, ""))

@@ -42,18 +42,18 @@ Partial Public Class _Default
             mySqlcommand1.ExecuteNonQuery()
         End If
         'Sıfır Miktarlı Satırları Tespit Ediyoruz!
-        Dim popvar As Integer = 0
+        Dim sifirmiktar As Integer = 0
         mySqlcommand1.Connection = sqlconn1
         mySqlcommand1.CommandText = "SELECT ID, ISNULL(MIKTAR,'0') AS MIKTAR FROM DEPOTRANS WHERE TRACKTYPE IN(1,2) AND DRM=0 AND SESREF=@sesref"
         mySqlcommand1.Parameters.Clear()
         mySqlcommand1.Parameters.AddWithValue("@sesref", If(sesref, ""))
         mySqlDataReader = mySqlcommand1.ExecuteReader()
         While mySqlDataReader.Read()
-            If CDbl(mySqlDataReader("MIKTAR")) <= 0 Then popvar = 1
+            If CDbl(mySqlDataReader("MIKTAR")) <= 0 Then sifirmiktar = 1
         End While
         mySqlDataReader.Close()
         mySqlcommand1.Parameters.Clear()
-        If popvar = 1 Then
+        If sifirmiktar = 1 Then
             Log_FisErrorYaz("Miktarı sıfır olan satırlar var. İşlem Durduruldu.")
             sqlconn.Close() : sqlconn1.Close() : Return "<serierr>Miktarı sıfır olan satırlar var. İşlem Durduruldu."
         End If
@@ -225,38 +225,38 @@ Partial Public Class _Default
             Dim seriliotlineno As Integer = 0
             Dim ambline As String = ""
             Dim carpan As Double = 1
-            Dim caclc As Double = 1
-            Dim remamount As Double = 0
-            Dim remlnunitamnt As Double = 0
-            Dim remlnunitamnt2 As Double = 0
-            Dim slyol, slyol2, sltranslog2, slttype As String
-            slyol = "" : slyol2 = "" : sltranslog2 = "" : slttype = ""
+            Dim carpan2 As Double = 1
+            Dim satirmiktar As Double = 0
+            Dim satiruinfo1 As Double = 0
+            Dim satiruinfo2 As Double = 0
+            Dim cikissatirref, yenisltransref, girissatirref, slttype As String
+            cikissatirref = "" : yenisltransref = "" : girissatirref = "" : slttype = ""
             Dim sonkgun As Date = "21-12-" & Now.Year
             Dim seriliotfili As New List(Of String), seriliotmiktar As New List(Of Double)
             For i12 As Integer = 0 To dt.Rows.Count - 1
                 carpan = 1
-                caclc = 1
-                remamount = 0
+                carpan2 = 1
+                satirmiktar = 0
                 mySqlcommand.Connection = sqlconn
                 mySqlcommand.CommandText = "SELECT UNIT.LOGICALREF AS UNITLOGICALREF,UNIT.CODE AS UNITCODE,UNIT.NAME AS UNITNAME,UNIT.UNITSETREF AS UNITUNITSETREF,UNIT.LINENR AS UNITLINENR,ITMU.LOGICALREF AS ITMULOGICALREF,ISNULL(ITMU.CONVFACT1,UNIT.CONVFACT1) AS ITMUCONVFACT1,ISNULL(ITMU.CONVFACT2,UNIT.CONVFACT2) AS ITMUCONVFACT2  FROM " & sorgufirmalı & "_UNITSETL UNIT WITH(NOLOCK)  LEFT OUTER JOIN " & sorgufirmalı & "_ITMUNITA ITMU WITH(NOLOCK) ON (UNIT.LOGICALREF  =  ITMU.UNITLINEREF AND ITMU.ITEMREF='" & dt.Rows(i12)("LOGICALREF") & "') WHERE UNIT.LOGICALREF='" & dt.Rows(i12)("BIRIMREF") & "'"
                 mySqlDataReader = mySqlcommand.ExecuteReader()
                 While mySqlDataReader.Read()
                     carpan = CDbl(mySqlDataReader("ITMUCONVFACT1"))
-                    caclc = CDbl(mySqlDataReader("ITMUCONVFACT2"))
+                    carpan2 = CDbl(mySqlDataReader("ITMUCONVFACT2"))
                 End While
                 mySqlDataReader.Close()
                 If dt.Rows(i12)("TRACKTYPE") = "1" Then
-                    remamount = CDbl(dt.Rows(i12)("MIKTAR"))
-                    remlnunitamnt = CDbl(dt.Rows(i12)("MIKTAR"))
-                    remlnunitamnt2 = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * caclc
+                    satirmiktar = CDbl(dt.Rows(i12)("MIKTAR"))
+                    satiruinfo1 = CDbl(dt.Rows(i12)("MIKTAR"))
+                    satiruinfo2 = CDbl(dt.Rows(i12)("MIKTAR")) / carpan * carpan2
                 ElseIf dt.Rows(i12)("TRACKTYPE") = "2" Then
-                    remamount = CDbl(dt.Rows(i12)("MIKTAR")) * carpan / caclc
-                    remlnunitamnt = carpan
-                    remlnunitamnt2 = caclc
+                    satirmiktar = CDbl(dt.Rows(i12)("MIKTAR")) * carpan / carpan2
+                    satiruinfo1 = carpan
+                    satiruinfo2 = carpan2
                 Else
-                    remamount = CDbl(dt.Rows(i12)("MIKTAR"))
-                    remlnunitamnt = carpan
-                    remlnunitamnt2 = caclc
+                    satirmiktar = CDbl(dt.Rows(i12)("MIKTAR"))
+                    satiruinfo1 = carpan
+                    satiruinfo2 = carpan2
                 End If
 
                 satirno = satirno + 1
@@ -271,11 +271,11 @@ Partial Public Class _Default
                 ambline = Replace(ambline, "<GIRISAMBAR>", tamsayi(Split(ambar2, ",")(0)))
                 ambline = Replace(ambline, "<CIKISFABRIKANO>", "0")
                 ambline = Replace(ambline, "<STOKFISREF>", slgirisref)
-                ambline = Replace(ambline, "<MIKTAR>", rakamvn(remamount))
+                ambline = Replace(ambline, "<MIKTAR>", rakamvn(satirmiktar))
                 ambline = Replace(ambline, "<BIRIMREF>", dt.Rows(i12)("BIRIMREF"))
                 ambline = Replace(ambline, "<BIRIMSETREF>", dt.Rows(i12)("UNITSETREF"))
-                ambline = Replace(ambline, "<UINFO1>", rakamvn(remlnunitamnt))
-                ambline = Replace(ambline, "<UINFO2>", rakamvn(remlnunitamnt2))
+                ambline = Replace(ambline, "<UINFO1>", rakamvn(satiruinfo1))
+                ambline = Replace(ambline, "<UINFO2>", rakamvn(satiruinfo2))
                 ambline = Replace(ambline, "<CARIREF>", tamsayi(cariref))
                 ambline = Replace(ambline, "<AY>", transtar.Month)
                 ambline = Replace(ambline, "<YIL>", transtar.Year)
@@ -287,7 +287,7 @@ Partial Public Class _Default
                 Try
                     mySqlDataReader = mySqlcommand.ExecuteReader()
                     While mySqlDataReader.Read()
-                        slyol = mySqlDataReader("SCOPE_ID_COLUMN")
+                        cikissatirref = mySqlDataReader("SCOPE_ID_COLUMN")
                     End While
                     mySqlDataReader.Close()
                 Catch
@@ -295,7 +295,7 @@ Partial Public Class _Default
                     Log_FisErrorYaz("Çıkış:  " + Err.Description)
                     islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Çıkış: " + Err.Description
                 End Try
-                If slyol = "" Then
+                If cikissatirref = "" Then
                     Log_FisErrorYaz("Çıkış:  " + "Fiş İşlenmedi")
                     islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Çıkış: " + "Fiş İşlenmedi"
                 End If
@@ -311,11 +311,11 @@ Partial Public Class _Default
                 ambline = Replace(ambline, "<GIRISAMBAR>", tamsayi(Split(ambar1, ",")(0)))
                 ambline = Replace(ambline, "<CIKISFABRIKANO>", "0")
                 ambline = Replace(ambline, "<STOKFISREF>", slgirisref)
-                ambline = Replace(ambline, "<MIKTAR>", rakamvn(remamount))
+                ambline = Replace(ambline, "<MIKTAR>", rakamvn(satirmiktar))
                 ambline = Replace(ambline, "<BIRIMREF>", dt.Rows(i12)("BIRIMREF"))
                 ambline = Replace(ambline, "<BIRIMSETREF>", dt.Rows(i12)("UNITSETREF"))
-                ambline = Replace(ambline, "<UINFO1>", rakamvn(remlnunitamnt))
-                ambline = Replace(ambline, "<UINFO2>", rakamvn(remlnunitamnt2))
+                ambline = Replace(ambline, "<UINFO1>", rakamvn(satiruinfo1))
+                ambline = Replace(ambline, "<UINFO2>", rakamvn(satiruinfo2))
                 ambline = Replace(ambline, "<CARIREF>", tamsayi(cariref))
                 ambline = Replace(ambline, "<AY>", transtar.Month)
                 ambline = Replace(ambline, "<YIL>", transtar.Year)
@@ -326,7 +326,7 @@ Partial Public Class _Default
                 Try
                     mySqlDataReader = mySqlcommand.ExecuteReader()
                     While mySqlDataReader.Read()
-                        sltranslog2 = mySqlDataReader("SCOPE_ID_COLUMN")
+                        girissatirref = mySqlDataReader("SCOPE_ID_COLUMN")
                     End While
                     mySqlDataReader.Close()
                 Catch
@@ -334,7 +334,7 @@ Partial Public Class _Default
                     Log_FisErrorYaz("Giriş:  " + Err.Description)
                     islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + Err.Description
                 End Try
-                If sltranslog2 = "" Then
+                If girissatirref = "" Then
                     Log_FisErrorYaz("Giriş:  " + "Fiş İşlenmedi")
                     islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>Giriş: " + "Fiş İşlenmedi"
                 End If
@@ -350,9 +350,9 @@ Partial Public Class _Default
                 mySqlDataReader.Close()
                 For i8 As Integer = 0 To seriliotfili.Count - 1
                     Dim insttline As String = "0", instranslog As String = "0", slref As String = "0"
-                    Dim remainmnt As Double = 0, remainmnt2 As Double = 0
-                    Dim uinfo1qw As Double = 0, uinfo2qw As Double = 0, nextamount As Double = 0
-                    Dim outcost As Double = 0, outcostcur As Double = 0
+                    Dim inslamount As Double = 0, mainamount As Double = 0
+                    Dim lotmiktar As Double = 0, lotuinfo1 As Double = 0, lotuinfo2 As Double = 0
+                    Dim lotremamount As Double = 0, lotremlnunitamnt As Double = 0
                     seriliotlineno = seriliotlineno + 1
                     mySqlcommand.Connection = sqlconn
                     mySqlcommand.CommandText = "SELECT * FROM " & sorgufirmalıdonemlı & "_SLTRANS WITH(NOLOCK) WHERE LOGICALREF='" & seriliotfili(i8).ToString & "'"
@@ -366,30 +366,30 @@ Partial Public Class _Default
                     End While
                     mySqlDataReader.Close()
                     If slttype = "1" Then
-                        remainmnt = seriliotmiktar(i8) / carpan * caclc
-                        remainmnt2 = seriliotmiktar(i8) / carpan * caclc
-                        uinfo1qw = seriliotmiktar(i8)
-                        outcost = 0
-                        outcostcur = 0
-                        uinfo2qw = seriliotmiktar(i8)
-                        nextamount = seriliotmiktar(i8) / carpan * caclc
+                        inslamount = seriliotmiktar(i8) / carpan * carpan2
+                        mainamount = seriliotmiktar(i8) / carpan * carpan2
+                        lotmiktar = seriliotmiktar(i8)
+                        lotremamount = 0
+                        lotremlnunitamnt = 0
+                        lotuinfo1 = seriliotmiktar(i8)
+                        lotuinfo2 = seriliotmiktar(i8) / carpan * carpan2
                     ElseIf slttype = "2" Then
-                        remainmnt = 1
-                        remainmnt2 = 1
-                        uinfo1qw = 1
-                        outcost = 0
-                        outcostcur = 0
-                        uinfo2qw = 1
-                        nextamount = 1
+                        inslamount = 1
+                        mainamount = 1
+                        lotmiktar = 1
+                        lotremamount = 0
+                        lotremlnunitamnt = 0
+                        lotuinfo1 = 1
+                        lotuinfo2 = 1
                     End If
                     Dim inslog As String = My.Resources.SLTRANS
                     inslog = Replace(inslog, "<VERITABANI>", sqllogoveritabanial)
                     inslog = Replace(inslog, "<FIRMADONEM>", sorgufirmalıdonemlı)
                     inslog = Replace(inslog, "<STFISREF>", slgirisref)
-                    inslog = Replace(inslog, "<STLINEREF>", slyol)
+                    inslog = Replace(inslog, "<STLINEREF>", cikissatirref)
                     inslog = Replace(inslog, "<INTRANSREF>", insttline)
                     inslog = Replace(inslog, "<INSLTRANSREF>", instranslog)
-                    inslog = Replace(inslog, "<INSLAMOUNT>", rakamvn(remainmnt))
+                    inslog = Replace(inslog, "<INSLAMOUNT>", rakamvn(inslamount))
                     inslog = Replace(inslog, "<SIRANO>", seriliotlineno)
                     inslog = Replace(inslog, "<STOKREF>", dt.Rows(i12)("LOGICALREF"))
                     inslog = Replace(inslog, "<TARIH>", Format(transtar.Day, "00") + "-" + Format(transtar.Month, "00") + "-" + transtar.Year.ToString)
@@ -398,13 +398,13 @@ Partial Public Class _Default
                     inslog = Replace(inslog, "<FISTYPE>", "25")
                     inslog = Replace(inslog, "<SLTYPE>", slttype)
                     inslog = Replace(inslog, "<SLREF>", slref)
-                    inslog = Replace(inslog, "<MAINAMOUNT>", rakamvn(remainmnt2))
+                    inslog = Replace(inslog, "<MAINAMOUNT>", rakamvn(mainamount))
                     inslog = Replace(inslog, "<BIRIMREF>", dt.Rows(i12)("BIRIMREF"))
-                    inslog = Replace(inslog, "<MIKTAR>", rakamvn(uinfo1qw))
+                    inslog = Replace(inslog, "<MIKTAR>", rakamvn(lotmiktar))
                     inslog = Replace(inslog, "<REMAMOUNT>", "0")
                     inslog = Replace(inslog, "<REMLNUNITAMNT>", "0")
-                    inslog = Replace(inslog, "<UINFO1>", rakamvn(uinfo2qw))
-                    inslog = Replace(inslog, "<UINFO2>", rakamvn(nextamount))
+                    inslog = Replace(inslog, "<UINFO1>", rakamvn(lotuinfo1))
+                    inslog = Replace(inslog, "<UINFO2>", rakamvn(lotuinfo2))
                     inslog = Replace(inslog, "<SONKULTARIH>", Format(sonkgun.Day, "00") + "-" + Format(sonkgun.Month, "00") + "-" + sonkgun.Year.ToString)
                     inslog = Replace(inslog, "<OUTCOST>", "0")
                     inslog = Replace(inslog, "<OUTCOSTCURR>", "0")
@@ -413,11 +413,11 @@ Partial Public Class _Default
                     inslog = Replace(inslog, "<GUID>", Guid.NewGuid.ToString)
                     mySqlcommand.Connection = sqlconn
                     mySqlcommand.CommandText = inslog
-                    slyol2 = "0"
+                    yenisltransref = "0"
                     Try
                         mySqlDataReader = mySqlcommand.ExecuteReader()
                         While mySqlDataReader.Read()
-                            slyol2 = mySqlDataReader("SCOPE_ID_COLUMN")
+                            yenisltransref = mySqlDataReader("SCOPE_ID_COLUMN")
                         End While
                         mySqlDataReader.Close()
                     Catch
@@ -426,7 +426,7 @@ Partial Public Class _Default
                         islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Çıkış: " + Err.Description
                     End Try
 
-                    If slyol2 = "" Then
+                    If yenisltransref = "" Then
                         Log_FisErrorYaz("SeriLot Çıkış:  " + "Serilot İşlenmedi")
                         islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Çıkış: " + "Serilot İşlenmedi"
                     End If
@@ -435,11 +435,11 @@ Partial Public Class _Default
                     mySqlcommand1.CommandText = "UPDATE DEPOSERILOT SET OUTLFISREF='1' WHERE SLTRANSREF='" & seriliotfili(i8).ToString & "' AND DTRANSREF='" & dt.Rows(i12)("ID") & "'"
                     mySqlcommand1.ExecuteNonQuery()
                     'SLTRANS DÜZELTME-LOGO
-                    Transferonay.sltransduzelt(slyol2, sqlconn, mySqlcommand)
+                    Transferonay.sltransduzelt(yenisltransref, sqlconn, mySqlcommand)
                     'LOGO GİRİŞ EKLEME
                     insttline = "0" : instranslog = "0" : slref = "0"
                     mySqlcommand.Connection = sqlconn
-                    mySqlcommand.CommandText = "SELECT * FROM " & sorgufirmalıdonemlı & "_SLTRANS WITH(NOLOCK) WHERE LOGICALREF='" & slyol2 & "'"
+                    mySqlcommand.CommandText = "SELECT * FROM " & sorgufirmalıdonemlı & "_SLTRANS WITH(NOLOCK) WHERE LOGICALREF='" & yenisltransref & "'"
                     mySqlDataReader = mySqlcommand.ExecuteReader()
                     While mySqlDataReader.Read()
                         insttline = mySqlDataReader("STTRANSREF")
@@ -450,30 +450,30 @@ Partial Public Class _Default
                     End While
                     mySqlDataReader.Close()
                     If slttype = "1" Then
-                        remainmnt = seriliotmiktar(i8) / carpan * caclc
-                        remainmnt2 = seriliotmiktar(i8) / carpan * caclc
-                        uinfo1qw = seriliotmiktar(i8)
-                        outcost = seriliotmiktar(i8) / carpan * caclc
-                        outcostcur = seriliotmiktar(i8)
-                        uinfo2qw = seriliotmiktar(i8)
-                        nextamount = seriliotmiktar(i8) / carpan * caclc
+                        inslamount = seriliotmiktar(i8) / carpan * carpan2
+                        mainamount = seriliotmiktar(i8) / carpan * carpan2
+                        lotmiktar = seriliotmiktar(i8)
+                        lotremamount = seriliotmiktar(i8) / carpan * carpan2
+                        lotremlnunitamnt = seriliotmiktar(i8)
+                        lotuinfo1 = seriliotmiktar(i8)
+                        lotuinfo2 = seriliotmiktar(i8) / carpan * carpan2
                     ElseIf slttype = "2" Then
-                        remainmnt = 1
-                        remainmnt2 = 1
-                        uinfo1qw = 1
-                        outcost = 1
-                        outcostcur = 1
-                        uinfo2qw = 1
-                        nextamount = 1
+                        inslamount = 1
+                        mainamount = 1
+                        lotmiktar = 1
+                        lotremamount = 1
+                        lotremlnunitamnt = 1
+                        lotuinfo1 = 1
+                        lotuinfo2 = 1
                     End If
                     inslog = My.Resources.SLTRANS
                     inslog = Replace(inslog, "<VERITABANI>", sqllogoveritabanial)
                     inslog = Replace(inslog, "<FIRMADONEM>", sorgufirmalıdonemlı)
                     inslog = Replace(inslog, "<STFISREF>", slgirisref)
-                    inslog = Replace(inslog, "<STLINEREF>", sltranslog2)
+                    inslog = Replace(inslog, "<STLINEREF>", girissatirref)
                     inslog = Replace(inslog, "<INTRANSREF>", insttline)
                     inslog = Replace(inslog, "<INSLTRANSREF>", instranslog)
-                    inslog = Replace(inslog, "<INSLAMOUNT>", rakamvn(remainmnt))
+                    inslog = Replace(inslog, "<INSLAMOUNT>", rakamvn(inslamount))
                     inslog = Replace(inslog, "<SIRANO>", seriliotlineno)
                     inslog = Replace(inslog, "<STOKREF>", dt.Rows(i12)("LOGICALREF"))
                     inslog = Replace(inslog, "<TARIH>", Format(transtar.Day, "00") + "-" + Format(transtar.Month, "00") + "-" + transtar.Year.ToString)
@@ -482,13 +482,13 @@ Partial Public Class _Default
                     inslog = Replace(inslog, "<FISTYPE>", "25")
                     inslog = Replace(inslog, "<SLTYPE>", slttype)
                     inslog = Replace(inslog, "<SLREF>", slref)
-                    inslog = Replace(inslog, "<MAINAMOUNT>", rakamvn(remainmnt2))
+                    inslog = Replace(inslog, "<MAINAMOUNT>", rakamvn(mainamount))
                     inslog = Replace(inslog, "<BIRIMREF>", dt.Rows(i12)("BIRIMREF"))
-                    inslog = Replace(inslog, "<MIKTAR>", rakamvn(uinfo1qw))
-                    inslog = Replace(inslog, "<REMAMOUNT>", rakamvn(outcost))
-                    inslog = Replace(inslog, "<REMLNUNITAMNT>", rakamvn(outcostcur))
-                    inslog = Replace(inslog, "<UINFO1>", rakamvn(uinfo2qw))
-                    inslog = Replace(inslog, "<UINFO2>", rakamvn(nextamount))
+                    inslog = Replace(inslog, "<MIKTAR>", rakamvn(lotmiktar))
+                    inslog = Replace(inslog, "<REMAMOUNT>", rakamvn(lotremamount))
+                    inslog = Replace(inslog, "<REMLNUNITAMNT>", rakamvn(lotremlnunitamnt))
+                    inslog = Replace(inslog, "<UINFO1>", rakamvn(lotuinfo1))
+                    inslog = Replace(inslog, "<UINFO2>", rakamvn(lotuinfo2))
                     inslog = Replace(inslog, "<SONKULTARIH>", Format(sonkgun.Day, "00") + "-" + Format(sonkgun.Month, "00") + "-" + sonkgun.Year.ToString)
                     inslog = Replace(inslog, "<OUTCOST>", "0")
                     inslog = Replace(inslog, "<OUTCOSTCURR>", "0")
@@ -497,11 +497,11 @@ Partial Public Class _Default
                     inslog = Replace(inslog, "<GUID>", Guid.NewGuid.ToString)
                     mySqlcommand.Connection = sqlconn
                     mySqlcommand.CommandText = inslog
-                    slyol2 = "0"
+                    yenisltransref = "0"
                     Try
                         mySqlDataReader = mySqlcommand.ExecuteReader()
                         While mySqlDataReader.Read()
-                            slyol2 = mySqlDataReader("SCOPE_ID_COLUMN")
+                            yenisltransref = mySqlDataReader("SCOPE_ID_COLUMN")
                         End While
                         mySqlDataReader.Close()
                     Catch
@@ -510,7 +510,7 @@ Partial Public Class _Default
                         islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Giriş:" + Err.Description
                     End Try
 
-                    If slyol2 = "" Then
+                    If yenisltransref = "" Then
                         Log_FisErrorYaz("SeriLot Giriş:  " + "Serilot İşlenmedi")
                         islem.Rollback() : islem1.Rollback() : sqlconn.Close() : sqlconn1.Close() : Return "<err>SeriLot Giriş:" + "Serilot İşlenmedi"
                     End If
@@ -519,7 +519,7 @@ Partial Public Class _Default
                     mySqlcommand1.CommandText = "UPDATE DEPOSERILOT SET INLFISREF='1'  WHERE SLTRANSREF='" & seriliotfili(i8).ToString & "' AND DTRANSREF='" & dt.Rows(i12)("ID") & "'"
                     mySqlcommand1.ExecuteNonQuery()
                     'SLTRANS DÜZELTME-LOGO
-                    Transferonay.sltransduzelt(slyol2, sqlconn, mySqlcommand)
+                    Transferonay.sltransduzelt(yenisltransref, sqlconn, mySqlcommand)
                 Next
             Next
 

@@ -133,13 +133,8 @@ Public Class Transferonay
         Dim rdlogokayitmiktar As SqlDataReader
         Dim rdrstkayitmiktar As SqlDataReader
 
-        Dim loadresult() As String = New String(4) {}
 
-        Dim oncelik As Integer = 0
-        Dim yukleme As String = ""
         Dim tumtext As String = ""
-        Dim yuklemetext As String = ""
-        Dim uyaritext As String = ""
         Dim detaytext As String = ""
         If sqlserveradial = "" Then
             readsetting()
@@ -175,27 +170,27 @@ Public Class Transferonay
             sqlcmd111.ExecuteNonQuery()
         End If
 
-        Dim istipreftablo As New DataTable
-        istipreftablo.Columns.Add("ID", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("ISL", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("TARIH", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("SAAT", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("FISNO", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("CRKOD", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("CARI", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("GISYERI", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("GAMBAR", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("CISYERI", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("CAMBAR", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("KULREF", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("KUL", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("TED", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("TAL", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("ACK", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("ONAY", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("DETAY", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("LOCK", Type.GetType("System.String")).DefaultValue = ""
-        istipreftablo.Columns.Add("ERR", Type.GetType("System.String")).DefaultValue = ""
+        Dim fisler As New DataTable
+        fisler.Columns.Add("ID", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("ISL", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("TARIH", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("SAAT", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("FISNO", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("CRKOD", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("CARI", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("GISYERI", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("GAMBAR", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("CISYERI", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("CAMBAR", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("KULREF", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("KUL", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("TED", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("TAL", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("ACK", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("ONAY", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("DETAY", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("LOCK", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("ERR", Type.GetType("System.String")).DefaultValue = ""
 
         Dim kullcikisgy As String = ""
         Dim kullgirisgy As String = ""
@@ -233,48 +228,48 @@ Public Class Transferonay
                 rstcikisambar = CInt(Split(sqlrd.Item("CAMBAR").ToString(), ",")(0))
 
                 If InStr(kullcikisgy, "-" & rstcikisisyeri & "_" & rstcikisambar & "-") > 0 Or InStr(kullgirisgy, "-" & rstgirisisyeri & "_" & rstgirisambar & "-") > 0 Then
-                    Dim istiprow As DataRow
-                    istiprow = istipreftablo.NewRow
-                    istiprow("ID") = sqlrd.Item("ID").ToString()
-                    istiprow("ISL") = sqlrd.Item("ISL").ToString()
-                    istiprow("TARIH") = CDate(sqlrd.Item("TARIH")).Day.ToString("00") & "." & CDate(sqlrd.Item("TARIH")).Month.ToString("00") & "." & CDate(sqlrd.Item("TARIH")).Year.ToString("00")
-                    istiprow("SAAT") = CDate(sqlrd.Item("TARIH")).Hour.ToString("00") & ":" & CDate(sqlrd.Item("TARIH")).Minute.ToString("00")
-                    istiprow("FISNO") = sqlrd.Item("FISNO").ToString()
-                    istiprow("CRKOD") = sqlrd.Item("CRKOD").ToString()
-                    istiprow("CARI") = sqlrd.Item("CARI").ToString()
-                    istiprow("GISYERI") = sqlrd.Item("GISYERI").ToString()
-                    istiprow("GAMBAR") = sqlrd.Item("GAMBAR").ToString()
-                    istiprow("CISYERI") = sqlrd.Item("CISYERI").ToString()
-                    istiprow("CAMBAR") = sqlrd.Item("CAMBAR").ToString()
-                    istiprow("KULREF") = sqlrd.Item("KULREF").ToString()
-                    istiprow("KUL") = sqlrd.Item("KUL").ToString()
-                    istiprow("TED") = sqlrd.Item("TED").ToString()
-                    istiprow("TAL") = sqlrd.Item("TAL").ToString()
-                    istiprow("ACK") = sqlrd.Item("ACK").ToString()
-                    istiprow("DETAY") = sqlrd.Item("DETAY").ToString()
-                    istiprow("ONAY") = sqlrd.Item("ONAY").ToString()
-                    istiprow("LOCK") = "0"
-                    istiprow("ERR") = ""
+                    Dim fis As DataRow
+                    fis = fisler.NewRow
+                    fis("ID") = sqlrd.Item("ID").ToString()
+                    fis("ISL") = sqlrd.Item("ISL").ToString()
+                    fis("TARIH") = CDate(sqlrd.Item("TARIH")).Day.ToString("00") & "." & CDate(sqlrd.Item("TARIH")).Month.ToString("00") & "." & CDate(sqlrd.Item("TARIH")).Year.ToString("00")
+                    fis("SAAT") = CDate(sqlrd.Item("TARIH")).Hour.ToString("00") & ":" & CDate(sqlrd.Item("TARIH")).Minute.ToString("00")
+                    fis("FISNO") = sqlrd.Item("FISNO").ToString()
+                    fis("CRKOD") = sqlrd.Item("CRKOD").ToString()
+                    fis("CARI") = sqlrd.Item("CARI").ToString()
+                    fis("GISYERI") = sqlrd.Item("GISYERI").ToString()
+                    fis("GAMBAR") = sqlrd.Item("GAMBAR").ToString()
+                    fis("CISYERI") = sqlrd.Item("CISYERI").ToString()
+                    fis("CAMBAR") = sqlrd.Item("CAMBAR").ToString()
+                    fis("KULREF") = sqlrd.Item("KULREF").ToString()
+                    fis("KUL") = sqlrd.Item("KUL").ToString()
+                    fis("TED") = sqlrd.Item("TED").ToString()
+                    fis("TAL") = sqlrd.Item("TAL").ToString()
+                    fis("ACK") = sqlrd.Item("ACK").ToString()
+                    fis("DETAY") = sqlrd.Item("DETAY").ToString()
+                    fis("ONAY") = sqlrd.Item("ONAY").ToString()
+                    fis("LOCK") = "0"
+                    fis("ERR") = ""
                     'cikis onaylanabilir mi?
                     If InStr(kullcikisoy, "-" & rstcikisisyeri & "_" & rstcikisambar & "-") > 0 Then
-                        istiprow("LOCK") = "1"
+                        fis("LOCK") = "1"
                     End If
                     'giris onaylanabilir mi?
                     If InStr(kullgirisoy, "-" & rstgirisisyeri & "_" & rstgirisambar & "-") > 0 Then
-                        istiprow("LOCK") = "2"
+                        fis("LOCK") = "2"
                     End If
                     'hem giris hem cikis onaylanabilir mi?
                     If InStr(kullcikisoy, "-" & rstcikisisyeri & "_" & rstcikisambar & "-") > 0 And InStr(kullgirisoy, "-" & rstgirisisyeri & "_" & rstgirisambar & "-") > 0 Then
-                        istiprow("LOCK") = "3"
+                        fis("LOCK") = "3"
                     End If
-                    istipreftablo.Rows.Add(istiprow)
+                    fisler.Rows.Add(fis)
 
                 End If
             Loop
             sqlrd.Close()
 
-            For i = 0 To istipreftablo.Rows.Count - 1
-                If istipreftablo.Rows(i)("ISL") = "RST" Then
+            For i = 0 To fisler.Rows.Count - 1
+                If fisler.Rows(i)("ISL") = "RST" Then
                     detaytext = "<table class=""table table-striped table-bordered display table-hover dataTableSylechild"">" _
         & "<thead>" _
         & "<tr style=""background-color: #CCCCCC;"">" _
@@ -291,18 +286,18 @@ Public Class Transferonay
                     sqlcmd1.Connection = sqlcon1
                     sqlcmd1.CommandText = "Select ITEM.ITEMREF AS LOGICALREF, ITEM.CODE AS CODE, ITEM.NAME AS NAME, ITEM.BIRIM AS BIRIM, ITEM.BIRIMREF AS BIRIMREF, ISNULL(ITEM.BSETREF,'0') AS UNITSETREF, ITEM.ID AS ID, ISNULL(ITEM.MIKTAR,'1') AS MIKTAR, ITEM.TRACKTYPE AS TRACKTYPE, SRMIKTAR=(SELECT ISNULL(SUM(MIKTAR),'0') AS MIKTAR FROM DEPOSERILOT WHERE DTRANSREF=ITEM.ID), AMBAR=(Select CAMBAR FROM DEPOTRANSFIS WHERE ID=ITEM.FISREF) FROM DEPOTRANS ITEM WHERE ITEM.FISREF=@fisref"
                     sqlcmd1.Parameters.Clear()
-                    sqlcmd1.Parameters.AddWithValue("@fisref", istipreftablo.Rows(i)("ID"))
+                    sqlcmd1.Parameters.AddWithValue("@fisref", fisler.Rows(i)("ID"))
 
                     sqlrd = sqlcmd1.ExecuteReader()
                     Do While sqlrd.Read()
                         Dim miktarotext As String = ""
-                        Dim lottextreninputpopup As String = ""
+                        Dim silbuton As String = ""
                         Dim hatatext As String = ""
                         Dim kullanilabilirmiktar As Double = 0.0
                         Dim lotreflogo As String = 0
-                        Dim lottextreninputpopupcolor As String = ""
+                        Dim satirrengi As String = ""
 
-                        lottextreninputpopup = "<button type='button' id='deletebuton' value='" & sqlrd.Item("ID") & "-" & "' class='btn btn-danger' style='width: 100%; height: 30px;'><span  class='fa fa-trash'> Sil</span></button>"
+                        silbuton = "<button type='button' id='deletebuton' value='" & sqlrd.Item("ID") & "-" & "' class='btn btn-danger' style='width: 100%; height: 30px;'><span  class='fa fa-trash'> Sil</span></button>"
                         miktarotext = "<button type='button' id='miktarsecbuton' value='" & sqlrd.Item("ID") & "-" & sqlrd.Item("TRACKTYPE") & "-" & sqlrd.Item("LOGICALREF") & "-" & sqlrd.Item("BIRIMREF") & "-" & sqlrd.Item("AMBAR") & "-" & "' class='btn btn-info' style='width: 100%; height: 30px;'><span  class='fa fa-check'> Miktar Güncelle</span></button>"
 
                         If sqlrd.Item("TRACKTYPE") = "1" Then
@@ -324,7 +319,7 @@ Public Class Transferonay
 
                         If CDbl(sqlrd.Item("MIKTAR")) <= 0 Then
                             hatatext = "Transfer Miktarı Yetersiz. "
-                            lottextreninputpopupcolor = "style='color: #FF0000'"
+                            satirrengi = "style='color: #FF0000'"
                             If sqlrd.Item("TRACKTYPE") = "1" Then
                                 miktarotext = "<button type='button' id='lotnosecbuton' value='" & sqlrd.Item("ID") & "-" & sqlrd.Item("TRACKTYPE") & "-" & sqlrd.Item("LOGICALREF") & "-" & sqlrd.Item("BIRIMREF") & "-" & sqlrd.Item("AMBAR") & "-" & "' class='btn btn-danger' style='width: 100%; height: 30px;'><span  class='fa fa-remove'> Lot</span></button>"
                             End If
@@ -337,7 +332,7 @@ Public Class Transferonay
                         If CDbl(sqlrd.Item("SRMIKTAR")) <= 0 Then
                             If sqlrd.Item("TRACKTYPE") = "1" Or sqlrd.Item("TRACKTYPE") = "2" Then
                                 hatatext = "Rst Seri/Lot Miktarı Yetersiz. "
-                                lottextreninputpopupcolor = "style='color: #FF0000'"
+                                satirrengi = "style='color: #FF0000'"
                             End If
 
                             If sqlrd.Item("TRACKTYPE") = "1" Then
@@ -384,13 +379,13 @@ Public Class Transferonay
                                 If sqlrd.Item("TRACKTYPE") = "1" Then
                                     miktarotext = "<button type='button' id='lotnosecbuton' value='" & sqlrd.Item("ID") & "-" & sqlrd.Item("TRACKTYPE") & "-" & sqlrd.Item("LOGICALREF") & "-" & sqlrd.Item("BIRIMREF") & "-" & sqlrd.Item("AMBAR") & "-" & "' class='btn btn-danger' style='width: 100%; height: 30px;'><span  class='fa fa-remove'> Lot</span></button>"
                                     hatatext = "Logo Seri/Lot Miktarı Yetersiz. "
-                                    lottextreninputpopupcolor = "style='color: #FF0000'"
+                                    satirrengi = "style='color: #FF0000'"
                                 End If
 
                                 If sqlrd.Item("TRACKTYPE") = "2" Then
                                     miktarotext = "<button type='button' id='lotnosecbuton' value='" & sqlrd.Item("ID") & "-" & sqlrd.Item("TRACKTYPE") & "-" & sqlrd.Item("LOGICALREF") & "-" & sqlrd.Item("BIRIMREF") & "-" & sqlrd.Item("AMBAR") & "-" & "' class='btn btn-danger' style='width: 100%; height: 30px;'><span  class='fa fa-remove'> Seri</span></button>"
                                     hatatext = "Logo Seri/Lot Miktarı Yetersiz. "
-                                    lottextreninputpopupcolor = "style='color: #FF0000'"
+                                    satirrengi = "style='color: #FF0000'"
                                 End If
 
                                 Exit Do
@@ -399,16 +394,16 @@ Public Class Transferonay
                         Loop
                         rddetaylslot.Close()
 
-                        detaytext &= "<tr style=""background-color: #FFFFFF;""><td " & lottextreninputpopupcolor & ">" & HttpUtility.HtmlEncode(sqlrd.Item("CODE")) & "</td><td " & lottextreninputpopupcolor & ">" & HttpUtility.HtmlEncode(sqlrd.Item("NAME")) & "</td><td " & lottextreninputpopupcolor & ">" & HttpUtility.HtmlEncode(sqlrd.Item("BIRIM")) & "</td><td " & lottextreninputpopupcolor & ">" & sqlrd.Item("MIKTAR") & "</td><td " & lottextreninputpopupcolor & ">" & miktarotext & "</td><td " & lottextreninputpopupcolor & ">" & lottextreninputpopup & "</td><td " & lottextreninputpopupcolor & ">" & hatatext & "</td></tr>"
+                        detaytext &= "<tr style=""background-color: #FFFFFF;""><td " & satirrengi & ">" & HttpUtility.HtmlEncode(sqlrd.Item("CODE")) & "</td><td " & satirrengi & ">" & HttpUtility.HtmlEncode(sqlrd.Item("NAME")) & "</td><td " & satirrengi & ">" & HttpUtility.HtmlEncode(sqlrd.Item("BIRIM")) & "</td><td " & satirrengi & ">" & sqlrd.Item("MIKTAR") & "</td><td " & satirrengi & ">" & miktarotext & "</td><td " & satirrengi & ">" & silbuton & "</td><td " & satirrengi & ">" & hatatext & "</td></tr>"
 
                         If hatatext <> "" Then
-                            istipreftablo.Rows(i)("ERR") = "1"
+                            fisler.Rows(i)("ERR") = "1"
                         End If
                     Loop
                     sqlrd.Close()
                     detaytext = detaytext & "</tbody></table>"
 
-                    istipreftablo.Rows(i)("DETAY") = detaytext
+                    fisler.Rows(i)("DETAY") = detaytext
                 End If
 
             Next
@@ -420,8 +415,8 @@ Public Class Transferonay
             Return "<err>" & Err.Description
         End Try
 
-        istipreftablo.AcceptChanges()
-        tumtext = DataTableToJson(istipreftablo)
+        fisler.AcceptChanges()
+        tumtext = DataTableToJson(fisler)
 
         sqlcon.Close()
         sqlcon1.Close()
@@ -724,7 +719,7 @@ Public Class Transferonay
         Dim sqlcmd1 As New SqlCommand
         Dim serilotlar As New List(Of String)
         Dim tarih As DateTime = Now
-        Dim capraporbasvuruambarno As String = ""
+        Dim fiscikisambar As String = ""
 
         If sqlserveradial = "" Then
             readsetting()
@@ -750,21 +745,21 @@ Public Class Transferonay
             sqlcmd1.Parameters.AddWithValue("@id", kayitfisref)
             sqlrd = sqlcmd1.ExecuteReader()
             Do While sqlrd.Read()
-                capraporbasvuruambarno = sqlrd.Item("CAMBAR").ToString()
+                fiscikisambar = sqlrd.Item("CAMBAR").ToString()
             Loop
             sqlrd.Close()
         Catch
             sqlcon.Close() : sqlcon1.Close() : Return "<err>ReadFiş:" & Err.Description
         End Try
 
-        Dim istiprownewtabloitem As New DataTable
-        istiprownewtabloitem.Columns.Add("LOGICALREF", Type.GetType("System.String")).DefaultValue = "0"
-        istiprownewtabloitem.Columns.Add("CODE", Type.GetType("System.String")).DefaultValue = ""
-        istiprownewtabloitem.Columns.Add("NAME", Type.GetType("System.String")).DefaultValue = ""
-        istiprownewtabloitem.Columns.Add("BIRIM", Type.GetType("System.String")).DefaultValue = ""
-        istiprownewtabloitem.Columns.Add("BIRIMREF", Type.GetType("System.String")).DefaultValue = ""
-        istiprownewtabloitem.Columns.Add("UNITSETREF", Type.GetType("System.String")).DefaultValue = "0"
-        istiprownewtabloitem.Columns.Add("TRACKTYPE", Type.GetType("System.String")).DefaultValue = "0"
+        Dim fissatirlari As New DataTable
+        fissatirlari.Columns.Add("LOGICALREF", Type.GetType("System.String")).DefaultValue = "0"
+        fissatirlari.Columns.Add("CODE", Type.GetType("System.String")).DefaultValue = ""
+        fissatirlari.Columns.Add("NAME", Type.GetType("System.String")).DefaultValue = ""
+        fissatirlari.Columns.Add("BIRIM", Type.GetType("System.String")).DefaultValue = ""
+        fissatirlari.Columns.Add("BIRIMREF", Type.GetType("System.String")).DefaultValue = ""
+        fissatirlari.Columns.Add("UNITSETREF", Type.GetType("System.String")).DefaultValue = "0"
+        fissatirlari.Columns.Add("TRACKTYPE", Type.GetType("System.String")).DefaultValue = "0"
 
         sqlcmd1.Connection = sqlcon1
         sqlcmd1.CommandText = "Select ITEM.ITEMREF As LOGICALREF, ITEM.CODE As CODE, ITEM.NAME As NAME, ITEM.BIRIM As BIRIM, ITEM.BIRIMREF As BIRIMREF, ISNULL(ITEM.BSETREF,'0') AS UNITSETREF, ITEM.ID AS ID, ISNULL(REPLACE(ITEM.MIKTAR,',','.'),'1') AS MIKTAR, ITEM.TRACKTYPE AS TRACKTYPE FROM DEPOTRANS ITEM WHERE ITEM.FISREF=@fisref"
@@ -772,24 +767,24 @@ Public Class Transferonay
         sqlcmd1.Parameters.AddWithValue("@fisref", kayitfisref)
 
         sqlrd = sqlcmd1.ExecuteReader()
-        istiprownewtabloitem.Load(sqlrd)
+        fissatirlari.Load(sqlrd)
         sqlrd.Close()
 
-        Dim capraporbasvurufisno As String = ""
+        Dim fisno As String = ""
         Dim girisrefref As Integer = 0
-        Dim capraporbasvurucikisyeri As String = ""
-        Dim capraporbasvurugirisisyeri As String = ""
-        Dim capraporbasvurugirisambar As String = ""
-        Dim capraporbasvuruaciklama As String = ""
-        Dim capraporbasvurucari As String = ""
-        Dim capraporbasvurucariref As String = ""
-        Dim capraporbasvurucariad As String = ""
-        Dim capraporbasvuruted As String = ""
-        Dim capraporbasvurutal As String = ""
-        Dim capraporbasvurutarih As DateTime
+        Dim fiscikisisyeri As String = ""
+        Dim fisgirisisyeri As String = ""
+        Dim fisgirisambar As String = ""
+        Dim fisaciklama As String = ""
+        Dim fiscari As String = ""
+        Dim fiscariref As String = ""
+        Dim fiscariad As String = ""
+        Dim fisted As String = ""
+        Dim fistal As String = ""
+        Dim fistarih As DateTime
         Dim cikissatirref As String = ""
         Dim girissatirref As String = ""
-        Dim capraporbasvuruonay As String = ""
+        Dim fisonay As String = ""
 
         Try
             sqlcmd1.Connection = sqlcon1
@@ -798,40 +793,40 @@ Public Class Transferonay
             sqlcmd1.Parameters.AddWithValue("@id", kayitfisref)
             sqlrd = sqlcmd1.ExecuteReader()
             Do While sqlrd.Read()
-                capraporbasvurufisno = sqlrd.Item("FISNO").ToString()
-                capraporbasvurucikisyeri = sqlrd.Item("CISYERI").ToString()
-                capraporbasvuruambarno = sqlrd.Item("CAMBAR").ToString()
-                capraporbasvurugirisisyeri = sqlrd.Item("GISYERI").ToString()
-                capraporbasvurugirisambar = sqlrd.Item("GAMBAR").ToString()
-                capraporbasvurucariref = sqlrd.Item("CARIREF").ToString()
-                capraporbasvurucari = sqlrd.Item("CRKOD").ToString()
-                capraporbasvurucariad = sqlrd.Item("CRKOD").ToString() & "-" & sqlrd.Item("CARI").ToString()
-                capraporbasvuruted = sqlrd.Item("TED").ToString()
-                capraporbasvurutal = sqlrd.Item("TAL").ToString()
-                capraporbasvuruaciklama = sqlrd.Item("ACK").ToString()
-                capraporbasvurutarih = CDate(sqlrd.Item("TARIH").ToString())
-                capraporbasvuruonay = sqlrd.Item("ONAY").ToString()
+                fisno = sqlrd.Item("FISNO").ToString()
+                fiscikisisyeri = sqlrd.Item("CISYERI").ToString()
+                fiscikisambar = sqlrd.Item("CAMBAR").ToString()
+                fisgirisisyeri = sqlrd.Item("GISYERI").ToString()
+                fisgirisambar = sqlrd.Item("GAMBAR").ToString()
+                fiscariref = sqlrd.Item("CARIREF").ToString()
+                fiscari = sqlrd.Item("CRKOD").ToString()
+                fiscariad = sqlrd.Item("CRKOD").ToString() & "-" & sqlrd.Item("CARI").ToString()
+                fisted = sqlrd.Item("TED").ToString()
+                fistal = sqlrd.Item("TAL").ToString()
+                fisaciklama = sqlrd.Item("ACK").ToString()
+                fistarih = CDate(sqlrd.Item("TARIH").ToString())
+                fisonay = sqlrd.Item("ONAY").ToString()
             Loop
             sqlrd.Close()
         Catch
             sqlcon.Close() : sqlcon1.Close() : Return "<err>ReadFiş:" & Err.Description
         End Try
 
-        If capraporbasvuruonay = "1" And onaytip <> "1" Then
+        If fisonay = "1" And onaytip <> "1" Then
             sqlcon.Close() : sqlcon1.Close() : Return "ok"
-        ElseIf capraporbasvuruonay = "2" And onaytip <> "2" Then
+        ElseIf fisonay = "2" And onaytip <> "2" Then
             sqlcon.Close() : sqlcon1.Close() : Return "ok"
         End If
         Dim onaytipayarla As String = "0"
-        onaytipayarla = CStr(CInt(capraporbasvuruonay) - CInt(onaytip))
+        onaytipayarla = CStr(CInt(fisonay) - CInt(onaytip))
         If Objectkullan() = 1 Then
             sqlcon.Close()
             sqlcon1.Close()
-            Return objectTransferYap(sesref, capraporbasvurucikisyeri, capraporbasvuruambarno, capraporbasvurugirisisyeri, capraporbasvurugirisambar, CStr(capraporbasvurutarih), capraporbasvuruaciklama, capraporbasvurucariref, capraporbasvurucariad, capraporbasvuruted, capraporbasvurutal, kayitfisref, onaytipayarla, onaytip)
+            Return objectTransferYap(sesref, fiscikisisyeri, fiscikisambar, fisgirisisyeri, fisgirisambar, CStr(fistarih), fisaciklama, fiscariref, fiscariad, fisted, fistal, kayitfisref, onaytipayarla, onaytip)
         ElseIf Objectkullan() = 0 Then
             sqlcon.Close() : sqlcon1.Close() : Return "<err>Object Bağlantısı Bulunamadı."
         Else
-            If istiprownewtabloitem.Rows.Count = 0 Then
+            If fissatirlari.Rows.Count = 0 Then
                 sqlcon.Close() : sqlcon1.Close() : Return ""
             End If
 
@@ -844,7 +839,7 @@ Public Class Transferonay
             sqlcmd.Transaction = islem : sqlcmd1.Transaction = islem1
 
             Try
-                kullanicitext = Split(capraporbasvuruted, "-")(0)
+                kullanicitext = Split(fisted, "-")(0)
             Catch
                 kullanicitext = "1"
             End Try
@@ -854,24 +849,24 @@ Public Class Transferonay
                 fisscripttext = My.Resources.AMBARFIS.ToString()
                 fisscripttext = Replace(fisscripttext, "<VERITABANI>", sqllogoveritabanial)
                 fisscripttext = Replace(fisscripttext, "<sorgufirmalıdonemlı>", sorgufirmalıdonemlı)
-                fisscripttext = Replace(fisscripttext, "<FISNO>", capraporbasvurufisno)
+                fisscripttext = Replace(fisscripttext, "<FISNO>", fisno)
                 fisscripttext = Replace(fisscripttext, "<TARIH>", Format(tarih.Day, "00") & "-" & Format(tarih.Month, "00") & "-" & tarih.Year)
                 fisscripttext = Replace(fisscripttext, "<SAAT>", saathesaplama(Now))
                 fisscripttext = Replace(fisscripttext, "<BELGENO>", Mid(sesref, 1, 30))
                 fisscripttext = Replace(fisscripttext, "<OZELKOD>", "")
                 fisscripttext = Replace(fisscripttext, "<DOKIZNO>", "RST")
-                fisscripttext = Replace(fisscripttext, "<CIKISAMBARNO>", Split(capraporbasvuruambarno, ",")(0))
-                fisscripttext = Replace(fisscripttext, "<CIKISISYERI>", Split(capraporbasvurucikisyeri, ",")(0))
+                fisscripttext = Replace(fisscripttext, "<CIKISAMBARNO>", Split(fiscikisambar, ",")(0))
+                fisscripttext = Replace(fisscripttext, "<CIKISISYERI>", Split(fiscikisisyeri, ",")(0))
                 fisscripttext = Replace(fisscripttext, "<CIKISFABRIKANO>", "0")
-                fisscripttext = Replace(fisscripttext, "<GIRISAMBARNO>", Split(capraporbasvurugirisambar, ",")(0))
-                fisscripttext = Replace(fisscripttext, "<GIRISISYERI>", Split(capraporbasvurugirisisyeri, ",")(0))
+                fisscripttext = Replace(fisscripttext, "<GIRISAMBARNO>", Split(fisgirisambar, ",")(0))
+                fisscripttext = Replace(fisscripttext, "<GIRISISYERI>", Split(fisgirisisyeri, ",")(0))
                 fisscripttext = Replace(fisscripttext, "<GIRISFABRIKA>", "0")
                 fisscripttext = Replace(fisscripttext, "<KULLANICI>", kullanicitext)
-                fisscripttext = Replace(fisscripttext, "<ACIKLAMA1>", sqltirnak(Mid(capraporbasvuruaciklama, 1, 50)))
-                fisscripttext = Replace(fisscripttext, "<ACIKLAMA2>", sqltirnak(Mid(capraporbasvuruted, 1, 50)))
-                fisscripttext = Replace(fisscripttext, "<ACIKLAMA3>", sqltirnak(Mid(capraporbasvurutal, 1, 50)))
+                fisscripttext = Replace(fisscripttext, "<ACIKLAMA1>", sqltirnak(Mid(fisaciklama, 1, 50)))
+                fisscripttext = Replace(fisscripttext, "<ACIKLAMA2>", sqltirnak(Mid(fisted, 1, 50)))
+                fisscripttext = Replace(fisscripttext, "<ACIKLAMA3>", sqltirnak(Mid(fistal, 1, 50)))
                 fisscripttext = Replace(fisscripttext, "<ACIKLAMA4>", "")
-                fisscripttext = Replace(fisscripttext, "<CARIREF>", capraporbasvurucariref)
+                fisscripttext = Replace(fisscripttext, "<CARIREF>", fiscariref)
                 fisscripttext = Replace(fisscripttext, "<SATELREF>", "0")
                 fisscripttext = Replace(fisscripttext, "<GENEXCTYP>", "3")
                 fisscripttext = Replace(fisscripttext, "<LINEEXCTYP>", "0")
@@ -894,16 +889,15 @@ Public Class Transferonay
                 End If
 
                 Dim slscoperef As String = ""
-                Dim basvurusirano As Integer = 0
+                Dim satirno As Integer = 0
                 Dim satirscripttext As String = ""
-                Dim basvurumultiplier1 As Double = 1
-                Dim basvurumultiplier2 As Double = 1
+                Dim carpan1 As Double = 1
+                Dim carpan2 As Double = 1
                 Dim serilotsirano As Integer = 0
                 Dim serilotscripttext As String = ""
-                Dim basvurumiktaruinfo1 As Double = 0
-                Dim basvurumiktar1 As Double = 1
-                Dim basvurumikceklot As Double = 0
-                Dim basvurumikcarp1 As Double = 0
+                Dim satirmiktar As Double = 1
+                Dim satiruinfo1 As Double = 0
+                Dim satiruinfo2 As Double = 0
                 Dim lotma01 As Double = 0
                 Dim lotma02 As Double = 0
                 Dim lotsm01 As Double = 0
@@ -914,65 +908,64 @@ Public Class Transferonay
                 Dim STTRANSREF As String = ""
                 Dim SLTRANSREF As String = ""
                 Dim SLREF As String = ""
-                Dim sirano As String = ""
+                Dim sltype As String = ""
                 Dim sonkultarih As Date = CDate("21-12-" & Now.Year)
                 Dim dtransdetaylot As New List(Of String), dtransdetaylotmiktar As New List(Of Double)
 
-                For i = 0 To istiprownewtabloitem.Rows.Count - 1
-                    basvurumultiplier1 = 1
-                    basvurumultiplier2 = 1
-                    basvurumiktaruinfo1 = 0
+                For i = 0 To fissatirlari.Rows.Count - 1
+                    carpan1 = 1
+                    carpan2 = 1
 
                     'birim için logodan birinci ve ikinci çarpan alınıyor
                     sqlcmd.Connection = sqlcon
                     sqlcmd.CommandText = "SELECT UNIT.LOGICALREF AS UNITLOGICALREF,UNIT.CODE AS UNITCODE,UNIT.NAME AS UNITNAME,UNIT.UNITSETREF AS UNITUNITSETREF,UNIT.LINENR AS UNITLINENR,ITMU.LOGICALREF AS ITMULOGICALREF,ISNULL(ITMU.CONVFACT1,UNIT.CONVFACT1) AS ITMUCONVFACT1,ISNULL(ITMU.CONVFACT2,UNIT.CONVFACT2) AS ITMUCONVFACT2  FROM " & sorgufirmalı & "_UNITSETL UNIT WITH(NOLOCK)  LEFT OUTER JOIN " & sorgufirmalı & "_ITMUNITA ITMU WITH(NOLOCK) ON (UNIT.LOGICALREF  =  ITMU.UNITLINEREF AND ITMU.ITEMREF=@itemref) WHERE UNIT.LOGICALREF=@birimref"
                     sqlcmd.Parameters.Clear()
-                    sqlcmd.Parameters.AddWithValue("@itemref", istiprownewtabloitem.Rows(i)("LOGICALREF"))
-                    sqlcmd.Parameters.AddWithValue("@birimref", istiprownewtabloitem.Rows(i)("BIRIMREF"))
+                    sqlcmd.Parameters.AddWithValue("@itemref", fissatirlari.Rows(i)("LOGICALREF"))
+                    sqlcmd.Parameters.AddWithValue("@birimref", fissatirlari.Rows(i)("BIRIMREF"))
 
                     sqlrd = sqlcmd.ExecuteReader()
                     Do While sqlrd.Read()
-                        basvurumultiplier1 = sqlrd.Item("ITMUCONVFACT1")
-                        basvurumultiplier2 = sqlrd.Item("ITMUCONVFACT2")
+                        carpan1 = sqlrd.Item("ITMUCONVFACT1")
+                        carpan2 = sqlrd.Item("ITMUCONVFACT2")
                     Loop
                     sqlrd.Close()
 
-                    If istiprownewtabloitem.Rows(i)("TRACKTYPE") = "1" Then
-                        basvurumiktar1 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                        basvurumikceklot = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                        basvurumikcarp1 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                    ElseIf istiprownewtabloitem.Rows(i)("TRACKTYPE") = "2" Then
-                        basvurumiktar1 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) * basvurumultiplier1 / basvurumultiplier2
-                        basvurumikceklot = basvurumultiplier1
-                        basvurumikcarp1 = basvurumultiplier2
+                    If fissatirlari.Rows(i)("TRACKTYPE") = "1" Then
+                        satirmiktar = CDbl(fissatirlari.Rows(i)("MIKTAR"))
+                        satiruinfo1 = CDbl(fissatirlari.Rows(i)("MIKTAR"))
+                        satiruinfo2 = CDbl(fissatirlari.Rows(i)("MIKTAR")) / carpan1 * carpan2
+                    ElseIf fissatirlari.Rows(i)("TRACKTYPE") = "2" Then
+                        satirmiktar = CDbl(fissatirlari.Rows(i)("MIKTAR")) * carpan1 / carpan2
+                        satiruinfo1 = carpan1
+                        satiruinfo2 = carpan2
                     Else
-                        basvurumiktar1 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                        basvurumikceklot = basvurumultiplier1
-                        basvurumikcarp1 = basvurumultiplier2
+                        satirmiktar = CDbl(fissatirlari.Rows(i)("MIKTAR"))
+                        satiruinfo1 = carpan1
+                        satiruinfo2 = carpan2
                     End If
-                    basvurusirano = basvurusirano + 1
+                    satirno = satirno + 1
 
                     'çıkış satırı
                     satirscripttext = My.Resources.AMBARLINE.ToString()
                     satirscripttext = Replace(satirscripttext, "<VERITABANI>", sqllogoveritabanial)
                     satirscripttext = Replace(satirscripttext, "<sorgufirmalıdonemlı>", sorgufirmalıdonemlı)
-                    satirscripttext = Replace(satirscripttext, "<STOKREF>", istiprownewtabloitem.Rows(i)("LOGICALREF"))
+                    satirscripttext = Replace(satirscripttext, "<STOKREF>", fissatirlari.Rows(i)("LOGICALREF"))
                     satirscripttext = Replace(satirscripttext, "<TARIH>", Format(tarih.Day, "00") & "-" & Format(tarih.Month, "00") & "-" & tarih.Year)
                     satirscripttext = Replace(satirscripttext, "<SAAT>", saathesaplama(Now))
                     satirscripttext = Replace(satirscripttext, "<IOCODE>", "3")
-                    satirscripttext = Replace(satirscripttext, "<CIKISAMBAR>", Split(capraporbasvuruambarno, ",")(0))
-                    satirscripttext = Replace(satirscripttext, "<GIRISAMBAR>", Split(capraporbasvurugirisambar, ",")(0))
+                    satirscripttext = Replace(satirscripttext, "<CIKISAMBAR>", Split(fiscikisambar, ",")(0))
+                    satirscripttext = Replace(satirscripttext, "<GIRISAMBAR>", Split(fisgirisambar, ",")(0))
                     satirscripttext = Replace(satirscripttext, "<CIKISFABRIKANO>", "0")
                     satirscripttext = Replace(satirscripttext, "<STOKFISREF>", fisreftext)
-                    satirscripttext = Replace(satirscripttext, "<MIKTAR>", rakamvn(basvurumiktar1))
-                    satirscripttext = Replace(satirscripttext, "<BIRIMREF>", istiprownewtabloitem.Rows(i)("BIRIMREF"))
-                    satirscripttext = Replace(satirscripttext, "<BIRIMSETREF>", istiprownewtabloitem.Rows(i)("UNITSETREF"))
-                    satirscripttext = Replace(satirscripttext, "<UINFO1>", rakamvn(basvurumikceklot))
-                    satirscripttext = Replace(satirscripttext, "<UINFO2>", rakamvn(basvurumikcarp1))
-                    satirscripttext = Replace(satirscripttext, "<CARIREF>", capraporbasvurucariref)
+                    satirscripttext = Replace(satirscripttext, "<MIKTAR>", rakamvn(satirmiktar))
+                    satirscripttext = Replace(satirscripttext, "<BIRIMREF>", fissatirlari.Rows(i)("BIRIMREF"))
+                    satirscripttext = Replace(satirscripttext, "<BIRIMSETREF>", fissatirlari.Rows(i)("UNITSETREF"))
+                    satirscripttext = Replace(satirscripttext, "<UINFO1>", rakamvn(satiruinfo1))
+                    satirscripttext = Replace(satirscripttext, "<UINFO2>", rakamvn(satiruinfo2))
+                    satirscripttext = Replace(satirscripttext, "<CARIREF>", fiscariref)
                     satirscripttext = Replace(satirscripttext, "<AY>", tarih.Month)
                     satirscripttext = Replace(satirscripttext, "<YIL>", tarih.Year)
-                    satirscripttext = Replace(satirscripttext, "<SIRANO>", basvurusirano)
+                    satirscripttext = Replace(satirscripttext, "<SIRANO>", satirno)
                     satirscripttext = Replace(satirscripttext, "<GUID>", Guid.NewGuid().ToString())
                     sqlcmd.Connection = sqlcon
                     sqlcmd.CommandText = satirscripttext
@@ -995,23 +988,23 @@ Public Class Transferonay
                     satirscripttext = My.Resources.AMBARLINE.ToString()
                     satirscripttext = Replace(satirscripttext, "<VERITABANI>", sqllogoveritabanial)
                     satirscripttext = Replace(satirscripttext, "<sorgufirmalıdonemlı>", sorgufirmalıdonemlı)
-                    satirscripttext = Replace(satirscripttext, "<STOKREF>", istiprownewtabloitem.Rows(i)("LOGICALREF"))
+                    satirscripttext = Replace(satirscripttext, "<STOKREF>", fissatirlari.Rows(i)("LOGICALREF"))
                     satirscripttext = Replace(satirscripttext, "<TARIH>", Format(tarih.Day, "00") & "-" & Format(tarih.Month, "00") & "-" & tarih.Year)
                     satirscripttext = Replace(satirscripttext, "<SAAT>", saathesaplama(Now))
                     satirscripttext = Replace(satirscripttext, "<IOCODE>", "2")
-                    satirscripttext = Replace(satirscripttext, "<CIKISAMBAR>", Split(capraporbasvurugirisambar, ",")(0))
-                    satirscripttext = Replace(satirscripttext, "<GIRISAMBAR>", Split(capraporbasvuruambarno, ",")(0))
+                    satirscripttext = Replace(satirscripttext, "<CIKISAMBAR>", Split(fisgirisambar, ",")(0))
+                    satirscripttext = Replace(satirscripttext, "<GIRISAMBAR>", Split(fiscikisambar, ",")(0))
                     satirscripttext = Replace(satirscripttext, "<CIKISFABRIKANO>", "0")
                     satirscripttext = Replace(satirscripttext, "<STOKFISREF>", fisreftext)
-                    satirscripttext = Replace(satirscripttext, "<MIKTAR>", rakamvn(basvurumiktar1))
-                    satirscripttext = Replace(satirscripttext, "<BIRIMREF>", istiprownewtabloitem.Rows(i)("BIRIMREF"))
-                    satirscripttext = Replace(satirscripttext, "<BIRIMSETREF>", istiprownewtabloitem.Rows(i)("UNITSETREF"))
-                    satirscripttext = Replace(satirscripttext, "<UINFO1>", rakamvn(basvurumikceklot))
-                    satirscripttext = Replace(satirscripttext, "<UINFO2>", rakamvn(basvurumikcarp1))
-                    satirscripttext = Replace(satirscripttext, "<CARIREF>", capraporbasvurucariref)
+                    satirscripttext = Replace(satirscripttext, "<MIKTAR>", rakamvn(satirmiktar))
+                    satirscripttext = Replace(satirscripttext, "<BIRIMREF>", fissatirlari.Rows(i)("BIRIMREF"))
+                    satirscripttext = Replace(satirscripttext, "<BIRIMSETREF>", fissatirlari.Rows(i)("UNITSETREF"))
+                    satirscripttext = Replace(satirscripttext, "<UINFO1>", rakamvn(satiruinfo1))
+                    satirscripttext = Replace(satirscripttext, "<UINFO2>", rakamvn(satiruinfo2))
+                    satirscripttext = Replace(satirscripttext, "<CARIREF>", fiscariref)
                     satirscripttext = Replace(satirscripttext, "<AY>", tarih.Month)
                     satirscripttext = Replace(satirscripttext, "<YIL>", tarih.Year)
-                    satirscripttext = Replace(satirscripttext, "<SIRANO>", basvurusirano)
+                    satirscripttext = Replace(satirscripttext, "<SIRANO>", satirno)
                     satirscripttext = Replace(satirscripttext, "<GUID>", Guid.NewGuid().ToString())
                     sqlcmd.Connection = sqlcon
                     sqlcmd.CommandText = satirscripttext
@@ -1035,7 +1028,7 @@ Public Class Transferonay
                     sqlcmd1.Connection = sqlcon1
                     sqlcmd1.CommandText = "SELECT * FROM DEPOSERILOT WHERE DTRANSREF=@dtransref"
                     sqlcmd1.Parameters.Clear()
-                    sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(i)("ID"))
+                    sqlcmd1.Parameters.AddWithValue("@dtransref", fissatirlari.Rows(i)("ID"))
                     sqlrd = sqlcmd1.ExecuteReader()
                     Do While sqlrd.Read()
                         dtransdetaylot.Add(sqlrd.Item("SLTRANSREF")) : dtransdetaylotmiktar.Add(sqlrd.Item("MIKTAR"))
@@ -1063,18 +1056,18 @@ Public Class Transferonay
                             SLTRANSREF = sqlrd.Item("LOGICALREF")
                             SLREF = sqlrd.Item("SLREF")
                             sonkultarih = CDate(sqlrd.Item("EXPDATE"))
-                            sirano = sqlrd.Item("SLTYPE")
+                            sltype = sqlrd.Item("SLTYPE")
                         Loop
                         sqlrd.Close()
-                        If sirano = "1" Then
-                            lotma01 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
-                            lotma02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
+                        If sltype = "1" Then
+                            lotma01 = dtransdetaylotmiktar(j) / carpan1 * carpan2
+                            lotma02 = dtransdetaylotmiktar(j) / carpan1 * carpan2
                             lotsm01 = dtransdetaylotmiktar(j)
                             lotsm02 = 0
                             lotrm02 = 0
                             lotuinfo01 = dtransdetaylotmiktar(j)
-                            lotuinfo02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
-                        ElseIf sirano = "2" Then
+                            lotuinfo02 = dtransdetaylotmiktar(j) / carpan1 * carpan2
+                        ElseIf sltype = "2" Then
                             lotma01 = 1
                             lotma02 = 1
                             lotsm01 = 1
@@ -1094,15 +1087,15 @@ Public Class Transferonay
                         serilotscripttext = Replace(serilotscripttext, "<INSLTRANSREF>", SLTRANSREF)
                         serilotscripttext = Replace(serilotscripttext, "<INSLAMOUNT>", rakamvn(lotma01))
                         serilotscripttext = Replace(serilotscripttext, "<SIRANO>", serilotsirano)
-                        serilotscripttext = Replace(serilotscripttext, "<STOKREF>", istiprownewtabloitem.Rows(i)("LOGICALREF"))
+                        serilotscripttext = Replace(serilotscripttext, "<STOKREF>", fissatirlari.Rows(i)("LOGICALREF"))
                         serilotscripttext = Replace(serilotscripttext, "<TARIH>", Format(tarih.Day, "00") & "-" & Format(tarih.Month, "00") & "-" & tarih.Year)
                         serilotscripttext = Replace(serilotscripttext, "<IOKOD>", "3")
-                        serilotscripttext = Replace(serilotscripttext, "<AMBARNO>", Split(capraporbasvuruambarno, ",")(0))
+                        serilotscripttext = Replace(serilotscripttext, "<AMBARNO>", Split(fiscikisambar, ",")(0))
                         serilotscripttext = Replace(serilotscripttext, "<FISTYPE>", "25")
-                        serilotscripttext = Replace(serilotscripttext, "<SLTYPE>", sirano)
+                        serilotscripttext = Replace(serilotscripttext, "<SLTYPE>", sltype)
                         serilotscripttext = Replace(serilotscripttext, "<SLREF>", SLREF)
                         serilotscripttext = Replace(serilotscripttext, "<MAINAMOUNT>", rakamvn(lotma02))
-                        serilotscripttext = Replace(serilotscripttext, "<BIRIMREF>", istiprownewtabloitem.Rows(i)("BIRIMREF"))
+                        serilotscripttext = Replace(serilotscripttext, "<BIRIMREF>", fissatirlari.Rows(i)("BIRIMREF"))
                         serilotscripttext = Replace(serilotscripttext, "<MIKTAR>", rakamvn(lotsm01))
                         serilotscripttext = Replace(serilotscripttext, "<REMAMOUNT>", "0")
                         serilotscripttext = Replace(serilotscripttext, "<REMLNUNITAMNT>", "0")
@@ -1135,7 +1128,7 @@ Public Class Transferonay
                         sqlcmd1.CommandText = "UPDATE DEPOSERILOT SET OUTLFISREF='1' WHERE SLTRANSREF=@sltransref AND DTRANSREF=@dtransref"
                         sqlcmd1.Parameters.Clear()
                         sqlcmd1.Parameters.AddWithValue("@sltransref", dtransdetaylot(j).ToString())
-                        sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(i)("ID"))
+                        sqlcmd1.Parameters.AddWithValue("@dtransref", fissatirlari.Rows(i)("ID"))
                         sqlcmd1.ExecuteNonQuery()
                         sltransduzelt(slscoperef, sqlcon, sqlcmd)
 
@@ -1152,18 +1145,18 @@ Public Class Transferonay
                             SLTRANSREF = sqlrd.Item("LOGICALREF")
                             SLREF = sqlrd.Item("SLREF")
                             sonkultarih = CDate(sqlrd.Item("EXPDATE"))
-                            sirano = sqlrd.Item("SLTYPE")
+                            sltype = sqlrd.Item("SLTYPE")
                         Loop
                         sqlrd.Close()
-                        If sirano = "1" Then
-                            lotma01 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
-                            lotma02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
+                        If sltype = "1" Then
+                            lotma01 = dtransdetaylotmiktar(j) / carpan1 * carpan2
+                            lotma02 = dtransdetaylotmiktar(j) / carpan1 * carpan2
                             lotsm01 = dtransdetaylotmiktar(j)
-                            lotsm02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
+                            lotsm02 = dtransdetaylotmiktar(j) / carpan1 * carpan2
                             lotrm02 = dtransdetaylotmiktar(j)
                             lotuinfo01 = dtransdetaylotmiktar(j)
-                            lotuinfo02 = dtransdetaylotmiktar(j) / basvurumultiplier1 * basvurumultiplier2
-                        ElseIf sirano = "2" Then
+                            lotuinfo02 = dtransdetaylotmiktar(j) / carpan1 * carpan2
+                        ElseIf sltype = "2" Then
                             lotma01 = 1
                             lotma02 = 1
                             lotsm01 = 1
@@ -1183,15 +1176,15 @@ Public Class Transferonay
                         serilotscripttext = Replace(serilotscripttext, "<INSLTRANSREF>", SLTRANSREF)
                         serilotscripttext = Replace(serilotscripttext, "<INSLAMOUNT>", rakamvn(lotma01))
                         serilotscripttext = Replace(serilotscripttext, "<SIRANO>", serilotsirano)
-                        serilotscripttext = Replace(serilotscripttext, "<STOKREF>", istiprownewtabloitem.Rows(i)("LOGICALREF"))
+                        serilotscripttext = Replace(serilotscripttext, "<STOKREF>", fissatirlari.Rows(i)("LOGICALREF"))
                         serilotscripttext = Replace(serilotscripttext, "<TARIH>", Format(tarih.Day, "00") & "-" & Format(tarih.Month, "00") & "-" & tarih.Year)
                         serilotscripttext = Replace(serilotscripttext, "<IOKOD>", "2")
-                        serilotscripttext = Replace(serilotscripttext, "<AMBARNO>", Split(capraporbasvurugirisambar, ",")(0))
+                        serilotscripttext = Replace(serilotscripttext, "<AMBARNO>", Split(fisgirisambar, ",")(0))
                         serilotscripttext = Replace(serilotscripttext, "<FISTYPE>", "25")
-                        serilotscripttext = Replace(serilotscripttext, "<SLTYPE>", sirano)
+                        serilotscripttext = Replace(serilotscripttext, "<SLTYPE>", sltype)
                         serilotscripttext = Replace(serilotscripttext, "<SLREF>", SLREF)
                         serilotscripttext = Replace(serilotscripttext, "<MAINAMOUNT>", rakamvn(lotma02))
-                        serilotscripttext = Replace(serilotscripttext, "<BIRIMREF>", istiprownewtabloitem.Rows(i)("BIRIMREF"))
+                        serilotscripttext = Replace(serilotscripttext, "<BIRIMREF>", fissatirlari.Rows(i)("BIRIMREF"))
                         serilotscripttext = Replace(serilotscripttext, "<MIKTAR>", rakamvn(lotsm01))
                         serilotscripttext = Replace(serilotscripttext, "<REMAMOUNT>", rakamvn(lotsm02))
                         serilotscripttext = Replace(serilotscripttext, "<REMLNUNITAMNT>", rakamvn(lotrm02))
@@ -1225,20 +1218,20 @@ Public Class Transferonay
                 Next
             End If
 
-            For a = 0 To istiprownewtabloitem.Rows.Count - 1
+            For a = 0 To fissatirlari.Rows.Count - 1
 
                 If onaytip = "1" Then
                     sqlcmd1.Connection = sqlcon1
                     sqlcmd1.CommandText = "UPDATE DEPOSERILOT SET OUTLFISREF='1' WHERE DTRANSREF=@dtransref"
                     sqlcmd1.Parameters.Clear()
-                    sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(a)("ID"))
+                    sqlcmd1.Parameters.AddWithValue("@dtransref", fissatirlari.Rows(a)("ID"))
                     sqlcmd1.ExecuteNonQuery()
                 End If
                 If onaytip = "2" Then
                     sqlcmd1.Connection = sqlcon1
                     sqlcmd1.CommandText = "UPDATE DEPOSERILOT SET INLFISREF='1' WHERE DTRANSREF=@dtransref"
                     sqlcmd1.Parameters.Clear()
-                    sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(a)("ID"))
+                    sqlcmd1.Parameters.AddWithValue("@dtransref", fissatirlari.Rows(a)("ID"))
                     sqlcmd1.ExecuteNonQuery()
                 End If
             Next
@@ -1247,7 +1240,7 @@ Public Class Transferonay
             sqlcmd1.CommandText = "UPDATE DEPOTRANSFIS SET ONAY=@onay,FISNO=@fisno WHERE ID=@id"
             sqlcmd1.Parameters.Clear()
             sqlcmd1.Parameters.AddWithValue("@onay", onaytipayarla)
-            sqlcmd1.Parameters.AddWithValue("@fisno", capraporbasvurufisno)
+            sqlcmd1.Parameters.AddWithValue("@fisno", fisno)
             sqlcmd1.Parameters.AddWithValue("@id", kayitfisref)
             sqlcmd1.ExecuteNonQuery()
 
@@ -1299,7 +1292,7 @@ Public Class Transferonay
             sqlcmd1.ExecuteNonQuery()
         End If
 
-        Dim capraporbasvurufisno As String = ""
+        Dim fisno As String = ""
         Try
             sqlcmd1.Connection = sqlcon1
             sqlcmd1.CommandText = "Select * FROM DEPOTRANSFIS WHERE ID=@id"
@@ -1307,7 +1300,7 @@ Public Class Transferonay
             sqlcmd1.Parameters.AddWithValue("@id", If(kayitfisref, ""))
             sqlrd = sqlcmd1.ExecuteReader()
             Do While sqlrd.Read()
-                capraporbasvurufisno = sqlrd.Item("FISNO").ToString()
+                fisno = sqlrd.Item("FISNO").ToString()
             Loop
             sqlrd.Close()
         Catch
@@ -1315,14 +1308,14 @@ Public Class Transferonay
         End Try
 
         Try
-            Dim istiprownewtabloitem As New DataTable
-            istiprownewtabloitem.Columns.Add("LOGICALREF", Type.GetType("System.String")).DefaultValue = "0"
-            istiprownewtabloitem.Columns.Add("CODE", Type.GetType("System.String")).DefaultValue = ""
-            istiprownewtabloitem.Columns.Add("NAME", Type.GetType("System.String")).DefaultValue = ""
-            istiprownewtabloitem.Columns.Add("BIRIM", Type.GetType("System.String")).DefaultValue = ""
-            istiprownewtabloitem.Columns.Add("BIRIMREF", Type.GetType("System.String")).DefaultValue = ""
-            istiprownewtabloitem.Columns.Add("UNITSETREF", Type.GetType("System.String")).DefaultValue = "0"
-            istiprownewtabloitem.Columns.Add("TRACKTYPE", Type.GetType("System.String")).DefaultValue = "0"
+            Dim fissatirlari As New DataTable
+            fissatirlari.Columns.Add("LOGICALREF", Type.GetType("System.String")).DefaultValue = "0"
+            fissatirlari.Columns.Add("CODE", Type.GetType("System.String")).DefaultValue = ""
+            fissatirlari.Columns.Add("NAME", Type.GetType("System.String")).DefaultValue = ""
+            fissatirlari.Columns.Add("BIRIM", Type.GetType("System.String")).DefaultValue = ""
+            fissatirlari.Columns.Add("BIRIMREF", Type.GetType("System.String")).DefaultValue = ""
+            fissatirlari.Columns.Add("UNITSETREF", Type.GetType("System.String")).DefaultValue = "0"
+            fissatirlari.Columns.Add("TRACKTYPE", Type.GetType("System.String")).DefaultValue = "0"
 
             sqlcmd1.Connection = sqlcon1
             sqlcmd1.CommandText = "Select ITEM.ITEMREF AS LOGICALREF, ITEM.CODE AS CODE, ITEM.NAME AS NAME, ITEM.BIRIM AS BIRIM, ITEM.BIRIMREF AS BIRIMREF, ISNULL(ITEM.BSETREF,'0') AS UNITSETREF, ITEM.ID AS ID, ISNULL(ITEM.MIKTAR,'1') AS MIKTAR, ITEM.TRACKTYPE AS TRACKTYPE FROM DEPOTRANS ITEM  WHERE ITEM.FISREF=@fisref"
@@ -1330,9 +1323,9 @@ Public Class Transferonay
             sqlcmd1.Parameters.AddWithValue("@fisref", If(kayitfisref, ""))
 
             sqlrd = sqlcmd1.ExecuteReader()
-            istiprownewtabloitem.Load(sqlrd)
+            fissatirlari.Load(sqlrd)
             sqlrd.Close()
-            If istiprownewtabloitem.Rows.Count = 0 Then
+            If fissatirlari.Rows.Count = 0 Then
                 sqlcon.Close() : sqlcon1.Close() : Return ""
             End If
 
@@ -1355,11 +1348,6 @@ Public Class Transferonay
                 tedkod = "0"
                 tedad = ""
             End Try
-            Dim uyaritext As String = ""
-            Dim kodu As String = ""
-            Dim capraporbasvurusefer As String = ""
-            Dim capraporbasvurucariadtext As String = ""
-            Dim capraporbasvurufisnotext As String = ""
             Dim kullanicitext As String = "1"
             Try
                 kullanicitext = Split(ted, "-")(0)
@@ -1380,7 +1368,7 @@ Public Class Transferonay
                 xmlWriter.WriteAttributeString("DBOP", "INS")
                 xmlWriter.WriteElementString("GROUP", "3")
                 xmlWriter.WriteElementString("TYPE", "25")
-                xmlWriter.WriteElementString("NUMBER", capraporbasvurufisno)
+                xmlWriter.WriteElementString("NUMBER", fisno)
                 xmlWriter.WriteElementString("DATE", Format(tarih.Day, "00") & "." & Format(tarih.Month, "00") & "." & tarih.Year)
                 xmlWriter.WriteElementString("TIME", saathesaplama(Now))
                 xmlWriter.WriteElementString("DOC_NUMBER", Mid(sesref, 1, 30))
@@ -1406,16 +1394,13 @@ Public Class Transferonay
                 xmlWriter.WriteElementString("CURRSEL_TOTALS", "1")
                 xmlWriter.WriteElementString("RC_RATE", "1")
 
-                Dim girisbasvurusirano As Integer = 0
+                Dim satirno As Integer = 0
                 Dim girisserilotsirano As Integer = 0
-                Dim basvurusltextrow As String = ""
-                Dim sltransdepoud As String = ""
-                Dim basvurumultiplier1 As Double = 1
-                Dim basvurumultiplier2 As Double = 1
-                Dim basvurumiktaruinfo1 As Double = 0
-                Dim basvurumiktar1 As Double = 1
-                Dim basvurumikceklot As Double = 0
-                Dim basvurumikcarp1 As Double = 0
+                Dim carpan1 As Double = 1
+                Dim carpan2 As Double = 1
+                Dim satirmiktar As Double = 1
+                Dim satiruinfo1 As Double = 0
+                Dim satiruinfo2 As Double = 0
                 Dim lotma01 As Double = 0
                 Dim lotma02 As Double = 0
                 Dim lotsm01 As Double = 0
@@ -1426,59 +1411,58 @@ Public Class Transferonay
                 Dim STTRANSREF As String = ""
                 Dim SLTRANSREF As String = ""
                 Dim SLREF As String = ""
-                Dim sirano As String = ""
+                Dim sltype As String = ""
                 Dim sonkultarih As Date = CDate("21-12-" & Now.Year)
                 Dim serilotreflist As New List(Of String), serilotmiktarlist As New List(Of Double)
 
                 xmlWriter.WriteStartElement("TRANSACTIONS")
-                For i = 0 To istiprownewtabloitem.Rows.Count - 1
+                For i = 0 To fissatirlari.Rows.Count - 1
                     Log_ObjectErrorYaz("objectTransferYap3: " & kayitfisref)
-                    basvurumultiplier1 = 1
-                    basvurumultiplier2 = 1
-                    basvurumiktaruinfo1 = 0
+                    carpan1 = 1
+                    carpan2 = 1
 
                     'birim için logodan birinci ve ikinci çarpan alınıyor
                     sqlcmd.Connection = sqlcon
                     sqlcmd.CommandText = "SELECT UNIT.LOGICALREF AS UNITLOGICALREF,UNIT.CODE AS UNITCODE,UNIT.NAME AS UNITNAME,UNIT.UNITSETREF AS UNITUNITSETREF,UNIT.LINENR AS UNITLINENR,ITMU.LOGICALREF AS ITMULOGICALREF,ISNULL(ITMU.CONVFACT1,UNIT.CONVFACT1) AS ITMUCONVFACT1,ISNULL(ITMU.CONVFACT2,UNIT.CONVFACT2) AS ITMUCONVFACT2  FROM " & sorgufirmalı & "_UNITSETL UNIT WITH(NOLOCK)  LEFT OUTER JOIN " & sorgufirmalı & "_ITMUNITA ITMU WITH(NOLOCK) ON (UNIT.LOGICALREF  =  ITMU.UNITLINEREF AND ITMU.ITEMREF=@itemref) WHERE UNIT.LOGICALREF=@birimref"
                     sqlcmd.Parameters.Clear()
-                    sqlcmd.Parameters.AddWithValue("@itemref", istiprownewtabloitem.Rows(i)("LOGICALREF"))
-                    sqlcmd.Parameters.AddWithValue("@birimref", istiprownewtabloitem.Rows(i)("BIRIMREF"))
+                    sqlcmd.Parameters.AddWithValue("@itemref", fissatirlari.Rows(i)("LOGICALREF"))
+                    sqlcmd.Parameters.AddWithValue("@birimref", fissatirlari.Rows(i)("BIRIMREF"))
 
                     sqlrd = sqlcmd.ExecuteReader()
                     Do While sqlrd.Read()
-                        basvurumultiplier1 = sqlrd.Item("ITMUCONVFACT1")
-                        basvurumultiplier2 = sqlrd.Item("ITMUCONVFACT2")
+                        carpan1 = sqlrd.Item("ITMUCONVFACT1")
+                        carpan2 = sqlrd.Item("ITMUCONVFACT2")
                     Loop
                     sqlrd.Close()
 
-                    If istiprownewtabloitem.Rows(i)("TRACKTYPE") = "1" Then
-                        basvurumiktar1 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                        basvurumikceklot = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                        basvurumikcarp1 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) / basvurumultiplier1 * basvurumultiplier2
-                    ElseIf istiprownewtabloitem.Rows(i)("TRACKTYPE") = "2" Then
-                        basvurumiktar1 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR")) * basvurumultiplier1 / basvurumultiplier2
-                        basvurumikceklot = basvurumultiplier1
-                        basvurumikcarp1 = basvurumultiplier2
+                    If fissatirlari.Rows(i)("TRACKTYPE") = "1" Then
+                        satirmiktar = CDbl(fissatirlari.Rows(i)("MIKTAR"))
+                        satiruinfo1 = CDbl(fissatirlari.Rows(i)("MIKTAR"))
+                        satiruinfo2 = CDbl(fissatirlari.Rows(i)("MIKTAR")) / carpan1 * carpan2
+                    ElseIf fissatirlari.Rows(i)("TRACKTYPE") = "2" Then
+                        satirmiktar = CDbl(fissatirlari.Rows(i)("MIKTAR")) * carpan1 / carpan2
+                        satiruinfo1 = carpan1
+                        satiruinfo2 = carpan2
                     Else
-                        basvurumiktar1 = CDbl(istiprownewtabloitem.Rows(i)("MIKTAR"))
-                        basvurumikceklot = basvurumultiplier1
-                        basvurumikcarp1 = basvurumultiplier2
+                        satirmiktar = CDbl(fissatirlari.Rows(i)("MIKTAR"))
+                        satiruinfo1 = carpan1
+                        satiruinfo2 = carpan2
                     End If
 
-                    girisbasvurusirano = girisbasvurusirano + 1
+                    satirno = satirno + 1
                     xmlWriter.WriteStartElement("TRANSACTION")
-                    xmlWriter.WriteElementString("ITEM_CODE", istiprownewtabloitem.Rows(i)("CODE"))
+                    xmlWriter.WriteElementString("ITEM_CODE", fissatirlari.Rows(i)("CODE"))
                     xmlWriter.WriteElementString("LINE_TYPE", "0")
                     xmlWriter.WriteElementString("SOURCEINDEX", CInt(Split(ambar1, ",")(0)))
                     xmlWriter.WriteElementString("SOURCECOSTGRP", CInt(Split(ambar1, ",")(0)))
                     xmlWriter.WriteElementString("DESTINDEX", CInt(Split(ambar2, ",")(0)))
                     xmlWriter.WriteElementString("DESTCOSTGRP", CInt(Split(ambar2, ",")(0)))
-                    xmlWriter.WriteElementString("LINE_NUMBER", girisbasvurusirano)
-                    xmlWriter.WriteElementString("QUANTITY", rakamvn(basvurumiktar1))
+                    xmlWriter.WriteElementString("LINE_NUMBER", satirno)
+                    xmlWriter.WriteElementString("QUANTITY", rakamvn(satirmiktar))
                     xmlWriter.WriteElementString("RC_XRATE", "1")
-                    xmlWriter.WriteElementString("UNIT_CODE", istiprownewtabloitem.Rows(i)("BIRIM"))
-                    xmlWriter.WriteElementString("UNIT_CONV1", rakamvn(basvurumikceklot))
-                    xmlWriter.WriteElementString("UNIT_CONV2", rakamvn(basvurumikcarp1))
+                    xmlWriter.WriteElementString("UNIT_CODE", fissatirlari.Rows(i)("BIRIM"))
+                    xmlWriter.WriteElementString("UNIT_CONV1", rakamvn(satiruinfo1))
+                    xmlWriter.WriteElementString("UNIT_CONV2", rakamvn(satiruinfo2))
                     xmlWriter.WriteElementString("EDT_CURR", "160")
 
                     serilotreflist.Clear() : serilotmiktarlist.Clear()
@@ -1487,7 +1471,7 @@ Public Class Transferonay
                     sqlcmd1.Connection = sqlcon1
                     sqlcmd1.CommandText = "SELECT * FROM DEPOSERILOT WHERE DTRANSREF=@dtransref"
                     sqlcmd1.Parameters.Clear()
-                    sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(i)("ID"))
+                    sqlcmd1.Parameters.AddWithValue("@dtransref", fissatirlari.Rows(i)("ID"))
                     sqlrd = sqlcmd1.ExecuteReader()
                     Do While sqlrd.Read()
                         serilotreflist.Add(sqlrd.Item("SLTRANSREF")) : serilotmiktarlist.Add(sqlrd.Item("MIKTAR"))
@@ -1518,18 +1502,18 @@ Public Class Transferonay
                             SLTRANSREF = sqlrd.Item("LOGICALREF")
                             SLREF = sqlrd.Item("SLREF")
                             sonkultarih = CDate(sqlrd.Item("EXPDATE"))
-                            sirano = sqlrd.Item("SLTYPE")
+                            sltype = sqlrd.Item("SLTYPE")
                         Loop
                         sqlrd.Close()
-                        If sirano = "1" Then
-                            lotma01 = serilotmiktarlist(j) / basvurumultiplier1 * basvurumultiplier2
-                            lotma02 = serilotmiktarlist(j) / basvurumultiplier1 * basvurumultiplier2
+                        If sltype = "1" Then
+                            lotma01 = serilotmiktarlist(j) / carpan1 * carpan2
+                            lotma02 = serilotmiktarlist(j) / carpan1 * carpan2
                             lotsm01 = serilotmiktarlist(j)
                             lotsm02 = 0
                             lotrm02 = 0
                             lotuinfo01 = serilotmiktarlist(j)
-                            lotuinfo02 = serilotmiktarlist(j) / basvurumultiplier1 * basvurumultiplier2
-                        ElseIf sirano = "2" Then
+                            lotuinfo02 = serilotmiktarlist(j) / carpan1 * carpan2
+                        ElseIf sltype = "2" Then
                             lotma01 = 1
                             lotma02 = 1
                             lotsm01 = 1
@@ -1558,17 +1542,17 @@ Public Class Transferonay
                         xmlWriter.WriteElementString("SOURCE_QUANTITY", rakamvn(lotma02))
                         xmlWriter.WriteElementString("IOCODE", "3")
                         xmlWriter.WriteElementString("SOURCE_WH", CInt(Split(ambar1, ",")(0)))
-                        xmlWriter.WriteElementString("SL_TYPE", sirano)
+                        xmlWriter.WriteElementString("SL_TYPE", sltype)
                         xmlWriter.WriteElementString("SL_CODE", kayitserilottext)
                         xmlWriter.WriteElementString("MU_QUANTITY", rakamvn(lotma02))
-                        xmlWriter.WriteElementString("UNIT_CODE", istiprownewtabloitem.Rows(i)("BIRIM"))
+                        xmlWriter.WriteElementString("UNIT_CODE", fissatirlari.Rows(i)("BIRIM"))
                         xmlWriter.WriteElementString("QUANTITY", rakamvn(lotsm01))
                         xmlWriter.WriteElementString("UNIT_CONV1", rakamvn(lotuinfo01))
                         xmlWriter.WriteElementString("UNIT_CONV2", rakamvn(lotuinfo02))
                         xmlWriter.WriteElementString("DATE_EXPIRED", Format(sonkultarih.Day, "00") & "." & Format(sonkultarih.Month, "00") & "." & sonkultarih.Year)
                         xmlWriter.WriteEndElement() 'SERIAL_LOT_TRN
 
-                        serilotlar.Add(serilotreflist(j).ToString() & "<>" & istiprownewtabloitem.Rows(i)("ID"))
+                        serilotlar.Add(serilotreflist(j).ToString() & "<>" & fissatirlari.Rows(i)("ID"))
 
                     Next
                     xmlWriter.WriteEndElement() 'SL_DETAILS
@@ -1589,19 +1573,19 @@ Public Class Transferonay
                     Return "<serierr>" & ObjeckSonuc
                 End If
             End If
-            For a = 0 To istiprownewtabloitem.Rows.Count - 1
+            For a = 0 To fissatirlari.Rows.Count - 1
                 If onaytip = "1" Then
                     sqlcmd1.Connection = sqlcon1
                     sqlcmd1.CommandText = "UPDATE DEPOSERILOT SET OUTLFISREF='1' WHERE DTRANSREF=@dtransref"
                     sqlcmd1.Parameters.Clear()
-                    sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(a)("ID"))
+                    sqlcmd1.Parameters.AddWithValue("@dtransref", fissatirlari.Rows(a)("ID"))
                     sqlcmd1.ExecuteNonQuery()
                 End If
                 If onaytip = "2" Then
                     sqlcmd1.Connection = sqlcon1
                     sqlcmd1.CommandText = "UPDATE DEPOSERILOT SET INLFISREF='1' WHERE DTRANSREF=@dtransref"
                     sqlcmd1.Parameters.Clear()
-                    sqlcmd1.Parameters.AddWithValue("@dtransref", istiprownewtabloitem.Rows(a)("ID"))
+                    sqlcmd1.Parameters.AddWithValue("@dtransref", fissatirlari.Rows(a)("ID"))
                     sqlcmd1.ExecuteNonQuery()
                 End If
             Next
@@ -1609,7 +1593,7 @@ Public Class Transferonay
             sqlcmd1.CommandText = "UPDATE DEPOTRANSFIS SET ONAY=@onay,FISNO=@fisno WHERE ID=@id"
             sqlcmd1.Parameters.Clear()
             sqlcmd1.Parameters.AddWithValue("@onay", If(onaytipayarla, ""))
-            sqlcmd1.Parameters.AddWithValue("@fisno", capraporbasvurufisno)
+            sqlcmd1.Parameters.AddWithValue("@fisno", fisno)
             sqlcmd1.Parameters.AddWithValue("@id", If(kayitfisref, ""))
             sqlcmd1.ExecuteNonQuery()
 
@@ -1636,26 +1620,26 @@ Public Class Transferonay
         End Try
 
         Try
-            Dim integer_Pass As Boolean
+            Dim bSending As Boolean
             Dim intcntr As Integer
-            Dim DONEMSONUTEXT As String = ""
-            integer_Pass = CreatedSlip.Post
-            If integer_Pass = False Then
+            Dim hatametni As String = ""
+            bSending = CreatedSlip.Post
+            If bSending = False Then
                 If CreatedSlip.ErrorCode <> "0" Then
-                    DONEMSONUTEXT = CreatedSlip.ErrorCode & "- " & CreatedSlip.ErrorDesc & "- " & CreatedSlip.DBErrorDesc & vbNewLine
+                    hatametni = CreatedSlip.ErrorCode & "- " & CreatedSlip.ErrorDesc & "- " & CreatedSlip.DBErrorDesc & vbNewLine
                     Log_ObjectErrorYaz("Error: " & CreatedSlip.ErrorCode & "- " & CreatedSlip.ErrorDesc & "- " & CreatedSlip.DBErrorDesc & vbNewLine)
                 Else
 
                     If CreatedSlip.ValidateErrors.Count > 0 Then
                         For intcntr = 1 To CreatedSlip.ValidateErrors.Count
-                            DONEMSONUTEXT = DONEMSONUTEXT & CreatedSlip.ValidateErrors.Item(intcntr - 1).ID.ToString() & "- " & CreatedSlip.ValidateErrors.Item(intcntr - 1).Error & vbNewLine
+                            hatametni = hatametni & CreatedSlip.ValidateErrors.Item(intcntr - 1).ID.ToString() & "- " & CreatedSlip.ValidateErrors.Item(intcntr - 1).Error & vbNewLine
                             Log_ObjectErrorYaz("Error ValidateErrors: " & CreatedSlip.ValidateErrors.Item(intcntr - 1).ID.ToString() & "- " & CreatedSlip.ValidateErrors.Item(intcntr - 1).Error & vbNewLine)
                         Next
                     End If
                 End If
-                Return "<serierr>" & DONEMSONUTEXT
+                Return "<serierr>" & hatametni
 
-            ElseIf CBool(integer_Pass) Then
+            ElseIf CBool(bSending) Then
                 Dim isi As Integer
                 For isi = 1 To 50
                     WriteINI("Data", "POS" & isi, "1", HttpContext.Current.Server.MapPath("~") & "\update.ini")

@@ -182,15 +182,15 @@ Partial Public Class _Default
 
                 Next
 
-                Dim userabi As String = ""
-                Dim userref As String = ""
+                Dim kulref As String = ""
+                Dim kuladi As String = ""
                 Try
-                    userabi = Split(user, "-")(0)
-                    userref = Split(user, "-")(1)
+                    kulref = Split(user, "-")(0)
+                    kuladi = Split(user, "-")(1)
 
                 Catch
-                    userabi = "0"
-                    userref = ""
+                    kulref = "0"
+                    kuladi = ""
                 End Try
 
                 For clm As Integer = 0 To dataload.Rows.Count - 1
@@ -206,8 +206,8 @@ Partial Public Class _Default
                     sqlcmd2.Parameters.AddWithValue("@birimref", dataload.Rows(clm).Item("BIRIMREF").ToString())
                     sqlcmd2.Parameters.AddWithValue("@unitsetref", dataload.Rows(clm).Item("UNITSETREF").ToString())
                     sqlcmd2.Parameters.AddWithValue("@miktar", dataload.Rows(clm).Item("MIKTAR").ToString())
-                    sqlcmd2.Parameters.AddWithValue("@userabi", Trim(userabi))
-                    sqlcmd2.Parameters.AddWithValue("@userref", Trim(userref))
+                    sqlcmd2.Parameters.AddWithValue("@userabi", Trim(kulref))
+                    sqlcmd2.Parameters.AddWithValue("@userref", Trim(kuladi))
                     sqlcmd2.Parameters.AddWithValue("@tracktype", dataload.Rows(clm).Item("TRACKTYPE").ToString())
                     sqlcmd2.Parameters.AddWithValue("@barcode", dataload.Rows(clm).Item("BARCODE").ToString())
                     dr = sqlcmd2.ExecuteReader

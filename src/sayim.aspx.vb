@@ -642,17 +642,17 @@ Public Class sayim
                     ToplamData.Load(dr)
                     dr.Close()
                 Next i
-                Dim x, y As String
+                Dim kulref, kuladi As String
 
-                x = ""
-                y = ""
+                kulref = ""
+                kuladi = ""
 
                 Try
-                    x = Split(user, "-")(0)
-                    y = Split(user, "-")(1)
+                    kulref = Split(user, "-")(0)
+                    kuladi = Split(user, "-")(1)
                 Catch
-                    x = "0"
-                    y = ""
+                    kulref = "0"
+                    kuladi = ""
                 End Try
                 For i As Integer = 0 To ToplamData.Rows.Count - 1
 
@@ -675,8 +675,8 @@ Public Class sayim
                     parametreekle(logocmd1, "@birimref", ToplamData.Rows(i).Item("BIRIMREF"))
                     parametreekle(logocmd1, "@unitsetref", ToplamData.Rows(i).Item("UNITSETREF"))
                     parametreekle(logocmd1, "@miktar", ToplamData.Rows(i).Item("MIKTAR"))
-                    parametreekle(logocmd1, "@userref", Trim(x))
-                    parametreekle(logocmd1, "@username", Trim(y))
+                    parametreekle(logocmd1, "@userref", Trim(kulref))
+                    parametreekle(logocmd1, "@username", Trim(kuladi))
                     parametreekle(logocmd1, "@tracktype", ToplamData.Rows(i).Item("TRACKTYPE"))
                     parametreekle(logocmd1, "@barcode", ToplamData.Rows(i).Item("BARCODE"))
                     parametreekle(logocmd1, "@dmiktar", rakamvn(ToplamData.Rows(i).Item("DMIKTAR")))
@@ -1148,9 +1148,9 @@ Public Class sayim
         ambarpost = ""
         ambarx = ""
 
-        Dim myamb1 As String = ""
+        Dim fisno As String = ""
 
-        myamb1 = "SY" & Mid(Date.Now.Year, 3, 2) & Format(Date.Now.Month, "00") & Format(Date.Now.Day, "00") & Format(Date.Now.Hour, "00") & Format(Date.Now.Minute, "00") & Format(Date.Now.Second, "00") & Mid(Date.Now.Millisecond, 1, 1)
+        fisno = "SY" & Mid(Date.Now.Year, 3, 2) & Format(Date.Now.Month, "00") & Format(Date.Now.Day, "00") & Format(Date.Now.Hour, "00") & Format(Date.Now.Minute, "00") & Format(Date.Now.Second, "00") & Mid(Date.Now.Millisecond, 1, 1)
 
         Dim tedref As String = ""
         Dim tedad As String = ""
@@ -1167,7 +1167,7 @@ Public Class sayim
         logocmd1.Connection = logocon1
         logocmd1.CommandText = "INSERT INTO DEPOSAYIMFIS VALUES(@fisno,@isyeri1,@ambar1,@tedref,@tedad,@tarih,@sesref,'0',@aciklama); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
         logocmd1.Parameters.Clear()
-        parametreekle(logocmd1, "@fisno", myamb1)
+        parametreekle(logocmd1, "@fisno", fisno)
         parametreekle(logocmd1, "@isyeri1", isyeri1)
         parametreekle(logocmd1, "@ambar1", ambar1)
         parametreekle(logocmd1, "@tedref", Trim(tedref))
@@ -1318,11 +1318,11 @@ Public Class sayim
             tedad = ""
         End Try
 
-        Dim myamb2 As String = ""
-        myamb2 = "AT" & Mid(Date.Now.Year, 3, 2) & Format(Date.Now.Month, "00") & Format(Date.Now.Day, "00") & Format(Date.Now.Hour, "00") & Format(Date.Now.Minute, "00") & Format(Date.Now.Second, "00") & Mid(Date.Now.Millisecond, 1, 1)
+        Dim fisno As String = ""
+        fisno = "AT" & Mid(Date.Now.Year, 3, 2) & Format(Date.Now.Month, "00") & Format(Date.Now.Day, "00") & Format(Date.Now.Hour, "00") & Format(Date.Now.Minute, "00") & Format(Date.Now.Second, "00") & Mid(Date.Now.Millisecond, 1, 1)
 
-        Dim secilenazalan As Integer = 0
-        Dim secilenartan As Integer = 0
+        Dim serilotsirano As Integer = 0
+        Dim satirno As Integer = 0
 
         Dim cikisno As String = "0"
         Try
@@ -1331,8 +1331,8 @@ Public Class sayim
             cikisno = "0"
         End Try
 
-        Dim myorders As String = "0"
-        If Mid(kulyet, 4, 1) = "1" Then myorders = "1" Else myorders = "0"
+        Dim lotkul As String = "0"
+        If Mid(kulyet, 4, 1) = "1" Then lotkul = "1" Else lotkul = "0"
 
         Dim XmlData As StringWriter = New StringWriter(New StringBuilder())
         Dim xmlWriter As XmlTextWriter = New XmlTextWriter(XmlData)
@@ -1348,7 +1348,7 @@ Public Class sayim
             xmlWriter.WriteAttributeString("DBOP", "INS")
             xmlWriter.WriteElementString("GROUP", "3")
             xmlWriter.WriteElementString("TYPE", "25")
-            xmlWriter.WriteElementString("NUMBER", myamb2)
+            xmlWriter.WriteElementString("NUMBER", fisno)
             xmlWriter.WriteElementString("DATE", Format(tarih.Day, "00") & "." & Format(tarih.Month, "00") & "." & tarih.Year)
             xmlWriter.WriteElementString("TIME", saathesaplama(Date.Now))
             xmlWriter.WriteElementString("DOC_NUMBER", Mid(sesref, 1, 30))
@@ -1394,7 +1394,7 @@ Public Class sayim
             Dim sltransslref As String = ""
             Dim sltranstip As String = ""
             Dim sltranstype As String = ""
-            Dim sbrnexpdt As Date = CDate("21-12-" & Date.Now.Year)
+            Dim sonkultarih As Date = CDate("21-12-" & Date.Now.Year)
 
             Dim serilotlogicalref As List(Of String) = New List(Of String)()
             Dim serilotmiktar As List(Of Double) = New List(Of Double)()
@@ -1428,7 +1428,7 @@ Public Class sayim
                     unconv2 = allunsetconv2
                 End If
 
-                secilenartan += 1
+                satirno += 1
 
                 xmlWriter.WriteStartElement("TRANSACTION")
                 xmlWriter.WriteElementString("ITEM_CODE", ToplamData.Rows(count).Item("CODE"))
@@ -1437,7 +1437,7 @@ Public Class sayim
                 xmlWriter.WriteElementString("SOURCECOSTGRP", CInt(Split(ambar1, ",")(0)))
                 xmlWriter.WriteElementString("DESTINDEX", CInt(Split(ambar2, ",")(0)))
                 xmlWriter.WriteElementString("DESTCOSTGRP", CInt(Split(ambar2, ",")(0)))
-                xmlWriter.WriteElementString("LINE_NUMBER", CStr(secilenartan))
+                xmlWriter.WriteElementString("LINE_NUMBER", CStr(satirno))
                 xmlWriter.WriteElementString("QUANTITY", rakamvn(dfmiktar))
                 xmlWriter.WriteElementString("RC_XRATE", "1")
                 xmlWriter.WriteElementString("UNIT_CODE", ToplamData.Rows(count).Item("BIRIM"))
@@ -1447,7 +1447,7 @@ Public Class sayim
 
                 serilotlogicalref.Clear()
                 serilotmiktar.Clear()
-                secilenazalan = 0
+                serilotsirano = 0
 
                 'SERİ/LOT==================
                 logocmd1.Connection = logocon1
@@ -1473,7 +1473,7 @@ Public Class sayim
                     allunconv2 = 0
                     allunconv12 = 0
 
-                    secilenazalan = secilenazalan + 1
+                    serilotsirano = serilotsirano + 1
 
                     logocmd.Connection = logocon
                     logocmd.CommandText = "SELECT * FROM " & sorgufirmalıdonemlı & "_SLTRANS WITH(NOLOCK) WHERE LOGICALREF='" & serilotlogicalref(j).ToString & "'"
@@ -1482,7 +1482,7 @@ Public Class sayim
                         sltransref = dr("STTRANSREF")
                         sltransslref = dr("LOGICALREF")
                         sltranstip = dr("SLREF")
-                        sbrnexpdt = dr("EXPDATE")
+                        sonkultarih = dr("EXPDATE")
                         sltranstype = dr("SLTYPE")
                     End While
                     dr.Close()
@@ -1527,7 +1527,7 @@ Public Class sayim
                     xmlWriter.WriteElementString("QUANTITY", rakamvn(allunconv2))
                     xmlWriter.WriteElementString("UNIT_CONV1", rakamvn(dfmuconv1))
                     xmlWriter.WriteElementString("UNIT_CONV2", rakamvn(dfmuconv2))
-                    xmlWriter.WriteElementString("DATE_EXPIRED", Format(sbrnexpdt.Day, "00") & "." & Format(sbrnexpdt.Month, "00") & "." & sbrnexpdt.Year)
+                    xmlWriter.WriteElementString("DATE_EXPIRED", Format(sonkultarih.Day, "00") & "." & Format(sonkultarih.Month, "00") & "." & sonkultarih.Year)
                     xmlWriter.WriteEndElement() 'SERIAL_LOT_TRN
                 Next
 
@@ -1555,7 +1555,7 @@ Public Class sayim
             logocmd1.Connection = logocon1
             logocmd1.CommandText = "INSERT INTO DEPOSAYIMFIS VALUES(@fisno,@isyeri1,@ambar1,@tedref,@tedad,@tarih,@sesref,@myorders,@aciklama); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
             logocmd1.Parameters.Clear()
-            parametreekle(logocmd1, "@fisno", myamb2)
+            parametreekle(logocmd1, "@fisno", fisno)
             parametreekle(logocmd1, "@isyeri2", isyeri2)
             parametreekle(logocmd1, "@ambar2", ambar2)
             parametreekle(logocmd1, "@isyeri1", isyeri1)
@@ -1569,7 +1569,7 @@ Public Class sayim
             parametreekle(logocmd1, "@ted", Mid(ted, 1, 250))
             parametreekle(logocmd1, "@tal", Mid(tal, 1, 250))
             parametreekle(logocmd1, "@sesref", sesref)
-            parametreekle(logocmd1, "@myorders", myorders)
+            parametreekle(logocmd1, "@myorders", lotkul)
             parametreekle(logocmd1, "@aciklama", Replace(Mid(aciklama, 1, 50), vbCrLf, ""))
 
             dr = logocmd1.ExecuteReader()
@@ -1594,10 +1594,10 @@ Public Class sayim
     End Function
 
     Public Shared Function ObjectDepoTransferYap(Xmldata As String) As Boolean
-        Dim objectlogicalref As Object
+        Dim CreatedSlip As Object
         Try
-            objectlogicalref = lg.NewDataObject(UnityObjects.DataObjectType.doMaterialSlip)
-            objectlogicalref.ImportFromXmlStr("MATERIAL_SLIPS", Trim(Xmldata))
+            CreatedSlip = lg.NewDataObject(UnityObjects.DataObjectType.doMaterialSlip)
+            CreatedSlip.ImportFromXmlStr("MATERIAL_SLIPS", Trim(Xmldata))
         Catch
             Log_ObjectErrorYaz("Error NewDataObject: " & Err.Description)
             Return False
@@ -1606,15 +1606,15 @@ Public Class sayim
         Try
             Dim bSending As Boolean
             Dim errordesc As String = ""
-            bSending = objectlogicalref.Post
+            bSending = CreatedSlip.Post
             If Not bSending Then
-                If objectlogicalref.ErrorCode <> "0" Then
-                    errordesc = objectlogicalref.ErrorCode & "- " & objectlogicalref.ErrorDesc & "- " & objectlogicalref.DBErrorDesc & vbCrLf
-                    Log_ObjectErrorYaz("Error: " & objectlogicalref.ErrorCode & "- " & objectlogicalref.ErrorDesc & "- " & objectlogicalref.DBErrorDesc & vbCrLf)
-                ElseIf objectlogicalref.ValidateErrors.Count > 0 Then
-                    For i As Integer = 1 To objectlogicalref.ValidateErrors.Count
-                        errordesc = errordesc & objectlogicalref.ValidateErrors.Item(i - 1).ID.ToString & "- " & objectlogicalref.ValidateErrors.Item(i - 1).Error & vbCrLf
-                        Log_ObjectErrorYaz("Error ValidateErrors: " & objectlogicalref.ValidateErrors.Item(i - 1).ID.ToString & "- " & objectlogicalref.ValidateErrors.Item(i - 1).Error & vbCrLf)
+                If CreatedSlip.ErrorCode <> "0" Then
+                    errordesc = CreatedSlip.ErrorCode & "- " & CreatedSlip.ErrorDesc & "- " & CreatedSlip.DBErrorDesc & vbCrLf
+                    Log_ObjectErrorYaz("Error: " & CreatedSlip.ErrorCode & "- " & CreatedSlip.ErrorDesc & "- " & CreatedSlip.DBErrorDesc & vbCrLf)
+                ElseIf CreatedSlip.ValidateErrors.Count > 0 Then
+                    For i As Integer = 1 To CreatedSlip.ValidateErrors.Count
+                        errordesc = errordesc & CreatedSlip.ValidateErrors.Item(i - 1).ID.ToString & "- " & CreatedSlip.ValidateErrors.Item(i - 1).Error & vbCrLf
+                        Log_ObjectErrorYaz("Error ValidateErrors: " & CreatedSlip.ValidateErrors.Item(i - 1).ID.ToString & "- " & CreatedSlip.ValidateErrors.Item(i - 1).Error & vbCrLf)
                     Next
                 End If
                 Return False

@@ -138,26 +138,26 @@ Public Class sayimfis
         dttransfer.Columns.Add("ACK", Type.GetType("System.String")).DefaultValue = ""
         dttransfer.Columns.Add("ONAY", Type.GetType("System.String")).DefaultValue = ""
         dttransfer.Columns.Add("DETAY", Type.GetType("System.String")).DefaultValue = ""
-        Dim xyz As DataRow
+        Dim fis As DataRow
         Try
 
             cmd2.Connection = sqlcon2
             cmd2.CommandText = "Select ID, FISNO, ISYERI, AMBAR, KULREF, KUL, DETAY='', FORMAT(TARIH,'dd.MM.yyyy') AS TARIH, FORMAT(TARIH,'HH:mm:ss') AS SAAT,ACK,ONAY FROM DEPOSAYIMFIS WHERE ONAY='0' ORDER BY TARIH ASC"
             sqlrd = cmd2.ExecuteReader
             While sqlrd.Read
-                xyz = dttransfer.NewRow()
-                xyz.Item("ID") = sqlrd.Item("ID").ToString
-                xyz.Item("TARIH") = sqlrd.Item("TARIH").ToString
-                xyz.Item("SAAT") = sqlrd.Item("SAAT").ToString
-                xyz.Item("FISNO") = sqlrd.Item("FISNO").ToString
-                xyz.Item("ISYERI") = sqlrd.Item("ISYERI").ToString
-                xyz.Item("AMBAR") = sqlrd.Item("AMBAR").ToString
-                xyz.Item("KULREF") = sqlrd.Item("KULREF").ToString
-                xyz.Item("KUL") = sqlrd.Item("KUL").ToString
-                xyz.Item("ACK") = sqlrd.Item("ACK").ToString
-                xyz.Item("ONAY") = sqlrd.Item("ONAY").ToString
-                xyz.Item("DETAY") = sqlrd.Item("DETAY").ToString
-                dttransfer.Rows.Add(xyz)
+                fis = dttransfer.NewRow()
+                fis.Item("ID") = sqlrd.Item("ID").ToString
+                fis.Item("TARIH") = sqlrd.Item("TARIH").ToString
+                fis.Item("SAAT") = sqlrd.Item("SAAT").ToString
+                fis.Item("FISNO") = sqlrd.Item("FISNO").ToString
+                fis.Item("ISYERI") = sqlrd.Item("ISYERI").ToString
+                fis.Item("AMBAR") = sqlrd.Item("AMBAR").ToString
+                fis.Item("KULREF") = sqlrd.Item("KULREF").ToString
+                fis.Item("KUL") = sqlrd.Item("KUL").ToString
+                fis.Item("ACK") = sqlrd.Item("ACK").ToString
+                fis.Item("ONAY") = sqlrd.Item("ONAY").ToString
+                fis.Item("DETAY") = sqlrd.Item("DETAY").ToString
+                dttransfer.Rows.Add(fis)
             End While
             sqlrd.Close()
 
@@ -217,15 +217,15 @@ Public Class sayimfis
             cmd2.Connection = sqlcon2
             cmd2.CommandText = "Set DateFormat dmy" : cmd2.ExecuteNonQuery()
         End If
-        Dim hata As String = "", testhata As String = ""
-        Dim topsayac = 0, Dtarih As Date = Now()
+        Dim hata As String = "", hatalar As String = ""
+        Dim hatavar = 0, Dtarih As Date = Now()
         Dim listele As List(Of String)
-        Dim dtifk As New DataTable() : dtifk.Columns.Add("LOGICALREF", Type.GetType("System.String")).DefaultValue = "0" : dtifk.Columns.Add("CODE", Type.GetType("System.String")).DefaultValue = "" : dtifk.Columns.Add("NAME", Type.GetType("System.String")).DefaultValue = "" : dtifk.Columns.Add("BIRIM", Type.GetType("System.String")).DefaultValue = "" : dtifk.Columns.Add("BIRIMREF", Type.GetType("System.String")).DefaultValue = "" : dtifk.Columns.Add("UNITSETREF", Type.GetType("System.String")).DefaultValue = "0" : dtifk.Columns.Add("ID", Type.GetType("System.String")).DefaultValue = "0" : dtifk.Columns.Add("MIKTAR", Type.GetType("System.String")).DefaultValue = "0" : dtifk.Columns.Add("DMIKTAR", Type.GetType("System.String")).DefaultValue = "0" : dtifk.Columns.Add("AMBAR", Type.GetType("System.String")).DefaultValue = "0"
+        Dim sayimsatirlari As New DataTable() : sayimsatirlari.Columns.Add("LOGICALREF", Type.GetType("System.String")).DefaultValue = "0" : sayimsatirlari.Columns.Add("CODE", Type.GetType("System.String")).DefaultValue = "" : sayimsatirlari.Columns.Add("NAME", Type.GetType("System.String")).DefaultValue = "" : sayimsatirlari.Columns.Add("BIRIM", Type.GetType("System.String")).DefaultValue = "" : sayimsatirlari.Columns.Add("BIRIMREF", Type.GetType("System.String")).DefaultValue = "" : sayimsatirlari.Columns.Add("UNITSETREF", Type.GetType("System.String")).DefaultValue = "0" : sayimsatirlari.Columns.Add("ID", Type.GetType("System.String")).DefaultValue = "0" : sayimsatirlari.Columns.Add("MIKTAR", Type.GetType("System.String")).DefaultValue = "0" : sayimsatirlari.Columns.Add("DMIKTAR", Type.GetType("System.String")).DefaultValue = "0" : sayimsatirlari.Columns.Add("AMBAR", Type.GetType("System.String")).DefaultValue = "0"
         Dim ambar As Integer = 0 : Dim dmiktar As Double = 0, miktar As Double = 0, toplamambar As Double = 0, farklambar As Double = 0, transferedilenlerl As Double = 0
-        Dim dtifkitem As New DataTable() : dtifkitem.Columns.Add("ITEMREF", Type.GetType("System.Double")).DefaultValue = "0" : dtifkitem.Columns.Add("MIKTAR", Type.GetType("System.Double")).DefaultValue = "0"
-        Dim dtifkitemf As New DataTable() : dtifkitemf.Columns.Add("ITEMREF", Type.GetType("System.Double")).DefaultValue = "0" : dtifkitemf.Columns.Add("MIKTAR", Type.GetType("System.Double")).DefaultValue = "0"
+        Dim eksikler As New DataTable() : eksikler.Columns.Add("ITEMREF", Type.GetType("System.Double")).DefaultValue = "0" : eksikler.Columns.Add("MIKTAR", Type.GetType("System.Double")).DefaultValue = "0"
+        Dim fazlalar As New DataTable() : fazlalar.Columns.Add("ITEMREF", Type.GetType("System.Double")).DefaultValue = "0" : fazlalar.Columns.Add("MIKTAR", Type.GetType("System.Double")).DefaultValue = "0"
 
-        Dim xyz As DataRow
+        Dim satir As DataRow
         If secilenyukletex <> "" Then
 
             Dim dizi As String
@@ -235,33 +235,33 @@ Public Class sayimfis
             listele = list.ToList
             For i As Integer = 0 To listele.Count - 1
 
-                dtifk.Rows.Clear()
+                sayimsatirlari.Rows.Clear()
                 ambar = 0
-                dtifkitem.Rows.Clear()
-                dtifkitemf.Rows.Clear()
+                eksikler.Rows.Clear()
+                fazlalar.Rows.Clear()
                 cmd2.Connection = sqlcon2
                 cmd2.Parameters.Clear()
                 cmd2.CommandText = "Select ITEM.ITEMREF As LOGICALREF, ITEM.CODE As CODE, ITEM.NAME As NAME, ITEM.BIRIM As BIRIM, ITEM.BIRIMREF As BIRIMREF, ISNULL(ITEM.BSETREF,'0') AS UNITSETREF, ITEM.ID AS ID, ISNULL(REPLACE(ITEM.MIKTAR,',','.'),'1') AS MIKTAR, ISNULL(REPLACE(ITEM.DMIKTAR,',','.'),'1') AS DMIKTAR, ITEM.AMBAR AS AMBAR FROM DEPOSAYIMTRANS ITEM WHERE ITEM.FISREF=@fisref"
                 cmd2.Parameters.AddWithValue("@fisref", listele(i).ToString)
                 sqlrd = cmd2.ExecuteReader
-                dtifk.Load(sqlrd) : sqlrd.Close()
-                For say As Integer = 0 To dtifk.Rows.Count - 1
+                sayimsatirlari.Load(sqlrd) : sqlrd.Close()
+                For say As Integer = 0 To sayimsatirlari.Rows.Count - 1
                     ambar = 0 : dmiktar = 0 : miktar = 0 : toplamambar = 0 : farklambar = 0 : transferedilenlerl = 0
-                    If dtifk.Rows(say)("AMBAR") <> "" Then ambar = Split(dtifk.Rows(say)("AMBAR"), ",")(0)
+                    If sayimsatirlari.Rows(say)("AMBAR") <> "" Then ambar = Split(sayimsatirlari.Rows(say)("AMBAR"), ",")(0)
 
                     cmd.Connection = sqlcon
                     cmd.Parameters.Clear()
                     cmd.CommandText = "SELECT SUM(ONHAND) AS TOPLAM FROM " & sorgufirmalıdonemlıwiev & "_STINVTOT WITH(NOLOCK) WHERE (INVENNO = @invenno) AND (STOCKREF = @stockref) AND (DATE_ > '19.05.1919') AND (DATE_ <= @tarih)"
                     cmd.Parameters.AddWithValue("@invenno", ambar)
-                    cmd.Parameters.AddWithValue("@stockref", dtifk.Rows(say)("LOGICALREF"))
+                    cmd.Parameters.AddWithValue("@stockref", sayimsatirlari.Rows(say)("LOGICALREF"))
                     cmd.Parameters.AddWithValue("@tarih", Dtarih)
                     sqlrd = cmd.ExecuteReader
                     While sqlrd.Read
                         toplamambar = If(IsDBNull(sqlrd.Item("TOPLAM")), 0, sqlrd.Item("TOPLAM"))
                     End While
                     sqlrd.Close()
-                    miktar = dtifk.Rows(say)("MIKTAR")
-                    dmiktar = dtifk.Rows(say)("DMIKTAR")
+                    miktar = sayimsatirlari.Rows(say)("MIKTAR")
+                    dmiktar = sayimsatirlari.Rows(say)("DMIKTAR")
                     If dmiktar > toplamambar Then
                         farklambar = dmiktar - toplamambar
                         If farklambar <= 0 Then transferedilenlerl = miktar + farklambar
@@ -290,34 +290,34 @@ Public Class sayimfis
 
 
                     If transferedilenlerl < toplamambar Then
-                        xyz = dtifkitem.NewRow()
-                        xyz.Item("ITEMREF") = dtifk.Rows(say)("ID")
-                        xyz.Item("MIKTAR") = Replace(Replace(transferedilenlerl, "-", "") - toplamambar, "-", "")
-                        dtifkitem.Rows.Add(xyz)
+                        satir = eksikler.NewRow()
+                        satir.Item("ITEMREF") = sayimsatirlari.Rows(say)("ID")
+                        satir.Item("MIKTAR") = Replace(Replace(transferedilenlerl, "-", "") - toplamambar, "-", "")
+                        eksikler.Rows.Add(satir)
                     End If
 
                     If transferedilenlerl > toplamambar Then
-                        xyz = dtifkitemf.NewRow()
-                        xyz.Item("ITEMREF") = dtifk.Rows(say)("ID")
-                        xyz.Item("MIKTAR") = Replace(toplamambar - Replace(transferedilenlerl, "-", ""), "-", "")
-                        dtifkitemf.Rows.Add(xyz)
+                        satir = fazlalar.NewRow()
+                        satir.Item("ITEMREF") = sayimsatirlari.Rows(say)("ID")
+                        satir.Item("MIKTAR") = Replace(toplamambar - Replace(transferedilenlerl, "-", ""), "-", "")
+                        fazlalar.Rows.Add(satir)
                     End If
 
                 Next
 
 
                 If Objectkullan() = -1 Then
-                    hata = TransferYap(sesref, 1, dtifkitem, listele(i).ToString)
-                    If hata <> "ok" Then topsayac = 1 : testhata = testhata + vbNewLine + hata
-                    hata = TransferYap(sesref, 2, dtifkitemf, listele(i).ToString)
-                    If hata <> "ok" Then topsayac = 1 : testhata = testhata + vbNewLine + hata
+                    hata = TransferYap(sesref, 1, eksikler, listele(i).ToString)
+                    If hata <> "ok" Then hatavar = 1 : hatalar = hatalar + vbNewLine + hata
+                    hata = TransferYap(sesref, 2, fazlalar, listele(i).ToString)
+                    If hata <> "ok" Then hatavar = 1 : hatalar = hatalar + vbNewLine + hata
 
                 ElseIf Objectkullan() = 1 Then
-                    hata = objectTransferYap(sesref, 1, dtifkitem, listele(i).ToString)
-                    If hata <> "ok" Then topsayac = 1 : testhata = testhata + vbNewLine + hata
+                    hata = objectTransferYap(sesref, 1, eksikler, listele(i).ToString)
+                    If hata <> "ok" Then hatavar = 1 : hatalar = hatalar + vbNewLine + hata
 
-                    hata = objectTransferYap(sesref, 2, dtifkitemf, listele(i).ToString)
-                    If hata <> "ok" Then topsayac = 1 : testhata = testhata + vbNewLine + hata
+                    hata = objectTransferYap(sesref, 2, fazlalar, listele(i).ToString)
+                    If hata <> "ok" Then hatavar = 1 : hatalar = hatalar + vbNewLine + hata
 
                 ElseIf Objectkullan() = 0 Then
                     sqlcon.Close()
@@ -326,7 +326,7 @@ Public Class sayimfis
                     Exit Function
                 End If
 
-                If topsayac = 0 Then
+                If hatavar = 0 Then
                     cmd2.Connection = sqlcon2
                     cmd2.Parameters.Clear()
                     cmd2.CommandText = "UPDATE DEPOSAYIMFIS SET ONAY='1' WHERE ID=@id"
@@ -344,7 +344,7 @@ Public Class sayimfis
         End If
 
         sqlcon.Close() : sqlcon2.Close()
-        If topsayac = 1 Then Return "<err>" & testhata Else Return "ok"
+        If hatavar = 1 Then Return "<err>" & hatalar Else Return "ok"
 
 
     End Function

@@ -33,8 +33,8 @@ Public Class Transfer
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         vers = GetVersion()
         Dim Baglanti_Nesnesi As New SqlConnection
-        Dim Siparisekle_Komut As New SqlCommand
-        Dim Siparisekle_Oku As SqlDataReader
+        Dim Komut As New SqlCommand
+        Dim Veri As SqlDataReader
         If sqlserveradial = "" Then
             readsetting()
         End If
@@ -43,13 +43,13 @@ Public Class Transfer
 
         Baglanti_Nesnesi.ConnectionString = "Data Source=" & sqlserveradial & "; Initial Catalog=" & sqllogoveritabanial & ";User ID=" & sqlserverkulal & "; Password=" & sqlserversifreal & ""
         Baglanti_Nesnesi.Open()
-        Siparisekle_Komut.Connection = Baglanti_Nesnesi
-        Siparisekle_Komut.CommandText = "Select FIRM.NR,FIRM.NAME,BEGDATE=(Select FORMAT(BEGDATE, 'dd.MM.yyyy') FROM L_CAPIPERIOD WHERE FIRMNR=FIRM.NR AND NR='" & donemsec & "'),ENDDATE=(Select FORMAT(ENDDATE, 'dd.MM.yyyy') FROM L_CAPIPERIOD WHERE FIRMNR=FIRM.NR AND NR='" & donemsec & "') FROM L_CAPIFIRM  FIRM Where NR='" & firmasec & "'"
-        Siparisekle_Oku = Siparisekle_Komut.ExecuteReader()
-        While Siparisekle_Oku.Read
-            datatex.Text = firmasec & "- " & Siparisekle_Oku.Item("NAME").ToString & "   " & donemsec & "- (" & Siparisekle_Oku.Item("BEGDATE").ToString & "-" & Siparisekle_Oku.Item("ENDDATE").ToString & ")   (" & sqllogoveritabanial & ")   (" & sqlrstveritabanial & ") - "
+        Komut.Connection = Baglanti_Nesnesi
+        Komut.CommandText = "Select FIRM.NR,FIRM.NAME,BEGDATE=(Select FORMAT(BEGDATE, 'dd.MM.yyyy') FROM L_CAPIPERIOD WHERE FIRMNR=FIRM.NR AND NR='" & donemsec & "'),ENDDATE=(Select FORMAT(ENDDATE, 'dd.MM.yyyy') FROM L_CAPIPERIOD WHERE FIRMNR=FIRM.NR AND NR='" & donemsec & "') FROM L_CAPIFIRM  FIRM Where NR='" & firmasec & "'"
+        Veri = Komut.ExecuteReader()
+        While Veri.Read
+            datatex.Text = firmasec & "- " & Veri.Item("NAME").ToString & "   " & donemsec & "- (" & Veri.Item("BEGDATE").ToString & "-" & Veri.Item("ENDDATE").ToString & ")   (" & sqllogoveritabanial & ")   (" & sqlrstveritabanial & ") - "
         End While
-        Siparisekle_Oku.Close()
+        Veri.Close()
         Baglanti_Nesnesi.Close()
         Stokyukleme()
         Cariyukleme()
@@ -295,16 +295,16 @@ Public Class Transfer
         End If
         Baglanti_Nesnesi.ConnectionString = "Data Source=" + sqlserveradial + "; Initial Catalog=" + sqlrstveritabanial + ";User ID=" + sqlserverkulal + "; Password=" + sqlserversifreal + ""
         Baglanti_Nesnesi.Open()
-        Dim dyna As Integer = 0
+        Dim sayac As Integer = 0
         Komut.Connection = Baglanti_Nesnesi
         Komut.CommandText = "Select * FROM DEPOTRANSFIS WHERE ONAY IN(1,2,3)"
         Veri = Komut.ExecuteReader()
         While Veri.Read
-            dyna = dyna + 1
+            sayac = sayac + 1
         End While
         Veri.Close()
         Baglanti_Nesnesi.Close()
-        Return dyna
+        Return sayac
     End Function
     <WebMethod()> _
     Public Shared Function girisyukleme(mlzlist As String, kullist As String, tarih1 As String, tarih2 As String, isyerilist1 As String, isyerilist2 As String, ambarlist1 As String, ambarlist2 As String, girisyeri As String, cariref As String) As String
@@ -332,31 +332,26 @@ Public Class Transfer
             Komut2.CommandText = "Set DateFormat dmy"
             Komut2.ExecuteNonQuery()
         End If
-        Dim calisi As String() = New String(4) {}
-        Dim sira As Integer = 0
-        Dim ek As String = ""
         Dim json As String = ""
-        Dim kulyetkidurumu As String = ""
-        Dim detayyaz As String = ""
         Dim detayhtml As String = ""
 
-        Dim mastergov As DataTable = New DataTable()
-        mastergov.Columns.Add("ID", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("ISL", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("TARIH", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("SAAT", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("FISNO", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("CARI", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("GISYERI", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("GAMBAR", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("CISYERI", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("CAMBAR", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("KULREF", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("KUL", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("TED", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("TAL", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("ACK", Type.GetType("System.String")).DefaultValue = ""
-        mastergov.Columns.Add("DETAY", Type.GetType("System.String")).DefaultValue = ""
+        Dim fisler As DataTable = New DataTable()
+        fisler.Columns.Add("ID", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("ISL", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("TARIH", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("SAAT", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("FISNO", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("CARI", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("GISYERI", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("GAMBAR", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("CISYERI", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("CAMBAR", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("KULREF", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("KUL", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("TED", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("TAL", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("ACK", Type.GetType("System.String")).DefaultValue = ""
+        fisler.Columns.Add("DETAY", Type.GetType("System.String")).DefaultValue = ""
 
         Dim itemmlz As String = ""
         If mlzlist <> "Tümü" And mlzlist <> "" Then
@@ -370,10 +365,10 @@ Public Class Transfer
                     ParametreEkle(Komut2, "@sesref", girisyeri)
                 End If
                 If kullist <> "Tümü" And kullist <> "" Then
-                    Dim polecode As String
-                    polecode = Split(kullist, "-")(0)
+                    Dim kulref As String
+                    kulref = Split(kullist, "-")(0)
                     ek2 = ek2 & " AND (KULREF=@kulref) "
-                    ParametreEkle(Komut2, "@kulref", polecode)
+                    ParametreEkle(Komut2, "@kulref", kulref)
                 End If
                 If cariref <> "Tümü" And cariref <> "" Then
                     ek2 = ek2 & " AND (CARIREF=@cariref) "
@@ -419,7 +414,7 @@ Public Class Transfer
                         Komut2.CommandText = "Select ID, ISL='RST', FISNO, GISYERI, GAMBAR, CISYERI, CAMBAR, KULREF, KUL, DETAY='', TARIH, FORMAT(TARIH,'hh:mm:ss') AS SAAT, CRKOD, CARI,TED,TAL,ACK FROM DEPOTRANSFIS WHERE ID=@id AND ONAY='0' " & ek2
                         ParametreEkle(Komut2, "@id", dizimlz(t).ToString)
                         Veri = Komut2.ExecuteReader()
-                        mastergov.Load(Veri)
+                        fisler.Load(Veri)
                         Veri.Close()
                     Next
 
@@ -427,15 +422,15 @@ Public Class Transfer
                     Komut2.Connection = Baglanti_Nesnesi2
                     Komut2.CommandText = "Select ID, ISL='RST', FISNO, GISYERI, GAMBAR, CISYERI, CAMBAR, KULREF, KUL, DETAY='',TARIH, FORMAT(TARIH,'hh:mm:ss') AS SAAT, CRKOD, CARI,TED,TAL,ACK FROM DEPOTRANSFIS WHERE ID<>'' AND ONAY='0' " & ek2
                     Veri = Komut2.ExecuteReader()
-                    mastergov.Load(Veri)
+                    fisler.Load(Veri)
                     Veri.Close()
                 End If
-                For k As Integer = 0 To mastergov.Rows.Count - 1
-                    If mastergov.Rows(k).Item("ISL") = "RST" Then
+                For k As Integer = 0 To fisler.Rows.Count - 1
+                    If fisler.Rows(k).Item("ISL") = "RST" Then
                         detayhtml = "<table class=""table table-striped table-bordered display table-hover dataTableSylechild""><thead><tr style=""background-color: #CCCCCC;""><th style=""width:200px"">Barkod</th><th style=""width:200px"">Kodu</th><th style=""width:300px"">Cinsi</th><th style=""width:100px"">Birim</th><th style=""width:100px"">Miktar</th></tr></thead><tbody> "
                         Komut2.Connection = Baglanti_Nesnesi2
                         Komut2.CommandText = "Select ITEM.ITEMREF AS LOGICALREF, ITEM.BARCODE AS BARCODE, ITEM.CODE AS CODE, ITEM.NAME AS NAME, ITEM.BIRIM AS BIRIM, ITEM.BIRIMREF AS BIRIMREF, ISNULL(ITEM.BSETREF,'0') AS UNITSETREF, ITEM.ID AS ID, ISNULL(REPLACE(ITEM.MIKTAR,',','.'),'1') AS MIKTAR FROM DEPOTRANS ITEM WHERE FISREF=@fisref"
-                        ParametreEkle(Komut2, "@fisref", mastergov.Rows(k).Item("ID").ToString)
+                        ParametreEkle(Komut2, "@fisref", fisler.Rows(k).Item("ID").ToString)
                         Veri = Komut2.ExecuteReader()
                         While Veri.Read
                             detayhtml = detayhtml & "<tr style=""background-color: #FFFFFF;""><td>" & HttpUtility.HtmlEncode(Veri.Item("BARCODE")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("CODE")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("NAME")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("BIRIM")) & "</td><td >" & Veri.Item("MIKTAR") & "</td></tr>"
@@ -443,10 +438,10 @@ Public Class Transfer
                         End While
                         Veri.Close()
                         detayhtml = detayhtml & "</tbody></table>"
-                        mastergov.Rows(k).Item("SAAT") = CDate(mastergov.Rows(k).Item("TARIH")).Hour.ToString("00") & ":" & CDate(mastergov.Rows(k).Item("TARIH")).Minute.ToString("00")
-                        mastergov.Rows(k).Item("TARIH") = CDate(mastergov.Rows(k).Item("TARIH")).Day.ToString("00") & "." & CDate(mastergov.Rows(k).Item("TARIH")).Month.ToString("00") & "." & CDate(mastergov.Rows(k).Item("TARIH")).Year.ToString("00")
+                        fisler.Rows(k).Item("SAAT") = CDate(fisler.Rows(k).Item("TARIH")).Hour.ToString("00") & ":" & CDate(fisler.Rows(k).Item("TARIH")).Minute.ToString("00")
+                        fisler.Rows(k).Item("TARIH") = CDate(fisler.Rows(k).Item("TARIH")).Day.ToString("00") & "." & CDate(fisler.Rows(k).Item("TARIH")).Month.ToString("00") & "." & CDate(fisler.Rows(k).Item("TARIH")).Year.ToString("00")
 
-                        mastergov.Rows(k).Item("DETAY") = detayhtml
+                        fisler.Rows(k).Item("DETAY") = detayhtml
 
                     End If
 
@@ -465,10 +460,10 @@ Public Class Transfer
             Dim ek2 As String = ""
             Try
                 If kullist <> "Tümü" And kullist <> "" Then
-                    Dim polecode As String
-                    polecode = Split(kullist, "-")(0)
+                    Dim kulref As String
+                    kulref = Split(kullist, "-")(0)
                     ek2 = ek2 & " AND (STFIC.SALESMANREF=@salesmanref) "
-                    ParametreEkle(Komut, "@salesmanref", polecode)
+                    ParametreEkle(Komut, "@salesmanref", kulref)
                 End If
                 If girisyeri <> "Tümü" And girisyeri <> "(RST)" And girisyeri <> "(LOGO)" And girisyeri <> "" Then
                     ek2 = ek2 & " AND (STFIC.DOCODE=@docode) "
@@ -544,7 +539,7 @@ Public Class Transfer
                             Komut.CommandText = "Select STFIC.LOGICALREF AS ID, ISL='LOGO', STFIC.FICHENO AS FISNO, GISYERI=(SELECT convert(varchar(5),FORMAT(NR,'000'))  + ', ' + NAME  FROM L_CAPIDIV DIV WHERE DIV.NR=STFIC.COMPBRANCH AND FIRMNR='" & firmasec & "'), GAMBAR=(SELECT convert(varchar(5),FORMAT(NR,'000'))  + ', ' + NAME  FROM L_CAPIWHOUSE DIV WHERE DIV.NR=STFIC.DESTINDEX AND FIRMNR='" & firmasec & "'), CISYERI=(SELECT convert(varchar(5),FORMAT(NR,'000'))  + ', ' + NAME  FROM L_CAPIDIV DIV WHERE DIV.NR=STFIC.BRANCH AND FIRMNR='" & firmasec & "'), CAMBAR=(SELECT convert(varchar(5),FORMAT(NR,'000'))  + ', ' + NAME  FROM L_CAPIWHOUSE DIV WHERE DIV.NR=STFIC.SOURCEINDEX AND FIRMNR='" & firmasec & "'), STFIC.CAPIBLOCK_CREATEDBY AS KULREF, KUL=(SELECT NAME FROM L_CAPIUSER WHERE LOGICALREF=STFIC.CAPIBLOCK_CREATEDBY), DETAY='',FORMAT(STFIC.DATE_,'dd.MM.yyyy') AS TARIH, SAAT=(Convert(varchar(2), CAPIBLOCK_CREATEDHOUR) + ':' + CONVERT(varchar(2),CAPIBLOCK_CREATEDMIN) + ':' + CONVERT(varchar(2),CAPIBLOCK_CREATEDSEC) ),CRKOD=(SELECT CODE FROM " & sorgufirmalı & "_CLCARD WHERE LOGICALREF=STFIC.CLIENTREF),CARI=(SELECT DEFINITION_ FROM " & sorgufirmalı & "_CLCARD WHERE LOGICALREF=STFIC.CLIENTREF) FROM " & sorgufirmalıdonemlı & "_STFICHE STFIC WHERE STFIC.TRCODE=25 AND STFIC.DOCTRACKINGNR<>'RST' AND STFIC.LOGICALREF=@logicalref " & ek2
                             ParametreEkle(Komut, "@logicalref", dizifis(f).ToString)
                             Veri = Komut.ExecuteReader()
-                            mastergov.Load(Veri)
+                            fisler.Load(Veri)
                             Veri.Close()
                         Next
 
@@ -553,17 +548,17 @@ Public Class Transfer
                     Komut.Connection = Baglanti_Nesnesi
                     Komut.CommandText = "Select STFIC.LOGICALREF AS ID, ISL='LOGO', STFIC.FICHENO AS FISNO, GISYERI=(SELECT convert(varchar(5),FORMAT(NR,'000'))  + ', ' + NAME  FROM L_CAPIDIV DIV WHERE DIV.NR=STFIC.COMPBRANCH AND FIRMNR='" & firmasec & "'), GAMBAR=(SELECT convert(varchar(5),FORMAT(NR,'000'))  + ', ' + NAME  FROM L_CAPIWHOUSE DIV WHERE DIV.NR=STFIC.DESTINDEX AND FIRMNR='" & firmasec & "'), CISYERI=(SELECT convert(varchar(5),FORMAT(NR,'000'))  + ', ' + NAME  FROM L_CAPIDIV DIV WHERE DIV.NR=STFIC.BRANCH AND FIRMNR='" & firmasec & "'), CAMBAR=(SELECT convert(varchar(5),FORMAT(NR,'000'))  + ', ' + NAME  FROM L_CAPIWHOUSE DIV WHERE DIV.NR=STFIC.SOURCEINDEX AND FIRMNR='" & firmasec & "'), STFIC.CAPIBLOCK_CREATEDBY AS KULREF, KUL=(SELECT NAME FROM L_CAPIUSER WHERE LOGICALREF=STFIC.CAPIBLOCK_CREATEDBY), DETAY='',FORMAT(STFIC.DATE_,'dd.MM.yyyy') AS TARIH, SAAT=(Convert(varchar(2), CAPIBLOCK_CREATEDHOUR) + ':' + CONVERT(varchar(2),CAPIBLOCK_CREATEDMIN) + ':' + CONVERT(varchar(2),CAPIBLOCK_CREATEDSEC) ),CRKOD=(SELECT CODE FROM " & sorgufirmalı & "_CLCARD WHERE LOGICALREF=STFIC.CLIENTREF),CARI=(SELECT DEFINITION_ FROM " & sorgufirmalı & "_CLCARD WHERE LOGICALREF=STFIC.CLIENTREF) FROM " & sorgufirmalıdonemlı & "_STFICHE STFIC WHERE STFIC.TRCODE=25 AND STFIC.DOCTRACKINGNR<>'RST' " & ek2
                     Veri = Komut.ExecuteReader()
-                    mastergov.Load(Veri)
+                    fisler.Load(Veri)
                     Veri.Close()
                 End If
 
-                For k As Integer = 0 To mastergov.Rows.Count - 1
-                    If mastergov.Rows(k).Item("ISL") = "LOGO" Then
+                For k As Integer = 0 To fisler.Rows.Count - 1
+                    If fisler.Rows(k).Item("ISL") = "LOGO" Then
                         detayhtml = "<table class=""table table-striped table-bordered display table-hover dataTableSylechild""><thead><tr style=""background-color: #CCCCCC;""><th style=""width:300px"">Kodu</th><th style=""width:500px"">Cinsi</th><th style=""width:100px"">Birim</th><th style=""width:100px"">Miktar</th></tr></thead><tbody> "
 
                         Komut.Connection = Baglanti_Nesnesi
                         Komut.CommandText = "Select ITEM.STOCKREF AS LOGICALREF,CODE=(Select CODE  FROM " & sorgufirmalı & "_ITEMS WHERE LOGICALREF=ITEM.STOCKREF), NAME=(Select NAME  FROM " & sorgufirmalı & "_ITEMS WHERE LOGICALREF=ITEM.STOCKREF), BIRIM=(Select CODE  FROM " & sorgufirmalı & "_UNITSETL WHERE LOGICALREF=ITEM.UOMREF), ITEM.UOMREF AS BIRIMREF, ITEM.USREF AS UNITSETREF, ITEM.LOGICALREF AS ID, ISNULL(REPLACE(ITEM.AMOUNT,',','.'),'1') AS MIKTAR FROM " & sorgufirmalıdonemlı & "_STLINE ITEM WHERE ITEM.IOCODE=3 AND ITEM.STFICHEREF=@stficheref"
-                        ParametreEkle(Komut, "@stficheref", mastergov.Rows(k).Item("ID").ToString)
+                        ParametreEkle(Komut, "@stficheref", fisler.Rows(k).Item("ID").ToString)
                         Veri = Komut.ExecuteReader()
                         While Veri.Read
                             detayhtml = detayhtml & "<tr style=""background-color: #FFFFFF;""><td>" & HttpUtility.HtmlEncode(Veri.Item("CODE")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("NAME")) & "</td><td>" & HttpUtility.HtmlEncode(Veri.Item("BIRIM")) & "</td><td >" & Veri.Item("MIKTAR") & "</td></tr>"
@@ -571,7 +566,7 @@ Public Class Transfer
                         End While
                         Veri.Close()
                         detayhtml = detayhtml & "</tbody></table>"
-                        mastergov.Rows(k).Item("DETAY") = detayhtml
+                        fisler.Rows(k).Item("DETAY") = detayhtml
                     End If
                 Next
             Catch
@@ -583,8 +578,8 @@ Public Class Transfer
         End If
 
         ''''''''''''TABLEYI JSON A ÇEVİR''''''''''''''''
-        mastergov.AcceptChanges()
-        json = DataTableToJson(mastergov)
+        fisler.AcceptChanges()
+        json = DataTableToJson(fisler)
         Baglanti_Nesnesi.Close()
         Baglanti_Nesnesi2.Close()
         If json <> "" Then
@@ -615,7 +610,7 @@ Public Class Transfer
         Baglanti_Nesnesi.Open()
         Baglanti_Nesnesi3.ConnectionString = "Data Source=" + sqlserveradial + "; Initial Catalog=" + sqlrstveritabanial + ";User ID=" + sqlserverkulal + "; Password=" + sqlserversifreal + ""
         Baglanti_Nesnesi3.Open()
-        Dim innerdize As Integer = 0
+        Dim logofisvar As Integer = 0
         Dim fisno As String = ""
         Try
             If secilenyukletex <> "" Then
@@ -626,7 +621,7 @@ Public Class Transfer
 
 
                 For w As Integer = 0 To references.Count - 1
-                    innerdize = 0
+                    logofisvar = 0
                     Komut2.Connection = Baglanti_Nesnesi3
                     Komut2.CommandText = "Select * FROM DEPOTRANSFIS WHERE ID=@id"
                     ParametreEkle(Komut2, "@id", references(w).ToString)
@@ -640,10 +635,10 @@ Public Class Transfer
                     ParametreEkle(Komut, "@ficheno", fisno)
                     Veri = Komut.ExecuteReader()
                     While Veri.Read
-                        innerdize = 1
+                        logofisvar = 1
                     End While
                     Veri.Close()
-                    If innerdize = 0 Then
+                    If logofisvar = 0 Then
                         Komut2.Connection = Baglanti_Nesnesi3
                         Komut2.CommandText = "DELETE FROM DEPOTRANSFIS WHERE ID=@id"
                         ParametreEkle(Komut2, "@id", references(w).ToString)

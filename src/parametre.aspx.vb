@@ -84,7 +84,7 @@ Public Shared Function kullaniciyukleme() As String
         sqlconn1.ConnectionString = "Data Source=" & sqlserveradial & "; Initial Catalog=" & sqlrstveritabanial & ";User ID=" & sqlserverkulal & "; Password=" & sqlserversifreal + ""
         sqlconn1.Open()
 
-        Dim ss As String = ""
+        Dim sonuc As String = ""
         Dim tablo As New DataTable()
         tablo.Columns.Add("LOGICALREF", Type.GetType("System.String")).DefaultValue = "0"
         tablo.Columns.Add("KUL", Type.GetType("System.String")).DefaultValue = ""
@@ -98,9 +98,6 @@ Public Shared Function kullaniciyukleme() As String
         tablo.Columns.Add("TLCIKOY", Type.GetType("System.String")).DefaultValue = ""
         tablo.Columns.Add("TLGIROY", Type.GetType("System.String")).DefaultValue = ""
 
-        Dim yetki1 As Integer = 0
-        Dim kulyetki As String = ""
-        Dim sipya As String = ""
         Dim yetkiset As String = ""
         yetkiset = yetkiset & "<input id=""y1aref"" type=""checkbox"" onclick=""y1click(this)"" name=""v1"" value=""0""> Transfer Yapabilir<br>"
         yetkiset = yetkiset & "<input id=""y2aref"" type=""checkbox"" onclick=""y1click(this)"" name=""v1"" value=""0""> Transferi Silebilir<br>"
@@ -140,7 +137,7 @@ Public Shared Function kullaniciyukleme() As String
         Dim kulyetkiambnr As Integer = 0
         Dim kulyetkidivnr As Integer = 0
         Dim kulcisamb As String = ""
-        Dim kulyetkisipinf As String = ""
+        Dim kulgisamb As String = ""
         Dim AYETKIS As String = ""
         Dim TLCIKGYS As String = ""
         Dim TLGIRGYS As String = ""
@@ -215,7 +212,7 @@ Public Shared Function kullaniciyukleme() As String
 
 
             kulcisamb = ""
-            kulyetkisipinf = ""
+            kulgisamb = ""
             AYETKIS = ""
             TLCIKGYS = ""
             TLGIRGYS = ""
@@ -241,9 +238,9 @@ Public Shared Function kullaniciyukleme() As String
 
                 'GISAMB
                 If tablo.Rows(i).Item("GISAMB") = kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") Then
-                    kulyetkisipinf = kulyetkisipinf & "<option selected value='" & kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") & "'>" & kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") & "</Option>"
+                    kulgisamb = kulgisamb & "<option selected value='" & kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") & "'>" & kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") & "</Option>"
                 Else
-                    kulyetkisipinf = kulyetkisipinf & "<option value='" & kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") & "'>" & kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") & "</Option>"
+                    kulgisamb = kulgisamb & "<option value='" & kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") & "'>" & kulyetkidivnr.ToString("000") & ", " & myReader("DIVNAME") & "_" & kulyetkiambnr.ToString("000") & ", " & myReader("AMBNAME") & "</Option>"
                 End If
 
                 'AYETKI
@@ -286,7 +283,7 @@ Public Shared Function kullaniciyukleme() As String
             End While
             myReader.Close()
             tablo.Rows(i).Item("CISAMB") = kulcisamb
-            tablo.Rows(i).Item("GISAMB") = kulyetkisipinf
+            tablo.Rows(i).Item("GISAMB") = kulgisamb
             tablo.Rows(i).Item("AYETKI") = AYETKIS
             tablo.Rows(i).Item("TLCIKGY") = TLCIKGYS
             tablo.Rows(i).Item("TLGIRGY") = TLGIRGYS
@@ -296,11 +293,11 @@ Public Shared Function kullaniciyukleme() As String
         Next
         tablo.AcceptChanges()
 
-        ss = (DataTableToJson(tablo))
+        sonuc = (DataTableToJson(tablo))
 
         SqlConnection1.Close()
         sqlconn1.Close()
-        Return ss
+        Return sonuc
     End Function
 
     <WebMethod(EnableSession:=True)> _
@@ -324,7 +321,7 @@ Public Shared Function kullaniciyukleme() As String
     <WebMethod(EnableSession:=True)> _
     Public Shared Function kaydet(ByVal datatex() As String) As String
         If HttpContext.Current.Session("master") Is Nothing Then Return "<err>Ana Şifre Girilmedi."
-        Dim sipyojson As String
+        Dim sonuc As String
         Dim sqlconn1 As New SqlConnection()
         Dim myCommand2 As SqlCommand = New SqlCommand()
         If sqlserveradial = "" Then
@@ -357,16 +354,16 @@ Public Shared Function kullaniciyukleme() As String
             Next
 
         Catch
-            sipyojson = "<err>" & Err.Description
+            sonuc = "<err>" & Err.Description
             islem.Rollback()
             sqlconn1.Close()
-            Return sipyojson
+            Return sonuc
         End Try
         islem.Commit()
         sqlconn1.Close()
-        sipyojson = "ok"
+        sonuc = "ok"
 
-        Return sipyojson
+        Return sonuc
 
     End Function
 End Class
